@@ -1933,7 +1933,7 @@ Public Class CLettoreBanconote
 
             ' The flash confirm runs only after a gain has passed.
             If esito And flagEnConfirmFlash Then
-                If Not objCCTalk.Tx_CCTalk_Conferma_In_Flash() Then
+                If Not Tx_CCTalk_Conferma_In_Flash() Then
                     cod_ritorno = 39
                     esito = False
                 End If

@@ -76,9 +76,8 @@ Public Class FormCom
 
         Dim j As String = Me.ComboBoxCom.Text
 
-        ' Port names are taken to be "COM" followed by a number; the text after the first three
-        ' characters is parsed, so "COM12" gives 12.
-        Me.selected_port_number = CInt(j.Substring(3))
+        ' The digits of the port name give its number: "COM12" gives 12, "/dev/ttyS0" gives 0.
+        Me.selected_port_number = CInt(EstraiNumeri(j))
 
         Me.bottone_premuto = DialogResult.OK
         Me.Close()

@@ -679,9 +679,8 @@ Public Class FormLettoreCalibrazione
                     ' it False and skips the remaining steps.
                     If errore_comanda_scrita Then
                         Select Case tipo_scheda
-                            ' Only these three boards have their gain read and an AF threshold
-                            ' written.
-                            Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2_DX, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_EV2_DX, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_EV2_SX
+                            ' Only the ARM2 board has its gain read and an AF threshold written.
+                            Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2
                                 Dim t() As Byte = Nothing
                                 If objLettore.Tx_CCTalk_Leggi_Parametri("02CB", 1, t) = False Then
                                     log.Err("Tx_CCTalk_Leggi_Parametri(IND_ARM2_GUADAGNO_OP_AMP)=false")

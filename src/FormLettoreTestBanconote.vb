@@ -534,89 +534,6 @@ Public Class FormLettoreTestBanconote
         Return False
     End Function
 
-    Private Function ConvertErrMask1(ByVal bit_index As Long, ByRef descrizione As String, ByRef result As ModulePublic.CODICI_RESULT_COLLAUDO) As Boolean
-        Try
-            ' bit_index 0..31 becomes the single-bit value, for example 5 becomes &H20. Only
-            ' values listed below give a description, taken from the enum name. Any other value
-            ' returns False.
-            Dim errore As Long = 2 ^ bit_index
-            descrizione = ""
-            result = CODICI_RESULT_COLLAUDO.ERR_MASK_NOT_ZERO
-            Select Case (errore)
-                Case CLettoreBanconote.ERROR_MASK_1.STACKER_FULL
-                Case CLettoreBanconote.ERROR_MASK_1.DOOR_OPEN
-                Case CLettoreBanconote.ERROR_MASK_1.STACKER_OPEN
-                Case CLettoreBanconote.ERROR_MASK_1.IDLE
-                Case CLettoreBanconote.ERROR_MASK_1.NONE
-                Case CLettoreBanconote.ERROR_MASK_1.MOTOR_SPEED_FAIL
-                Case CLettoreBanconote.ERROR_MASK_1.MOTOR_FAIL
-                Case CLettoreBanconote.ERROR_MASK_1.DILAUMA_VALIDATION_FAIL
-                Case CLettoreBanconote.ERROR_MASK_1.IDLING_VALIDATION_FAIL
-                Case CLettoreBanconote.ERROR_MASK_1.FLASH_FAIL
-                Case CLettoreBanconote.ERROR_MASK_1.EXTERNAL_LIGHT_ATTACK
-                Case CLettoreBanconote.ERROR_MASK_1.DILAUMA_TIMEOUT
-                Case CLettoreBanconote.ERROR_MASK_1.SENSORS_FAULT
-                Case CLettoreBanconote.ERROR_MASK_1.UNIVERSAL_SENSORS_FAULT
-                Case CLettoreBanconote.ERROR_MASK_1.CRC_FLASH_FAILURE
-                Case CLettoreBanconote.ERROR_MASK_1.NVRAM_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.FLASH_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.WDT_OVERFLOW_EXECUTION_RESET
-                Case CLettoreBanconote.ERROR_MASK_1.REVERSE_BILLL
-                Case CLettoreBanconote.ERROR_MASK_1.INITIALIZE_DEFAULT_FLASH_VALUES
-                Case CLettoreBanconote.ERROR_MASK_1.RUNTIME_OPERATION
-                Case CLettoreBanconote.ERROR_MASK_1.EXTERNAL_INTERFACES_FAULT
-                Case CLettoreBanconote.ERROR_MASK_1.FLAG_STD_DATABASE_CRC_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.FLAG_ALT_DATABASE_2_CRC_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.FLAG_ALT_DATABASE_1_CRC_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.FLAG_FIRMWARE_CRC_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.CRITICAL_SENSORD_FAILURE
-                Case CLettoreBanconote.ERROR_MASK_1.MOTOR_MAX_REV_TIME_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.FLAG_AD_FAILURE_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.FLAG_NO_MESSAGE_RECEIVED_TIMEOUT_ERROR
-                Case CLettoreBanconote.ERROR_MASK_1.FLAG_MAX_TIME_WITH_OPTO_HIGH_ERROR
-                Case &H80000000
-                Case Else
-                    log.Err("ConvertErrMask1: codice sconosciuto! mask=0x" & Hex(errore))
-                    Return False
-            End Select
-            Dim mask As CLettoreBanconote.ERROR_MASK_1 = errore
-            descrizione = mask.ToString
-            log.Msg("ConvertErrMask1: mask=0x" & Hex(errore) & "; descrizione=" & descrizione, True)
-            Return True
-        Catch ex As Exception
-            log.Ex("ConvertErrMask1", ex)
-        End Try
-        Return False
-    End Function
-    Private Function ConvertErrMask2(ByVal bit_index As Long, ByRef descrizione As String, ByRef result As ModulePublic.CODICI_RESULT_COLLAUDO) As Boolean
-        Try
-            ' Same rule as ConvertErrMask1, for the bits listed in ERROR_MASK_2.
-            Dim errore As Long = 2 ^ bit_index
-            descrizione = ""
-            result = CODICI_RESULT_COLLAUDO.ERR_MASK_NOT_ZERO
-            Select Case (errore)
-                Case CLettoreBanconote.ERROR_MASK_2.BILL_SENSOR_4_FAIL
-                Case CLettoreBanconote.ERROR_MASK_2.BILL_SENSOR_3_FAIL
-                Case CLettoreBanconote.ERROR_MASK_2.BILL_SENSOR_2_FAIL
-                Case CLettoreBanconote.ERROR_MASK_2.BILL_SENSOR_1_FAIL
-                Case CLettoreBanconote.ERROR_MASK_2.EMERGENCY_STOP_PRESSED
-                Case CLettoreBanconote.ERROR_MASK_2.ENTRY_BEZEL_CLOSED
-                Case CLettoreBanconote.ERROR_MASK_2.JAM_ERROR
-                Case CLettoreBanconote.ERROR_MASK_2.BILL_REMOVED_ERROR
-                Case Else
-                    log.Err("ConvertErrMask2: codice sconosciuto! mask=0x" & Hex(errore))
-                    Return False
-            End Select
-            Dim mask As CLettoreBanconote.ERROR_MASK_2 = errore
-            descrizione = mask.ToString
-            log.Msg("ConvertErrMask2: mask=0x" & Hex(errore) & "; descrizione=" & descrizione, True)
-            Return True
-        Catch ex As Exception
-            result = CODICI_RESULT_COLLAUDO.ERRORE
-            log.Ex("ConvertErrMask2", ex)
-        End Try
-        Return False
-    End Function
     ''' <summary>
     ''' Returns True only when both masks are zero. Otherwise esito holds ERR_COMUNICAZIONE or
     ''' ERR_MASK_NOT_ZERO. sDescErrori gets one entry per set bit, mask 1 bits 0..31 first and then
@@ -649,7 +566,7 @@ Public Class FormLettoreTestBanconote
                     Dim s = ""
                     ' A bit the enum does not list stops the scan here, so later bits get no
                     ' description.
-                    If ConvertErrMask1(i, s, esito) = False Then
+                    If objLettore.ConvertErrMask1(i, s, esito) = False Then
                         Return False
                     End If
                     ReDim Preserve sDescErrori(count_descrizione)
@@ -663,7 +580,7 @@ Public Class FormLettoreTestBanconote
                 Dim mask As Long = 2 ^ i
                 If (Err_2 And mask) Then
                     Dim s = ""
-                    If ConvertErrMask2(i, s, esito) = False Then
+                    If objLettore.ConvertErrMask2(i, s, esito) = False Then
                         Return False
                     End If
                     ReDim Preserve sDescErrori(count_descrizione)

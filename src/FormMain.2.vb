@@ -339,20 +339,20 @@ Partial Public Class FormMain
                                 FormUpgradeFw.disable_save_config = True
                             End If
                             Dim esito_upgrade As FormUpgradeFw.RISULTATO_UPGRADE
-                            If FormUpgradeFw.StartUpgradeFwMain(nome_file_fw, objLettore.objCCTalk, esito_upgrade, Not opzioni.flagAggiornaSempre, Not ModulePublic.prmConfig.flag_aggiorna_slow, FormUpgradeFw.TIPOLOGIA_DISPOSITIVO_DA_AGGIORNARE.TIPOLOGIA_ARM, False) = True Then
+                            If FormUpgradeFw.StartUpgradeFwMain(nome_file_fw, objLettore.objCCTalk, esito_upgrade, Not opzioni.flagAggiornaSempre, Not ModulePublic.prmConfig.flag_aggiorna_slow, FormUpgradeFw.TIPOLOGIA_DISPOSITIVO_DA_AGGIORNARE.LETTORE, False) = True Then
 
                             Else
                                 log.Err("StartUpgradeFwMain: esito_upgrade=" + esito_upgrade.ToString)
                                 ' Each upgrade result maps to a test result code. Any result not
                                 ' listed becomes the generic ERRORE.
                                 Select Case esito_upgrade
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_COMUNICAZIONE
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_COMUNICAZIONE
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE, False)
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_COM_SERIALE
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_SERIALE
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_SERIALE, False)
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_PARAMETRI
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_IMPOSTAZIONI
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_IMPOSTAZIONI, False)
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_CRC
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_CRC
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_CRC, False)
                                     Case FormUpgradeFw.RISULTATO_UPGRADE.ABORT
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ABORT, False)
@@ -636,7 +636,7 @@ Partial Public Class FormMain
                                 FormUpgradeFw.disable_save_config = True
                             End If
                             Dim esito_upgrade As FormUpgradeFw.RISULTATO_UPGRADE
-                            If FormUpgradeFw.StartUpgradeFwTunnel(nome_file_fw_stacker, objLettore.objCCTalk, esito_upgrade, Not opzioni.flagAggiornaSempre, FormUpgradeFw.TIPOLOGIA_DISPOSITIVO_DA_AGGIORNARE.TIPOLOGIA_TUNNEL_STACKER, False) = True Then
+                            If FormUpgradeFw.StartUpgradeFwTunnel(nome_file_fw_stacker, objLettore.objCCTalk, esito_upgrade, Not opzioni.flagAggiornaSempre, FormUpgradeFw.TIPOLOGIA_DISPOSITIVO_DA_AGGIORNARE.STACKER, False) = True Then
                                 'RILEGGI GLI INFO DELLO STACKER
                                 If LeggiInfoDalloStacker(esito_upgrade) = False Then
                                     log.Err("LeggiInfoDalloStacker: codice_ritorno=" & esito_upgrade.ToString)
@@ -649,13 +649,13 @@ Partial Public Class FormMain
                                 ' Same mapping as for the reader upgrade. Unlisted results become
                                 ' ERRORE.
                                 Select Case esito_upgrade
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_COMUNICAZIONE
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_COMUNICAZIONE
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE, False)
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_COM_SERIALE
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_SERIALE
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_SERIALE, False)
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_PARAMETRI
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_IMPOSTAZIONI
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_IMPOSTAZIONI, False)
-                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERR_CRC
+                                    Case FormUpgradeFw.RISULTATO_UPGRADE.ERRORE_CRC
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_CRC, False)
                                     Case FormUpgradeFw.RISULTATO_UPGRADE.ABORT
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ABORT, False)

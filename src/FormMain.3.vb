@@ -116,7 +116,7 @@ Partial Public Class FormMain
                         ' full path.
                         generic_dir.fw_fname = root_dir & "\" & generic_dir.fw_fname
                         If File.Exists(generic_dir.fw_fname) Then
-                            generic_dir.fase_abilitata(FASI_COLLAUDO.MONITOR) = True
+                            generic_dir.fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) = True
                             flag_pacchetto_valido = True
                         End If
                     End If
@@ -124,7 +124,7 @@ Partial Public Class FormMain
                     If Not IsEmpty(generic_dir.fw_stacker_fname_freescale) Then
                         generic_dir.fw_stacker_fname_freescale = root_dir & "\" & generic_dir.fw_stacker_fname_freescale
                         If File.Exists(generic_dir.fw_stacker_fname_freescale) Then
-                            generic_dir.fase_abilitata(FASI_COLLAUDO.FW_STACKER) = True
+                            generic_dir.fase_abilitata(FASI_COLLAUDO.UPGRADE_TUNNEL) = True
                             flag_pacchetto_valido = True
                         End If
                     End If
@@ -134,7 +134,7 @@ Partial Public Class FormMain
                     If Not IsEmpty(generic_dir.fw_stacker_fname_arm) Then
                         generic_dir.fw_stacker_fname_arm = root_dir & "\" & generic_dir.fw_stacker_fname_arm
                         If File.Exists(generic_dir.fw_stacker_fname_arm) Then
-                            generic_dir.fase_abilitata(FASI_COLLAUDO.FW_STACKER) = True
+                            generic_dir.fase_abilitata(FASI_COLLAUDO.UPGRADE_TUNNEL) = True
                             flag_pacchetto_valido = True
                         End If
                     End If
@@ -154,7 +154,7 @@ Partial Public Class FormMain
                                 nr_file_pb += 1
                             Next
                             If nr_file_pb > 0 Then
-                                generic_dir.fase_abilitata(FASI_COLLAUDO.PARAMETRI) = True
+                                generic_dir.fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) = True
                                 flag_pacchetto_valido = True
                             End If
                         End If
@@ -164,7 +164,7 @@ Partial Public Class FormMain
                     ' valid package even when none of its fw, stacker or pb files exist. Only an
                     ' explicit cal_ott=false lets such a folder be rejected.
                     If generic_dir.flag_en_calib_veloce_ottiche Then
-                        generic_dir.fase_abilitata(FASI_COLLAUDO.CALIB_VELOCE_OTTICHE) = True
+                        generic_dir.fase_abilitata(FASI_COLLAUDO.CAL_OTT_VELOCE) = True
                         flag_pacchetto_valido = True
                     End If
 
@@ -248,7 +248,7 @@ Partial Public Class FormMain
                     flagPacchettoValido = True
 
                     'verifica se le valute definite in paccheto pb sono riconosciute come pb valide (dimens standard ed impulsi)
-                    If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.PARAMETRI) Then
+                    If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) Then
                         If Not VerificaSeBanconoteValidePerScheda_(lista_pacchetti_(iStart).pb, infoIdentificazioneSave.tipo_scheda) Then
                             log.Msg(String.Format("VerificaSeBanconoteValidePerScheda_: flagPacchettoValido = False!  {0}", lista_pacchetti_(iStart).pb.sVersione), True)
                             flagPacchettoValido = False
@@ -256,7 +256,7 @@ Partial Public Class FormMain
                     End If
 
                     If flagPacchettoValido Then
-                        If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.MONITOR) Then
+                        If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) Then
                             Dim file_upg_name As String = Path.GetFileNameWithoutExtension(lista_pacchetti_(iStart).fw_fname)
                             If Not VerificaSeNomeFileUpgValidoPerScheda(file_upg_name, infoIdentificazioneSave.tipo_scheda) Then
                                 log.Msg(String.Format("VerificaSeNomeFileUpgValidoPerScheda: flagPacchettoValido = False!  {0}", lista_pacchetti_(iStart).fw_fname), True)
@@ -266,7 +266,7 @@ Partial Public Class FormMain
                     End If
 
                     If flagPacchettoValido Then
-                        If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.FW_STACKER) Then
+                        If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_TUNNEL) Then
                             ' Stacker packages are rejected only when the device type is known and
                             ' is not ORY_ONE. An unknown device lets them through.
                             If infoIdentificazioneSave.tipo_dispositivo <> ModulePublic.TIPO_DISPOSITIVO_LETTORE.NON_LO_SO Then
@@ -285,7 +285,7 @@ Partial Public Class FormMain
                         ' While the reader is in monitor, only packages with main firmware are
                         ' kept. This can only turn a valid package invalid, never the reverse.
                         If infoIdentificazioneSave.flagInMonitor Then
-                            flagPacchettoValido = lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.MONITOR)
+                            flagPacchettoValido = lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN)
                         End If
                     End If
 

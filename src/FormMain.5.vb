@@ -23,7 +23,7 @@ Partial Public Class FormMain
         s = ""
         With infoIdentificazione
             Select Case .tipo_scheda
-                Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_SX
+                Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1
                 Case Else
                     Exit Sub
             End Select
@@ -67,7 +67,7 @@ Partial Public Class FormMain
         LabelInfo.Text = s
 
         Select Case infoIdentificazione.tipo_scheda
-            Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_SX
+            Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1
                 If infoIdentificazione.flagPresenzaMagnetico Then
                     LabelInfo.ForeColor = Color.DarkGreen
                 Else

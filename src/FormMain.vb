@@ -14,7 +14,6 @@ Partial Public Class FormMain
 
     Private Const NOME_CARTELLA_PACCHETTI = "Files"
     Private Const ESTENSIONE_PACCHETTO = "ALB"
-    Private Const PASSWORD_PACCHETTO = "<PASSWORD_PACCHETTO>"
 
     Private stato_automa_main As STATI_AUTOMA_MAIN
     Private stato_save As Long

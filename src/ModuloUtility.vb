@@ -381,4 +381,23 @@ Module ModuloUtility
         End Try
         Return (0)
     End Function
+
+    ''' <summary>
+    ''' CRC a 16 bit (CCITT, polinomio &H1021) dei primi num_byte byte del buffer, partendo dal valore
+    ''' crc_iniziale. Il lettore calcola lo stesso CRC sui dati banconote che riceve.
+    ''' </summary>
+    Public Function CalcolaCrc(ByVal crc_iniziale As UInt16, ByVal num_byte As Integer, ByVal buffer() As Byte) As UInt16
+        Dim crc As Integer = crc_iniziale
+        For i As Integer = 0 To num_byte - 1
+            crc = crc Xor (CInt(buffer(i)) << 8)
+            For b As Integer = 0 To 7
+                If (crc And &H8000) <> 0 Then
+                    crc = ((crc << 1) Xor &H1021) And &HFFFF
+                Else
+                    crc = (crc << 1) And &HFFFF
+                End If
+            Next
+        Next
+        Return CUShort(crc)
+    End Function
 End Module

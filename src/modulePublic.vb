@@ -540,6 +540,19 @@ Module ModulePublic
 
         ERR_IDENTIFICAZIONE_STACKER = 129
         ERR_STACKER_IN_MONITOR = 130
+
+        PATA_NON_CONNESSO = 131
+        OPERAZIONE_FALLITA = 132
+        ERRORE_FILE_CALIB_NON_CARICABILE = 133
+    End Enum
+
+    ''' <summary>
+    ''' Codice di ritorno di FormSelezionaBanconote (codice_ritorno).
+    ''' </summary>
+    Public Enum CODICI_RETURN_FORM_SELEZIONA_BANCONOTE
+        OK = 0
+        ANNULLA = 1
+        CHIUSO = 2
     End Enum
 
     Public Enum TIPO_CHECKSUM_CCTALK As Integer

@@ -1,0 +1,754 @@
+Imports System.IO.Ports
+Imports System.Threading
+Imports System.Collections.Generic
+
+''' <summary>
+''' Collegamento ccTalk su porta seriale (System.IO.Ports.SerialPort).
+''' Trama inviata: [dest][n dati][src=1][header][dati...][checksum], con il checksum che rende
+''' nulla (mod 256) la somma di tutti i byte. Risposta: [1][n][indirizzo disp.][0][dati][chk];
+''' NACK = header 5. Sul bus a filo unico il dispositivo (o il bus stesso) ci rimanda l'eco di
+''' quanto inviato: se i byte ricevuti cominciano con la nostra trama, questa viene scartata;
+''' se l'eco non arriva si lavora lo stesso.
+''' La lettura è a polling (BytesToRead/Read con brevi Sleep): gli eventi DataReceived sotto
+''' Mono non sono affidabili.
+''' </summary>
+Public Class CMyCCTalk
+
+    Public Enum RISULTATO_COMUNICAZIONE
+        ERRORE = 0
+        OK
+        ACK
+        ACK_TUNNEL
+        ERRORE_SERIALE
+        ERRORE_NACK
+        ERRORE_NACK_TUNNEL
+        ERRORE_RISPOSTA_NON_VALIDA
+        ERRORE_IN_MONITOR
+        ERRORE_NESSUNA_RISPOSTA
+    End Enum
+
+    ''' <summary>
+    ''' Tipo di trama: checksum semplice a 8 bit (l'unico usato) oppure CRC16 (CCITT, seme 0).
+    ''' </summary>
+    Public Enum TIPO_CCT_MSG
+        CHECKSUM = 0
+        CRC16 = 1
+    End Enum
+
+    ''' <summary>
+    ''' In TX: header (2 cifre hex), subheader (hex, facoltativo), sData (hex) oppure, se sData è
+    ''' vuoto, bufferData(0..numByteData-1). In RX: sData = dati della risposta in hex maiuscolo,
+    ''' bufferData = esattamente i byte dei dati, sRxDataAscii = gli stessi byte come caratteri.
+    ''' rx_timeout_ms = 0 vuol dire il default (500 ms); num_max_retry = 0 vuol dire un solo invio.
+    ''' </summary>
+    Public Structure tCCTalkMsg
+        Public tipoMsg As TIPO_CCT_MSG
+        Public header As String
+        Public subheader As String
+        Public sData As String
+        Public rx_timeout_ms As Integer
+        Public num_max_retry As Integer
+        Public numByteData As Integer
+        Public bufferData() As Byte
+        Public sRxDataAscii As String
+    End Structure
+
+    ''' <summary>
+    ''' Deve restare una Structure: lo START la azzera con Nothing e poi ne legge i campi.
+    ''' </summary>
+    Public Structure tInfoDispositivo
+        Public sManufacturerId As String
+        Public sEquipCategoryId As String
+        Public sProductCode As String
+        Public sSerialNumber As String
+        Public sSoftwareRevision As String
+    End Structure
+
+    Public Const INDIRIZZO_HOST As Byte = 1
+    Public Const INDIRIZZO_BROADCAST As Byte = 0
+    Public Const HEADER_ACK As Byte = 0
+    Public Const HEADER_NACK As Byte = 5
+    Public Const RX_TIMEOUT_DEFAULT_MS As Integer = 500
+    Public Const GAP_FINE_RISPOSTA_MS As Integer = 50
+    Public Const TIMEOUT_RICERCA_INDIRIZZO_MS As Integer = 60
+
+    Public objSerialPort As SerialPort
+    Public destination_address As Byte = &H28
+    Public flag_virtual_com_usb As Boolean = False
+    Public flag_comunicazione_cripto As Boolean = False
+    Public flag_log_comunicazione As Boolean = False
+    Public sPasswordComandiFabbricaFissa As String = CLettoreBanconote.ABILITA_FACTORY_COMAND_PASSWORD
+    Public counter_msg_tx As Long = 0
+    Public counter_msg_rx As Long = 0
+
+    Private ultimo_num_porta As Integer = 0
+    Private ultimo_baud As Integer = 9600
+
+    Public Sub New(Optional ByRef objSeriale As SerialPort = Nothing)
+        If objSeriale Is Nothing Then
+            objSeriale = New SerialPort()
+        End If
+        objSerialPort = objSeriale
+    End Sub
+
+#Region "PORTA SERIALE"
+
+    ''' <summary>
+    ''' Apre "COM" &amp; num_porta a baud, 8N1, senza handshake. num_porta = 0 riusa l'ultima porta,
+    ''' baud = 0 l'ultimo baud. Sotto Mono "COMn" è il collegamento con quel nome nella cartella
+    ''' del programma: se esiste lì si apre quel percorso, altrimenti il nome semplice (Windows).
+    ''' </summary>
+    Public Function ComOpen(ByVal num_porta As Integer, ByVal baud As Integer, ByVal flag_en_log As Boolean, ByVal flag_virtual_com As Boolean) As Boolean
+        Try
+            If num_porta <= 0 Then num_porta = ultimo_num_porta
+            If num_porta <= 0 Then num_porta = 1
+            If baud <= 0 Then baud = ultimo_baud
+            If objSerialPort Is Nothing Then objSerialPort = New SerialPort()
+            If objSerialPort.IsOpen Then objSerialPort.Close()
+
+            Dim nome As String = "COM" & num_porta
+            Try
+                Dim percorso As String = System.IO.Path.Combine(Application.StartupPath, nome)
+                If System.IO.File.Exists(percorso) Then nome = percorso
+            Catch
+            End Try
+
+            objSerialPort.PortName = nome
+            objSerialPort.BaudRate = baud
+            objSerialPort.DataBits = 8
+            objSerialPort.Parity = Parity.None
+            objSerialPort.StopBits = StopBits.One
+            objSerialPort.Handshake = Handshake.None
+            objSerialPort.ReadTimeout = 500
+            objSerialPort.WriteTimeout = 2000
+            objSerialPort.Open()
+
+            ultimo_num_porta = num_porta
+            ultimo_baud = baud
+            SvuotaIngresso()
+            If flag_en_log Then log.Msg("ComOpen: " & nome & " @" & baud & "; virtual_com=" & flag_virtual_com, True)
+            Return True
+        Catch ex As Exception
+            If flag_en_log Then log.Ex("ComOpen", ex)
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Ritenta ComOpen ogni 100 ms finché non riesce o finché scade timeout_ms.
+    ''' </summary>
+    Public Function ComOpenConRetry(ByVal num_porta As Integer, ByVal baud As Integer, ByVal flag_en_log As Boolean, ByVal flag_virtual_com As Boolean, ByVal timeout_ms As Integer) As Boolean
+        Try
+            Dim crono As Stopwatch = Stopwatch.StartNew()
+            Do
+                If ComOpen(num_porta, baud, flag_en_log, flag_virtual_com) Then Return True
+                If crono.ElapsedMilliseconds >= timeout_ms Then Exit Do
+                Thread.Sleep(100)
+            Loop
+            log.Err("ComOpenConRetry: porta non aperta entro " & timeout_ms & " ms")
+        Catch ex As Exception
+            log.Ex("ComOpenConRetry", ex)
+        End Try
+        Return False
+    End Function
+
+    Public Function ComClose() As Boolean
+        Try
+            If objSerialPort IsNot Nothing AndAlso objSerialPort.IsOpen Then objSerialPort.Close()
+            Return True
+        Catch ex As Exception
+            log.Ex("ComClose", ex)
+        End Try
+        Return False
+    End Function
+
+    Public ReadOnly Property ComIsOpen As Boolean
+        Get
+            Try
+                Return objSerialPort IsNot Nothing AndAlso objSerialPort.IsOpen
+            Catch
+                Return False
+            End Try
+        End Get
+    End Property
+
+    Public Function ComSetBaudRate(ByVal baud As Long) As Boolean
+        Try
+            If baud <= 0 Then
+                log.Err("ComSetBaudRate: baud non valido=" & baud)
+                Return False
+            End If
+            objSerialPort.BaudRate = CInt(baud)
+            ultimo_baud = CInt(baud)
+            Return True
+        Catch ex As Exception
+            log.Ex("ComSetBaudRate", ex)
+        End Try
+        Return False
+    End Function
+
+    Public Function GetMyBaudrate() As Long
+        Try
+            Return objSerialPort.BaudRate
+        Catch ex As Exception
+            log.Ex("GetMyBaudrate", ex)
+        End Try
+        Return ultimo_baud
+    End Function
+
+    ''' <summary>
+    ''' La linea RTS alimenta il lettore: la imposta e poi aspetta attesa_ms.
+    ''' </summary>
+    Public Function SetRtsEnable(ByVal stato As Boolean, ByVal attesa_ms As Integer) As Boolean
+        Try
+            objSerialPort.RtsEnable = stato
+            Aspetta(attesa_ms)
+            Return True
+        Catch ex As Exception
+            log.Ex("SetRtsEnable", ex)
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Butta via tutto quello che è rimasto nel buffer di ricezione.
+    ''' </summary>
+    Private Sub SvuotaIngresso()
+        Try
+            objSerialPort.DiscardInBuffer()
+        Catch
+        End Try
+        Dim scarto As New List(Of Byte)
+        LeggiDisponibili(scarto)
+    End Sub
+
+    ''' <summary>
+    ''' Accoda a lista i byte già arrivati, senza attendere. Ritorna quanti ne ha letti.
+    ''' </summary>
+    Private Function LeggiDisponibili(ByVal lista As List(Of Byte)) As Integer
+        Dim n As Integer = objSerialPort.BytesToRead
+        If n <= 0 Then Return 0
+        Dim buf(n - 1) As Byte
+        Dim letti As Integer = objSerialPort.Read(buf, 0, n)
+        For i As Integer = 0 To letti - 1
+            lista.Add(buf(i))
+        Next
+        Return letti
+    End Function
+
+#End Region
+
+#Region "TRAME CCTALK"
+
+    Public Function TxCommand(ByVal msgTx As tCCTalkMsg) As Boolean
+        Dim msgRx As New tCCTalkMsg
+        Dim res As RISULTATO_COMUNICAZIONE = RISULTATO_COMUNICAZIONE.ERRORE
+        Return TxCommand(msgTx, msgRx, res)
+    End Function
+
+    ''' <summary>
+    ''' Invia msgTx a destination_address e attende la risposta. True solo se il dispositivo
+    ''' indirizzato risponde con header 0 (result = OK con dati, ACK senza dati).
+    ''' </summary>
+    Public Function TxCommand(ByVal msgTx As tCCTalkMsg, ByRef msgRx As tCCTalkMsg, ByRef result As RISULTATO_COMUNICAZIONE) As Boolean
+        Return EseguiComando(msgTx, msgRx, result, destination_address)
+    End Function
+
+    Private Function EseguiComando(ByVal msgTx As tCCTalkMsg, ByRef msgRx As tCCTalkMsg, ByRef result As RISULTATO_COMUNICAZIONE, ByVal indirizzo As Byte) As Boolean
+        msgRx = NuovoMsgRx(msgTx.tipoMsg)
+        result = RISULTATO_COMUNICAZIONE.ERRORE
+        Try
+            Dim header As Byte
+            Dim dati() As Byte = Nothing
+            If Not PreparaDatiTx(msgTx, header, dati) Then Return False
+            If dati.Length > 255 Then
+                log.Err("TxCommand: troppi dati (" & dati.Length & ")")
+                Return False
+            End If
+            If Not ComIsOpen Then
+                result = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE
+                log.Err("TxCommand: seriale non aperta")
+                Return False
+            End If
+
+            Dim frame() As Byte = CostruisciFrame(msgTx.tipoMsg, indirizzo, header, dati)
+            Dim timeout As Integer = msgTx.rx_timeout_ms
+            If timeout <= 0 Then timeout = RX_TIMEOUT_DEFAULT_MS
+            ' Tempo di linea della nostra trama (eco): a 9600 baud 10 bit per byte.
+            timeout += CInt(Math.Ceiling(frame.Length * 10000.0 / Math.Max(300, objSerialPort.BaudRate)))
+            Dim tentativi As Integer = Math.Max(0, msgTx.num_max_retry) + 1
+
+            For t As Integer = 1 To tentativi
+                SvuotaIngresso()
+                objSerialPort.Write(frame, 0, frame.Length)
+                counter_msg_tx += 1
+                If flag_log_comunicazione Then log.Msg("CCT TX: " & BytesInHex(frame, " "), True)
+
+                Dim risposta() As Byte = Nothing
+                result = AttendiRisposta(frame, timeout, msgTx.tipoMsg, indirizzo, risposta)
+                If risposta IsNot Nothing Then
+                    counter_msg_rx += 1
+                    If flag_log_comunicazione Then log.Msg("CCT RX: " & BytesInHex(risposta, " "), True)
+                End If
+
+                Select Case result
+                    Case RISULTATO_COMUNICAZIONE.OK, RISULTATO_COMUNICAZIONE.ACK
+                        CompilaMsgRx(msgRx, risposta)
+                        Return True
+                    Case RISULTATO_COMUNICAZIONE.ERRORE_NACK
+                        msgRx.header = "05"
+                        Return False
+                End Select
+                ' Nessuna risposta o risposta non valida: si ritenta (se previsto).
+            Next
+        Catch ex As Exception
+            result = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE
+            log.Ex("TxCommand", ex)
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Legge fino a una trama di risposta completa (scartando l'eco della nostra trama) o fino
+    ''' al timeout. In risposta torna la trama ricevuta (Nothing se non è arrivata).
+    ''' </summary>
+    Private Function AttendiRisposta(ByVal frame() As Byte, ByVal timeout_ms As Integer, ByVal tipo As TIPO_CCT_MSG, ByVal indirizzo As Byte, ByRef risposta() As Byte) As RISULTATO_COMUNICAZIONE
+        Dim ricevuti As New List(Of Byte)
+        Dim ecoDeciso As Boolean = False
+        Dim arrivatoQualcosa As Boolean = False
+        Dim crono As Stopwatch = Stopwatch.StartNew()
+        risposta = Nothing
+        Do
+            LeggiDisponibili(ricevuti)
+
+            If Not ecoDeciso AndAlso ricevuti.Count > 0 Then
+                ' È eco finché i byte coincidono con la trama inviata.
+                Dim coincide As Boolean = True
+                For i As Integer = 0 To Math.Min(ricevuti.Count, frame.Length) - 1
+                    If ricevuti(i) <> frame(i) Then coincide = False : Exit For
+                Next
+                If Not coincide Then
+                    ecoDeciso = True
+                ElseIf ricevuti.Count >= frame.Length Then
+                    ricevuti.RemoveRange(0, frame.Length)
+                    ecoDeciso = True
+                End If
+            End If
+
+            If ecoDeciso Then
+                ' Riallineo: una risposta comincia sempre con l'indirizzo dell'host.
+                While ricevuti.Count > 0 AndAlso ricevuti(0) <> INDIRIZZO_HOST
+                    ricevuti.RemoveAt(0)
+                    arrivatoQualcosa = True
+                End While
+                If ricevuti.Count > 0 Then arrivatoQualcosa = True
+                If ricevuti.Count >= 2 Then
+                    Dim lunghezza As Integer = ricevuti(1) + 5
+                    If ricevuti.Count >= lunghezza Then
+                        risposta = ricevuti.GetRange(0, lunghezza).ToArray()
+                        If Not RispostaValida(risposta, tipo, indirizzo) Then
+                            If flag_log_comunicazione Then log.Msg("CCT RX non valida: " & BytesInHex(risposta, " "), True)
+                            risposta = Nothing
+                            Return RISULTATO_COMUNICAZIONE.ERRORE_RISPOSTA_NON_VALIDA
+                        End If
+                        Select Case risposta(3)
+                            Case HEADER_ACK
+                                If risposta(1) > 0 Then Return RISULTATO_COMUNICAZIONE.OK
+                                Return RISULTATO_COMUNICAZIONE.ACK
+                            Case HEADER_NACK
+                                Return RISULTATO_COMUNICAZIONE.ERRORE_NACK
+                            Case Else
+                                Return RISULTATO_COMUNICAZIONE.ERRORE_RISPOSTA_NON_VALIDA
+                        End Select
+                    End If
+                End If
+            End If
+
+            If crono.ElapsedMilliseconds >= timeout_ms Then Exit Do
+            Thread.Sleep(3)
+        Loop
+        If arrivatoQualcosa Then Return RISULTATO_COMUNICAZIONE.ERRORE_RISPOSTA_NON_VALIDA
+        Return RISULTATO_COMUNICAZIONE.ERRORE_NESSUNA_RISPOSTA
+    End Function
+
+    Private Function RispostaValida(ByVal r() As Byte, ByVal tipo As TIPO_CCT_MSG, ByVal indirizzo As Byte) As Boolean
+        Dim n As Integer = r(1)
+        If r(0) <> INDIRIZZO_HOST Then Return False
+        If tipo = TIPO_CCT_MSG.CRC16 Then
+            Dim crc As Integer = CalcolaCrc16Frame(r(0), r(1), r(3), r, 4, n)
+            Return (crc And &HFF) = r(2) AndAlso (crc >> 8) = r(n + 4)
+        End If
+        Dim somma As Integer = 0
+        For Each b As Byte In r
+            somma += b
+        Next
+        If (somma And &HFF) <> 0 Then Return False
+        If indirizzo <> INDIRIZZO_BROADCAST AndAlso r(2) <> indirizzo Then Return False
+        Return True
+    End Function
+
+    Private Function CostruisciFrame(ByVal tipo As TIPO_CCT_MSG, ByVal indirizzo As Byte, ByVal header As Byte, ByVal dati() As Byte) As Byte()
+        Dim n As Integer = dati.Length
+        Dim frame(n + 4) As Byte
+        frame(0) = indirizzo
+        frame(1) = CByte(n)
+        frame(2) = INDIRIZZO_HOST
+        frame(3) = header
+        Array.Copy(dati, 0, frame, 4, n)
+        If tipo = TIPO_CCT_MSG.CRC16 Then
+            Dim crc As Integer = CalcolaCrc16Frame(frame(0), frame(1), header, frame, 4, n)
+            frame(2) = CByte(crc And &HFF)
+            frame(n + 4) = CByte(crc >> 8)
+        Else
+            Dim somma As Integer = 0
+            For i As Integer = 0 To n + 3
+                somma += frame(i)
+            Next
+            frame(n + 4) = CByte((256 - (somma And &HFF)) And &HFF)
+        End If
+        Return frame
+    End Function
+
+    ''' <summary>
+    ''' CRC-CCITT (polinomio 0x1021, seme 0) su dest, n, header e dati.
+    ''' </summary>
+    Private Function CalcolaCrc16Frame(ByVal dest As Byte, ByVal n As Byte, ByVal header As Byte, ByVal buf() As Byte, ByVal inizio As Integer, ByVal quanti As Integer) As Integer
+        Dim crc As Integer = 0
+        Dim sequenza As New List(Of Byte) From {dest, n, header}
+        For i As Integer = inizio To inizio + quanti - 1
+            sequenza.Add(buf(i))
+        Next
+        For Each b As Byte In sequenza
+            crc = crc Xor (CInt(b) << 8)
+            For k As Integer = 1 To 8
+                If (crc And &H8000) <> 0 Then
+                    crc = ((crc << 1) Xor &H1021) And &HFFFF
+                Else
+                    crc = (crc << 1) And &HFFFF
+                End If
+            Next
+        Next
+        Return crc
+    End Function
+
+    ''' <summary>
+    ''' Header e dati da inviare: hex(subheader), poi hex(sData) se c'è, altrimenti
+    ''' bufferData(0..numByteData-1).
+    ''' </summary>
+    Private Function PreparaDatiTx(ByVal msgTx As tCCTalkMsg, ByRef header As Byte, ByRef dati() As Byte) As Boolean
+        Dim bHeader() As Byte = Nothing
+        If Not HexInBytes(msgTx.header, bHeader) OrElse bHeader.Length <> 1 Then
+            log.Err("TxCommand: header non valido=" & msgTx.header)
+            Return False
+        End If
+        header = bHeader(0)
+        Dim lista As New List(Of Byte)
+        Dim parte() As Byte = Nothing
+        If Not HexInBytes(msgTx.subheader, parte) Then
+            log.Err("TxCommand: subheader non valido=" & msgTx.subheader)
+            Return False
+        End If
+        lista.AddRange(parte)
+        If Not String.IsNullOrEmpty(msgTx.sData) Then
+            If Not HexInBytes(msgTx.sData, parte) Then
+                log.Err("TxCommand: sData non valido=" & msgTx.sData)
+                Return False
+            End If
+            lista.AddRange(parte)
+        ElseIf msgTx.bufferData IsNot Nothing AndAlso msgTx.numByteData > 0 Then
+            For i As Integer = 0 To Math.Min(msgTx.numByteData, msgTx.bufferData.Length) - 1
+                lista.Add(msgTx.bufferData(i))
+            Next
+        End If
+        dati = lista.ToArray()
+        Return True
+    End Function
+
+    Private Function NuovoMsgRx(ByVal tipo As TIPO_CCT_MSG) As tCCTalkMsg
+        Dim m As New tCCTalkMsg
+        m.tipoMsg = tipo
+        m.header = ""
+        m.subheader = ""
+        m.sData = ""
+        m.sRxDataAscii = ""
+        m.numByteData = 0
+        m.bufferData = New Byte() {}
+        m.rx_timeout_ms = 0
+        m.num_max_retry = 0
+        Return m
+    End Function
+
+    Private Sub CompilaMsgRx(ByRef msgRx As tCCTalkMsg, ByVal risposta() As Byte)
+        Dim n As Integer = risposta(1)
+        Dim dati(n - 1) As Byte
+        Array.Copy(risposta, 4, dati, 0, n)
+        msgRx.header = risposta(3).ToString("X2")
+        msgRx.numByteData = n
+        msgRx.bufferData = dati
+        msgRx.sData = BytesInHex(dati, "")
+        msgRx.sRxDataAscii = BytesInAscii(dati)
+    End Sub
+
+#End Region
+
+#Region "COMANDI"
+
+    ''' <summary>
+    ''' Comando di fabbrica: header FF, dati = hex(sSub &amp; sTxData). sRxData = dati della
+    ''' risposta in hex. Broadcast = indirizzo 0.
+    ''' </summary>
+    Public Function SendComandoFactory(ByVal sSub As String, ByVal sTxData As String, ByRef sRxData As String, ByVal rx_timeout_ms As Integer, ByVal flagBroadcast As Boolean, ByVal num_max_retry As Integer) As Boolean
+        Try
+            Dim msgTx As New tCCTalkMsg
+            Dim msgRx As New tCCTalkMsg
+            Dim res As RISULTATO_COMUNICAZIONE
+            msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
+            msgTx.subheader = sSub
+            msgTx.sData = sTxData
+            msgTx.rx_timeout_ms = rx_timeout_ms
+            msgTx.num_max_retry = num_max_retry
+            Dim indirizzo As Byte = If(flagBroadcast, INDIRIZZO_BROADCAST, destination_address)
+            Dim ok As Boolean = EseguiComando(msgTx, msgRx, res, indirizzo)
+            sRxData = msgRx.sData
+            If Not ok Then log.Err("SendComandoFactory(FF " & sSub & " " & sTxData & "): res=" & res.ToString)
+            Return ok
+        Catch ex As Exception
+            log.Ex("SendComandoFactory", ex)
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Abilita i comandi di fabbrica: FF 01 + sPasswordComandiFabbricaFissa (coppie hex se la
+    ''' stringa è esadecimale, altrimenti i byte dei suoi caratteri).
+    ''' </summary>
+    Public Function Abilitazione_Comandi_Fabbrica(ByVal flagBroadcast As Boolean, ByRef res As RISULTATO_COMUNICAZIONE, ByVal flag_en_log As Boolean) As Boolean
+        Try
+            Dim password As String = If(sPasswordComandiFabbricaFissa, "")
+            Dim pw() As Byte = Nothing
+            If password.Length = 0 OrElse Not HexInBytes(password, pw) Then
+                pw = New Byte(password.Length - 1) {}
+                For i As Integer = 0 To password.Length - 1
+                    pw(i) = CByte(AscW(password(i)) And &HFF)
+                Next
+            End If
+            Dim msgTx As New tCCTalkMsg
+            Dim msgRx As New tCCTalkMsg
+            msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
+            msgTx.subheader = CLettoreBanconote.ABILITA_FACTORY_COMAND
+            msgTx.bufferData = pw
+            msgTx.numByteData = pw.Length
+            msgTx.rx_timeout_ms = 500
+            msgTx.num_max_retry = 5
+            Dim indirizzo As Byte = If(flagBroadcast, INDIRIZZO_BROADCAST, destination_address)
+            If EseguiComando(msgTx, msgRx, res, indirizzo) Then
+                If flag_en_log Then log.Msg("Abilitazione_Comandi_Fabbrica: ok", True)
+                Return True
+            End If
+            log.Err("Abilitazione_Comandi_Fabbrica: res=" & res.ToString)
+        Catch ex As Exception
+            log.Ex("Abilitazione_Comandi_Fabbrica", ex)
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Legge le informazioni standard ccTalk: F6 costruttore, F5 categoria, F4 codice prodotto,
+    ''' F2 numero di serie (3 byte, LSB per primo, reso in decimale), F1 revisione software.
+    ''' </summary>
+    Public Function Tx_Leggi_Info_Dispositivo(ByRef info As tInfoDispositivo, ByRef res As RISULTATO_COMUNICAZIONE, ByVal flag_en_log As Boolean) As Boolean
+        Try
+            Dim msgRx As New tCCTalkMsg
+            info = New tInfoDispositivo
+            If Not LeggiInfo(CCTALK_HEADER.REQ_MANUFACTURER_ID, msgRx, res) Then Return False
+            info.sManufacturerId = msgRx.sRxDataAscii.Trim
+            If Not LeggiInfo(CCTALK_HEADER.REQ_EQUIPMENT_CATEGORY_ID, msgRx, res) Then Return False
+            info.sEquipCategoryId = msgRx.sRxDataAscii.Trim
+            If Not LeggiInfo(CCTALK_HEADER.REQ_PRODUCT_CODE, msgRx, res) Then Return False
+            info.sProductCode = msgRx.sRxDataAscii.Trim
+            If Not LeggiInfo(CCTALK_HEADER.REQ_SERIAL_NUMBER, msgRx, res) Then Return False
+            If msgRx.numByteData < 1 Then
+                res = RISULTATO_COMUNICAZIONE.ERRORE_RISPOSTA_NON_VALIDA
+                log.Err("Tx_Leggi_Info_Dispositivo: numero di serie senza dati")
+                Return False
+            End If
+            Dim seriale As Long = 0
+            For i As Integer = Math.Min(msgRx.numByteData, 4) - 1 To 0 Step -1
+                seriale = seriale * 256 + msgRx.bufferData(i)
+            Next
+            info.sSerialNumber = seriale.ToString()
+            If Not LeggiInfo(CCTALK_HEADER.REQ_SW_VERSION, msgRx, res) Then Return False
+            info.sSoftwareRevision = msgRx.sRxDataAscii.Trim
+            If flag_en_log Then
+                log.Msg("Info: costruttore=" & info.sManufacturerId & "; categoria=" & info.sEquipCategoryId &
+                        "; prodotto=" & info.sProductCode & "; seriale=" & info.sSerialNumber &
+                        "; sw=" & info.sSoftwareRevision, True)
+            End If
+            Return True
+        Catch ex As Exception
+            res = RISULTATO_COMUNICAZIONE.ERRORE
+            log.Ex("Tx_Leggi_Info_Dispositivo", ex)
+        End Try
+        Return False
+    End Function
+
+    Private Function LeggiInfo(ByVal header As String, ByRef msgRx As tCCTalkMsg, ByRef res As RISULTATO_COMUNICAZIONE) As Boolean
+        Dim msgTx As New tCCTalkMsg
+        msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
+        msgTx.header = header
+        msgTx.rx_timeout_ms = 500
+        msgTx.num_max_retry = 2
+        If TxCommand(msgTx, msgRx, res) Then Return True
+        log.Err("Tx_Leggi_Info_Dispositivo: header " & header & " res=" & res.ToString)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Cerca il lettore: FF 08 (modello scheda) prima a destination_address, poi a ogni
+    ''' indirizzo 2..255 con timeout breve e un solo invio. Il primo che risponde diventa
+    ''' destination_address.
+    ''' </summary>
+    Public Function CercoIndirizzoELeggiSchedaDelBilly(ByRef indirizzo As Byte, ByRef sScheda As String, ByRef res As RISULTATO_COMUNICAZIONE) As Boolean
+        Try
+            Dim msgTx As New tCCTalkMsg
+            Dim msgRx As New tCCTalkMsg
+            msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
+            msgTx.subheader = "08"
+            msgTx.rx_timeout_ms = 200
+            msgTx.num_max_retry = 1
+            Dim primo As Byte = destination_address
+
+            If EseguiComando(msgTx, msgRx, res, primo) Then
+                indirizzo = primo
+                sScheda = msgRx.sRxDataAscii.Trim
+                log.Msg("CercoIndirizzo: trovato 0x" & primo.ToString("X2") & " scheda=" & sScheda, True)
+                Return True
+            End If
+            If res = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE Then Return False
+
+            msgTx.rx_timeout_ms = TIMEOUT_RICERCA_INDIRIZZO_MS
+            msgTx.num_max_retry = 0
+            For a As Integer = 1 To 255
+                If a = INDIRIZZO_HOST OrElse a = primo Then Continue For
+                If EseguiComando(msgTx, msgRx, res, CByte(a)) Then
+                    destination_address = CByte(a)
+                    indirizzo = CByte(a)
+                    sScheda = msgRx.sRxDataAscii.Trim
+                    log.Msg("CercoIndirizzo: trovato 0x" & indirizzo.ToString("X2") & " scheda=" & sScheda, True)
+                    Return True
+                End If
+                If res = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE Then Return False
+            Next
+            res = RISULTATO_COMUNICAZIONE.ERRORE_NESSUNA_RISPOSTA
+            log.Err("CercoIndirizzo: nessun dispositivo ha risposto")
+        Catch ex As Exception
+            res = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE
+            log.Ex("CercoIndirizzoELeggiSchedaDelBilly", ex)
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Invia byte grezzi al monitor (bootloader), senza trama ccTalk. bufferRx = tutti i byte
+    ''' ricevuti (prima l'eco, poi la risposta); ritorna gli stessi byte come stringa ("" se non
+    ''' è arrivato niente). numByteRisposta &gt; 0: esce appena arrivati eco + numByteRisposta
+    ''' byte; 0: risposta a lunghezza variabile, esce dopo 50 ms di silenzio dal primo byte di
+    ''' risposta. In ogni caso esce a maxWaitRxMs.
+    ''' </summary>
+    Public Function SendToMonitor(ByVal bufferTx() As Byte, ByVal maxWaitRxMs As Integer, ByRef bufferRx() As Byte, Optional ByVal numByteRisposta As Integer = 1) As String
+        bufferRx = New Byte() {}
+        Try
+            If Not ComIsOpen Then
+                log.Err("SendToMonitor: seriale non aperta")
+                Return ""
+            End If
+            If bufferTx Is Nothing Then bufferTx = New Byte() {}
+            SvuotaIngresso()
+            objSerialPort.Write(bufferTx, 0, bufferTx.Length)
+            counter_msg_tx += 1
+            If flag_log_comunicazione Then log.Msg("MON TX: " & BytesInHex(bufferTx, " "), True)
+
+            Dim ricevuti As New List(Of Byte)
+            Dim nTx As Integer = bufferTx.Length
+            Dim eco As Integer = -1 ' -1 = non ancora deciso, 1 = presente, 0 = assente
+            Dim crono As Stopwatch = Stopwatch.StartNew()
+            Dim tUltimoByte As Long = 0
+            Do
+                If LeggiDisponibili(ricevuti) > 0 Then tUltimoByte = crono.ElapsedMilliseconds
+                If eco = -1 AndAlso ricevuti.Count > 0 Then
+                    For i As Integer = 0 To Math.Min(ricevuti.Count, nTx) - 1
+                        If ricevuti(i) <> bufferTx(i) Then eco = 0 : Exit For
+                    Next
+                    If eco = -1 AndAlso ricevuti.Count >= nTx Then eco = 1
+                End If
+                If eco <> -1 Then
+                    Dim nRisposta As Integer = ricevuti.Count - If(eco = 1, nTx, 0)
+                    If numByteRisposta > 0 Then
+                        If nRisposta >= numByteRisposta Then Exit Do
+                    ElseIf nRisposta > 0 AndAlso crono.ElapsedMilliseconds - tUltimoByte >= GAP_FINE_RISPOSTA_MS Then
+                        Exit Do
+                    End If
+                End If
+                If crono.ElapsedMilliseconds >= maxWaitRxMs Then Exit Do
+                Thread.Sleep(2)
+            Loop
+
+            bufferRx = ricevuti.ToArray()
+            If bufferRx.Length > 0 Then
+                counter_msg_rx += 1
+                If flag_log_comunicazione Then log.Msg("MON RX: " & BytesInHex(bufferRx, " "), True)
+            End If
+            Return BytesInAscii(bufferRx)
+        Catch ex As Exception
+            log.Ex("SendToMonitor", ex)
+        End Try
+        Return ""
+    End Function
+
+#End Region
+
+#Region "CONVERSIONI"
+
+    ''' <summary>
+    ''' Converte una stringa di coppie hex in byte. Nothing o "" danno un array vuoto; False se
+    ''' la stringa non è esadecimale o ha lunghezza dispari.
+    ''' </summary>
+    Private Function HexInBytes(ByVal s As String, ByRef buf() As Byte) As Boolean
+        buf = New Byte() {}
+        If s Is Nothing Then Return True
+        s = s.Replace(" ", "")
+        If s.Length Mod 2 <> 0 Then Return False
+        Dim risultato(s.Length \ 2 - 1) As Byte
+        For i As Integer = 0 To risultato.Length - 1
+            If Not Uri.IsHexDigit(s(2 * i)) OrElse Not Uri.IsHexDigit(s(2 * i + 1)) Then Return False
+            risultato(i) = Convert.ToByte(s.Substring(2 * i, 2), 16)
+        Next
+        buf = risultato
+        Return True
+    End Function
+
+    Private Function BytesInHex(ByVal buf() As Byte, ByVal separatore As String) As String
+        If buf Is Nothing Then Return ""
+        Dim sb As New System.Text.StringBuilder
+        For i As Integer = 0 To buf.Length - 1
+            If i > 0 Then sb.Append(separatore)
+            sb.Append(buf(i).ToString("X2"))
+        Next
+        Return sb.ToString()
+    End Function
+
+    Private Function BytesInAscii(ByVal buf() As Byte) As String
+        If buf Is Nothing Then Return ""
+        Dim sb As New System.Text.StringBuilder
+        For Each b As Byte In buf
+            sb.Append(Chr(b))
+        Next
+        Return sb.ToString()
+    End Function
+
+#End Region
+
+End Class
