@@ -27,9 +27,8 @@ Public Class CMyCCTalk
         ERRORE_NESSUNA_RISPOSTA
     End Enum
 
-    ''' <summary>
-    ''' Tipo di trama: checksum semplice a 8 bit (l'unico usato) oppure CRC16 (CCITT, seme 0).
-    ''' </summary>
+    ' Tipo di trama: si usa solo CHECKSUM (8 bit). CRC16 esiste nel protocollo ma l'host non
+    ' lo seleziona mai: le trame partono comunque con il checksum.
     Public Enum TIPO_CCT_MSG
         CHECKSUM = 0
         CRC16 = 1
@@ -66,8 +65,8 @@ Public Class CMyCCTalk
 
     Public Const INDIRIZZO_HOST As Byte = 1
     Public Const INDIRIZZO_BROADCAST As Byte = 0
-    Public Const HEADER_ACK As Byte = 0
-    Public Const HEADER_NACK As Byte = 5
+    Private Const HEADER_ACK As Byte = 0
+    Private Const HEADER_NACK As Byte = 5
     Public Const RX_TIMEOUT_DEFAULT_MS As Integer = 500
     Public Const GAP_FINE_RISPOSTA_MS As Integer = 50
     Public Const TIMEOUT_RICERCA_INDIRIZZO_MS As Integer = 60
@@ -85,9 +84,7 @@ Public Class CMyCCTalk
     Private ultimo_baud As Integer = 9600
 
     Public Sub New(Optional ByRef objSeriale As SerialPort = Nothing)
-        If objSeriale Is Nothing Then
-            objSeriale = New SerialPort()
-        End If
+        If objSeriale Is Nothing Then objSeriale = New SerialPort()
         objSerialPort = objSeriale
     End Sub
 
@@ -101,7 +98,6 @@ Public Class CMyCCTalk
     Public Function ComOpen(ByVal num_porta As Integer, ByVal baud As Integer, ByVal flag_en_log As Boolean, ByVal flag_virtual_com As Boolean) As Boolean
         Try
             If num_porta <= 0 Then num_porta = ultimo_num_porta
-            If num_porta <= 0 Then num_porta = 1
             If baud <= 0 Then baud = ultimo_baud
             If objSerialPort Is Nothing Then objSerialPort = New SerialPort()
             If objSerialPort.IsOpen Then objSerialPort.Close()
@@ -113,15 +109,12 @@ Public Class CMyCCTalk
             Catch
             End Try
 
-            objSerialPort.PortName = nome
-            objSerialPort.BaudRate = baud
-            objSerialPort.DataBits = 8
-            objSerialPort.Parity = Parity.None
-            objSerialPort.StopBits = StopBits.One
-            objSerialPort.Handshake = Handshake.None
-            objSerialPort.ReadTimeout = 500
-            objSerialPort.WriteTimeout = 2000
-            objSerialPort.Open()
+            With objSerialPort
+                .PortName = nome : .BaudRate = baud : .DataBits = 8 : .Parity = Parity.None
+                .StopBits = StopBits.One : .Handshake = Handshake.None
+                .ReadTimeout = 500 : .WriteTimeout = 2000
+                .Open()
+            End With
 
             ultimo_num_porta = num_porta
             ultimo_baud = baud
@@ -134,9 +127,7 @@ Public Class CMyCCTalk
         Return False
     End Function
 
-    ''' <summary>
-    ''' Ritenta ComOpen ogni 100 ms finché non riesce o finché scade timeout_ms.
-    ''' </summary>
+    ' Ritenta ComOpen ogni 100 ms finché non riesce o finché scade timeout_ms.
     Public Function ComOpenConRetry(ByVal num_porta As Integer, ByVal baud As Integer, ByVal flag_en_log As Boolean, ByVal flag_virtual_com As Boolean, ByVal timeout_ms As Integer) As Boolean
         Try
             Dim crono As Stopwatch = Stopwatch.StartNew()
@@ -164,11 +155,7 @@ Public Class CMyCCTalk
 
     Public ReadOnly Property ComIsOpen As Boolean
         Get
-            Try
-                Return objSerialPort IsNot Nothing AndAlso objSerialPort.IsOpen
-            Catch
-                Return False
-            End Try
+            Return objSerialPort IsNot Nothing AndAlso objSerialPort.IsOpen
         End Get
     End Property
 
@@ -196,9 +183,7 @@ Public Class CMyCCTalk
         Return ultimo_baud
     End Function
 
-    ''' <summary>
-    ''' La linea RTS alimenta il lettore: la imposta e poi aspetta attesa_ms.
-    ''' </summary>
+    ' La linea RTS alimenta il lettore: la imposta e poi aspetta attesa_ms.
     Public Function SetRtsEnable(ByVal stato As Boolean, ByVal attesa_ms As Integer) As Boolean
         Try
             objSerialPort.RtsEnable = stato
@@ -210,21 +195,16 @@ Public Class CMyCCTalk
         Return False
     End Function
 
-    ''' <summary>
-    ''' Butta via tutto quello che è rimasto nel buffer di ricezione.
-    ''' </summary>
+    ' Butta via tutto quello che è rimasto nel buffer di ricezione.
     Private Sub SvuotaIngresso()
         Try
             objSerialPort.DiscardInBuffer()
         Catch
         End Try
-        Dim scarto As New List(Of Byte)
-        LeggiDisponibili(scarto)
+        LeggiDisponibili(New List(Of Byte))
     End Sub
 
-    ''' <summary>
-    ''' Accoda a lista i byte già arrivati, senza attendere. Ritorna quanti ne ha letti.
-    ''' </summary>
+    ' Accoda a lista i byte già arrivati, senza attendere. Ritorna quanti ne ha letti.
     Private Function LeggiDisponibili(ByVal lista As List(Of Byte)) As Integer
         Dim n As Integer = objSerialPort.BytesToRead
         If n <= 0 Then Return 0
@@ -271,7 +251,7 @@ Public Class CMyCCTalk
                 Return False
             End If
 
-            Dim frame() As Byte = CostruisciFrame(msgTx.tipoMsg, indirizzo, header, dati)
+            Dim frame() As Byte = CostruisciFrame(indirizzo, header, dati)
             Dim timeout As Integer = msgTx.rx_timeout_ms
             If timeout <= 0 Then timeout = RX_TIMEOUT_DEFAULT_MS
             ' Tempo di linea della nostra trama (eco): a 9600 baud 10 bit per byte.
@@ -285,7 +265,7 @@ Public Class CMyCCTalk
                 If flag_log_comunicazione Then log.Msg("CCT TX: " & BytesInHex(frame, " "), True)
 
                 Dim risposta() As Byte = Nothing
-                result = AttendiRisposta(frame, timeout, msgTx.tipoMsg, indirizzo, risposta)
+                result = AttendiRisposta(frame, timeout, indirizzo, risposta)
                 If risposta IsNot Nothing Then
                     counter_msg_rx += 1
                     If flag_log_comunicazione Then log.Msg("CCT RX: " & BytesInHex(risposta, " "), True)
@@ -312,7 +292,7 @@ Public Class CMyCCTalk
     ''' Legge fino a una trama di risposta completa (scartando l'eco della nostra trama) o fino
     ''' al timeout. In risposta torna la trama ricevuta (Nothing se non è arrivata).
     ''' </summary>
-    Private Function AttendiRisposta(ByVal frame() As Byte, ByVal timeout_ms As Integer, ByVal tipo As TIPO_CCT_MSG, ByVal indirizzo As Byte, ByRef risposta() As Byte) As RISULTATO_COMUNICAZIONE
+    Private Function AttendiRisposta(ByVal frame() As Byte, ByVal timeout_ms As Integer, ByVal indirizzo As Byte, ByRef risposta() As Byte) As RISULTATO_COMUNICAZIONE
         Dim ricevuti As New List(Of Byte)
         Dim ecoDeciso As Boolean = False
         Dim arrivatoQualcosa As Boolean = False
@@ -346,7 +326,7 @@ Public Class CMyCCTalk
                     Dim lunghezza As Integer = ricevuti(1) + 5
                     If ricevuti.Count >= lunghezza Then
                         risposta = ricevuti.GetRange(0, lunghezza).ToArray()
-                        If Not RispostaValida(risposta, tipo, indirizzo) Then
+                        If Not RispostaValida(risposta, indirizzo) Then
                             If flag_log_comunicazione Then log.Msg("CCT RX non valida: " & BytesInHex(risposta, " "), True)
                             risposta = Nothing
                             Return RISULTATO_COMUNICAZIONE.ERRORE_RISPOSTA_NON_VALIDA
@@ -371,23 +351,14 @@ Public Class CMyCCTalk
         Return RISULTATO_COMUNICAZIONE.ERRORE_NESSUNA_RISPOSTA
     End Function
 
-    Private Function RispostaValida(ByVal r() As Byte, ByVal tipo As TIPO_CCT_MSG, ByVal indirizzo As Byte) As Boolean
-        Dim n As Integer = r(1)
+    Private Function RispostaValida(ByVal r() As Byte, ByVal indirizzo As Byte) As Boolean
         If r(0) <> INDIRIZZO_HOST Then Return False
-        If tipo = TIPO_CCT_MSG.CRC16 Then
-            Dim crc As Integer = CalcolaCrc16Frame(r(0), r(1), r(3), r, 4, n)
-            Return (crc And &HFF) = r(2) AndAlso (crc >> 8) = r(n + 4)
-        End If
-        Dim somma As Integer = 0
-        For Each b As Byte In r
-            somma += b
-        Next
-        If (somma And &HFF) <> 0 Then Return False
+        If (r.Sum(Function(b) CInt(b)) And &HFF) <> 0 Then Return False
         If indirizzo <> INDIRIZZO_BROADCAST AndAlso r(2) <> indirizzo Then Return False
         Return True
     End Function
 
-    Private Function CostruisciFrame(ByVal tipo As TIPO_CCT_MSG, ByVal indirizzo As Byte, ByVal header As Byte, ByVal dati() As Byte) As Byte()
+    Private Function CostruisciFrame(ByVal indirizzo As Byte, ByVal header As Byte, ByVal dati() As Byte) As Byte()
         Dim n As Integer = dati.Length
         Dim frame(n + 4) As Byte
         frame(0) = indirizzo
@@ -395,40 +366,8 @@ Public Class CMyCCTalk
         frame(2) = INDIRIZZO_HOST
         frame(3) = header
         Array.Copy(dati, 0, frame, 4, n)
-        If tipo = TIPO_CCT_MSG.CRC16 Then
-            Dim crc As Integer = CalcolaCrc16Frame(frame(0), frame(1), header, frame, 4, n)
-            frame(2) = CByte(crc And &HFF)
-            frame(n + 4) = CByte(crc >> 8)
-        Else
-            Dim somma As Integer = 0
-            For i As Integer = 0 To n + 3
-                somma += frame(i)
-            Next
-            frame(n + 4) = CByte((256 - (somma And &HFF)) And &HFF)
-        End If
+        frame(n + 4) = CByte((256 - (frame.Sum(Function(b) CInt(b)) And &HFF)) And &HFF)
         Return frame
-    End Function
-
-    ''' <summary>
-    ''' CRC-CCITT (polinomio 0x1021, seme 0) su dest, n, header e dati.
-    ''' </summary>
-    Private Function CalcolaCrc16Frame(ByVal dest As Byte, ByVal n As Byte, ByVal header As Byte, ByVal buf() As Byte, ByVal inizio As Integer, ByVal quanti As Integer) As Integer
-        Dim crc As Integer = 0
-        Dim sequenza As New List(Of Byte) From {dest, n, header}
-        For i As Integer = inizio To inizio + quanti - 1
-            sequenza.Add(buf(i))
-        Next
-        For Each b As Byte In sequenza
-            crc = crc Xor (CInt(b) << 8)
-            For k As Integer = 1 To 8
-                If (crc And &H8000) <> 0 Then
-                    crc = ((crc << 1) Xor &H1021) And &HFFFF
-                Else
-                    crc = (crc << 1) And &HFFFF
-                End If
-            Next
-        Next
-        Return crc
     End Function
 
     ''' <summary>
@@ -464,18 +403,15 @@ Public Class CMyCCTalk
         Return True
     End Function
 
+    Private Function NuovoMsgTx(ByVal header As String, ByVal sSub As String, ByVal sDati As String, ByVal rx_timeout_ms As Integer, ByVal num_max_retry As Integer) As tCCTalkMsg
+        Return New tCCTalkMsg With {.tipoMsg = TIPO_CCT_MSG.CHECKSUM, .header = header, .subheader = sSub,
+                                    .sData = sDati, .rx_timeout_ms = rx_timeout_ms, .num_max_retry = num_max_retry}
+    End Function
+
     Private Function NuovoMsgRx(ByVal tipo As TIPO_CCT_MSG) As tCCTalkMsg
-        Dim m As New tCCTalkMsg
-        m.tipoMsg = tipo
-        m.header = ""
-        m.subheader = ""
-        m.sData = ""
-        m.sRxDataAscii = ""
-        m.numByteData = 0
-        m.bufferData = New Byte() {}
-        m.rx_timeout_ms = 0
-        m.num_max_retry = 0
-        Return m
+        ' msgRx viene riusato dai chiamanti: ogni campo riparte da zero a ogni chiamata.
+        Return New tCCTalkMsg With {.tipoMsg = tipo, .header = "", .subheader = "", .sData = "",
+                                    .sRxDataAscii = "", .numByteData = 0, .bufferData = New Byte() {}}
     End Function
 
     Private Sub CompilaMsgRx(ByRef msgRx As tCCTalkMsg, ByVal risposta() As Byte)
@@ -499,15 +435,9 @@ Public Class CMyCCTalk
     ''' </summary>
     Public Function SendComandoFactory(ByVal sSub As String, ByVal sTxData As String, ByRef sRxData As String, ByVal rx_timeout_ms As Integer, ByVal flagBroadcast As Boolean, ByVal num_max_retry As Integer) As Boolean
         Try
-            Dim msgTx As New tCCTalkMsg
+            Dim msgTx As tCCTalkMsg = NuovoMsgTx(CCTALK_HEADER.FACTORY_COMAND, sSub, sTxData, rx_timeout_ms, num_max_retry)
             Dim msgRx As New tCCTalkMsg
             Dim res As RISULTATO_COMUNICAZIONE
-            msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
-            msgTx.subheader = sSub
-            msgTx.sData = sTxData
-            msgTx.rx_timeout_ms = rx_timeout_ms
-            msgTx.num_max_retry = num_max_retry
             Dim indirizzo As Byte = If(flagBroadcast, INDIRIZZO_BROADCAST, destination_address)
             Dim ok As Boolean = EseguiComando(msgTx, msgRx, res, indirizzo)
             sRxData = msgRx.sData
@@ -527,21 +457,11 @@ Public Class CMyCCTalk
         Try
             Dim password As String = If(sPasswordComandiFabbricaFissa, "")
             Dim pw() As Byte = Nothing
-            If password.Length = 0 OrElse Not HexInBytes(password, pw) Then
-                pw = New Byte(password.Length - 1) {}
-                For i As Integer = 0 To password.Length - 1
-                    pw(i) = CByte(AscW(password(i)) And &HFF)
-                Next
-            End If
-            Dim msgTx As New tCCTalkMsg
+            If Not HexInBytes(password, pw) Then pw = password.Select(Function(c) CByte(AscW(c) And &HFF)).ToArray()
+            Dim msgTx As tCCTalkMsg = NuovoMsgTx(CCTALK_HEADER.FACTORY_COMAND, CLettoreBanconote.ABILITA_FACTORY_COMAND, "", 500, 5)
             Dim msgRx As New tCCTalkMsg
-            msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
-            msgTx.subheader = CLettoreBanconote.ABILITA_FACTORY_COMAND
             msgTx.bufferData = pw
             msgTx.numByteData = pw.Length
-            msgTx.rx_timeout_ms = 500
-            msgTx.num_max_retry = 5
             Dim indirizzo As Byte = If(flagBroadcast, INDIRIZZO_BROADCAST, destination_address)
             If EseguiComando(msgTx, msgRx, res, indirizzo) Then
                 If flag_en_log Then log.Msg("Abilitazione_Comandi_Fabbrica: ok", True)
@@ -562,13 +482,10 @@ Public Class CMyCCTalk
         Try
             Dim msgRx As New tCCTalkMsg
             info = New tInfoDispositivo
-            If Not LeggiInfo(CCTALK_HEADER.REQ_MANUFACTURER_ID, msgRx, res) Then Return False
-            info.sManufacturerId = msgRx.sRxDataAscii.Trim
-            If Not LeggiInfo(CCTALK_HEADER.REQ_EQUIPMENT_CATEGORY_ID, msgRx, res) Then Return False
-            info.sEquipCategoryId = msgRx.sRxDataAscii.Trim
-            If Not LeggiInfo(CCTALK_HEADER.REQ_PRODUCT_CODE, msgRx, res) Then Return False
-            info.sProductCode = msgRx.sRxDataAscii.Trim
-            If Not LeggiInfo(CCTALK_HEADER.REQ_SERIAL_NUMBER, msgRx, res) Then Return False
+            If Not LeggiInfo(CCTALK_HEADER.REQ_MANUFACTURER_ID, msgRx, res, info.sManufacturerId) Then Return False
+            If Not LeggiInfo(CCTALK_HEADER.REQ_EQUIPMENT_CATEGORY_ID, msgRx, res, info.sEquipCategoryId) Then Return False
+            If Not LeggiInfo(CCTALK_HEADER.REQ_PRODUCT_CODE, msgRx, res, info.sProductCode) Then Return False
+            If Not LeggiInfo(CCTALK_HEADER.REQ_SERIAL_NUMBER, msgRx, res, "") Then Return False
             If msgRx.numByteData < 1 Then
                 res = RISULTATO_COMUNICAZIONE.ERRORE_RISPOSTA_NON_VALIDA
                 log.Err("Tx_Leggi_Info_Dispositivo: numero di serie senza dati")
@@ -579,8 +496,7 @@ Public Class CMyCCTalk
                 seriale = seriale * 256 + msgRx.bufferData(i)
             Next
             info.sSerialNumber = seriale.ToString()
-            If Not LeggiInfo(CCTALK_HEADER.REQ_SW_VERSION, msgRx, res) Then Return False
-            info.sSoftwareRevision = msgRx.sRxDataAscii.Trim
+            If Not LeggiInfo(CCTALK_HEADER.REQ_SW_VERSION, msgRx, res, info.sSoftwareRevision) Then Return False
             If flag_en_log Then
                 log.Msg("Info: costruttore=" & info.sManufacturerId & "; categoria=" & info.sEquipCategoryId &
                         "; prodotto=" & info.sProductCode & "; seriale=" & info.sSerialNumber &
@@ -594,13 +510,14 @@ Public Class CMyCCTalk
         Return False
     End Function
 
-    Private Function LeggiInfo(ByVal header As String, ByRef msgRx As tCCTalkMsg, ByRef res As RISULTATO_COMUNICAZIONE) As Boolean
-        Dim msgTx As New tCCTalkMsg
-        msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
-        msgTx.header = header
-        msgTx.rx_timeout_ms = 500
-        msgTx.num_max_retry = 2
-        If TxCommand(msgTx, msgRx, res) Then Return True
+    ''' <summary>
+    ''' Invia una richiesta d'informazione standard (nessun dato); sAscii = risposta in ASCII, Trim.
+    ''' </summary>
+    Private Function LeggiInfo(ByVal header As String, ByRef msgRx As tCCTalkMsg, ByRef res As RISULTATO_COMUNICAZIONE, ByRef sAscii As String) As Boolean
+        If TxCommand(NuovoMsgTx(header, "", "", 500, 2), msgRx, res) Then
+            sAscii = msgRx.sRxDataAscii.Trim
+            Return True
+        End If
         log.Err("Tx_Leggi_Info_Dispositivo: header " & header & " res=" & res.ToString)
         Return False
     End Function
@@ -612,13 +529,8 @@ Public Class CMyCCTalk
     ''' </summary>
     Public Function CercoIndirizzoELeggiSchedaDelBilly(ByRef indirizzo As Byte, ByRef sScheda As String, ByRef res As RISULTATO_COMUNICAZIONE) As Boolean
         Try
-            Dim msgTx As New tCCTalkMsg
+            Dim msgTx As tCCTalkMsg = NuovoMsgTx(CCTALK_HEADER.FACTORY_COMAND, "08", "", 200, 1)
             Dim msgRx As New tCCTalkMsg
-            msgTx.tipoMsg = TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
-            msgTx.subheader = "08"
-            msgTx.rx_timeout_ms = 200
-            msgTx.num_max_retry = 1
             Dim primo As Byte = destination_address
 
             If EseguiComando(msgTx, msgRx, res, primo) Then
@@ -732,21 +644,12 @@ Public Class CMyCCTalk
 
     Private Function BytesInHex(ByVal buf() As Byte, ByVal separatore As String) As String
         If buf Is Nothing Then Return ""
-        Dim sb As New System.Text.StringBuilder
-        For i As Integer = 0 To buf.Length - 1
-            If i > 0 Then sb.Append(separatore)
-            sb.Append(buf(i).ToString("X2"))
-        Next
-        Return sb.ToString()
+        Return String.Join(separatore, buf.Select(Function(b) b.ToString("X2")))
     End Function
 
     Private Function BytesInAscii(ByVal buf() As Byte) As String
         If buf Is Nothing Then Return ""
-        Dim sb As New System.Text.StringBuilder
-        For Each b As Byte In buf
-            sb.Append(Chr(b))
-        Next
-        Return sb.ToString()
+        Return String.Concat(buf.Select(Function(b) Chr(b)))
     End Function
 
 #End Region

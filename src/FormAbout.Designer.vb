@@ -27,7 +27,7 @@ Partial Class FormAbout
         'LabelNome
         '
         Me.LabelNome.AutoSize = True
-        Me.LabelNome.Font = New System.Drawing.Font("Microsoft Sans Serif", 12.0!, System.Drawing.FontStyle.Bold)
+        Me.LabelNome.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Bold)
         Me.LabelNome.Location = New System.Drawing.Point(22, 15)
         Me.LabelNome.Name = "LabelNome"
         Me.LabelNome.TabIndex = 0
@@ -41,7 +41,7 @@ Partial Class FormAbout
         '
         'ButtonOk
         '
-        Me.ButtonOk.Location = New System.Drawing.Point(158, 70)
+        Me.ButtonOk.Location = New System.Drawing.Point(330, 70)
         Me.ButtonOk.Name = "ButtonOk"
         Me.ButtonOk.Size = New System.Drawing.Size(130, 31)
         Me.ButtonOk.TabIndex = 2
@@ -54,7 +54,7 @@ Partial Class FormAbout
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.BackColor = System.Drawing.Color.Silver
-        Me.ClientSize = New System.Drawing.Size(305, 115)
+        Me.ClientSize = New System.Drawing.Size(480, 115)
         Me.Controls.Add(Me.LabelNome)
         Me.Controls.Add(Me.LabelVersione)
         Me.Controls.Add(Me.ButtonOk)
