@@ -524,7 +524,8 @@ Public Class CMyCCTalk
 
     ''' <summary>
     ''' Cerca il lettore: FF 08 (modello scheda) prima a destination_address, poi a ogni
-    ''' indirizzo 2..255 con timeout breve e un solo invio. Il primo che risponde diventa
+    ''' indirizzo della ricerca automatica (40-47 decimali, come dice FormOpzioni) con timeout
+    ''' breve e un solo invio. Il primo che risponde diventa
     ''' destination_address.
     ''' </summary>
     Public Function CercoIndirizzoELeggiSchedaDelBilly(ByRef indirizzo As Byte, ByRef sScheda As String, ByRef res As RISULTATO_COMUNICAZIONE) As Boolean
@@ -543,8 +544,8 @@ Public Class CMyCCTalk
 
             msgTx.rx_timeout_ms = TIMEOUT_RICERCA_INDIRIZZO_MS
             msgTx.num_max_retry = 0
-            For a As Integer = 1 To 255
-                If a = INDIRIZZO_HOST OrElse a = primo Then Continue For
+            For a As Integer = 40 To 47
+                If a = primo Then Continue For
                 If EseguiComando(msgTx, msgRx, res, CByte(a)) Then
                     destination_address = CByte(a)
                     indirizzo = CByte(a)

@@ -66,13 +66,19 @@ Public Class FormOpzioni
             prmConfig.flag_enable_log = CheckBoxEnLog.Checked
             prmConfig.flag_en_cct_address_automatic_search = CheckBoxCercaAddress.Checked
 
-            Me.Dispose()
+            Me.Close()
 
         End If
 
     End Sub
 
     Private Sub ButtonAnnulla_Click(sender As Object, e As EventArgs) Handles ButtonAnnulla.Click
+        Me.Close()
+    End Sub
+
+    ' Chiusa con Close e poi eliminata, come FormCom e FormLingua: un Dispose diretto dentro
+    ' ShowDialog lascia disabilitata la finestra principale sotto Mono.
+    Private Sub FormOpzioni_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         Me.Dispose()
     End Sub
 
