@@ -177,6 +177,7 @@ Partial Public Class FormMain
                         ' On success, scheda holds the address found and becomes the destination
                         ' for every later command.
                         If objLettore.objCCTalk.CercoIndirizzoELeggiSchedaDelBilly(scheda, infoIdentificazione.sSchedaFF08, r) = False Then
+                            esito_tx = ModulePublic.Get_Codice_Da_Err_Comunicazione(r)
                             log.Err("CercoIndirizzoDelBilly=false; res=" & r.ToString)
                             valid = False
                         Else

@@ -187,7 +187,7 @@ Partial Public Class FormMain
     End Function
 
 
-    Private Function LeggiInfoDalLettore(codice_ritorno As ModulePublic.CODICI_RESULT_COLLAUDO) As Boolean
+    Private Function LeggiInfoDalLettore(ByRef codice_ritorno As ModulePublic.CODICI_RESULT_COLLAUDO) As Boolean
         Try
             ' Every field is reset first, so a read that fails part-way leaves nothing from a
             ' previously connected reader.
