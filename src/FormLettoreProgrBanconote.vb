@@ -1990,9 +1990,9 @@ Public Class FormLettoreProgrBanconote
         Automa()
 
         ' After the first 100 ms the tick re-arms at 1 ms, so states follow each other as fast as
-        ' the message loop allows.
+        ' the message loop allows; not once CHIUDI_FORM has closed and disposed the form.
         Timer1.Interval = 1
-        Timer1.Enabled = True
+        Timer1.Enabled = Not Me.IsDisposed
 
     End Sub
 

@@ -1042,7 +1042,8 @@ Public Class FormUpgradeFw
             AutomaUpgMain()
         End If
         Timer1.Interval = 1
-        Timer1.Enabled = True
+        ' Not re-armed once CHIUDI_FORM has closed and disposed the form.
+        Timer1.Enabled = Not Me.IsDisposed
     End Sub
 
     Private Sub ButtonAbort_Click(sender As Object, e As EventArgs) Handles ButtonAbort.Click

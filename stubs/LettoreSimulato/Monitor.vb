@@ -4,16 +4,24 @@
 '   V -> the bare board string (no CR/LF)
 '   X -> '0'; if a complete image was received, back to the application 500 ms later
 '   & -> '0' (the host then moves its port to 38400: nothing to do on a pty)
-' A firmware line: 2 ASCII characters, then bytes [count][count bytes] (S-record shape) ->
-'   '0' OK, '1' file mismatch (the host stops), anything else makes the host retry.
-' In application mode FF 06 -> ACK, then the monitor. Start in monitor with --monitor 1.
-' >>> The reader firmware upgrade goes in GestisciRiga (image, checks) and LunghezzaRiga (line
-'     shape), plus C5 (CRC of the image) and F1 (version from the image) in application mode.
+' A firmware line: 2 ASCII characters, then bytes [count][count bytes] (an S-record) ->
+'   '0' OK, '1' a line that doesn't fit (the host stops): checksum wrong (count..checksum must add
+'   up to FF), a type other than S0-S3/S5/S7-S9, or data past the end of the flash (FINE_FLASH).
+' S0 starts a new image and carries its version text (the F1 answer once it runs); S1-S3 are
+' the data; S7-S9 end the image. Back in the application C5 answers the CRC of the image's data
+' (CRC-16 CCITT as in Programmazione.vb, 2 bytes MSB first); before any upgrade, the CRC of the
+' revision text. In application mode FF 06 -> ACK, then the monitor. Start in monitor with
+' --monitor 1.
 Public Class Monitor
     Inherits AreaLettore
 
+    Public Const FINE_FLASH As Integer = &H80000
     Public Shared ReadOnly Righe As New List(Of Byte())
     Public Shared ImmagineCompleta As Boolean
+    ''' <summary>Version text of the S0 line of the image being received.</summary>
+    Public Shared VersioneImmagine As String
+    ''' <summary>C5: the CRC of the running application; -1 = that of the revision text.</summary>
+    Public Shared CrcApplicazione As Integer = -1
     Private Shared uscitaMs As Long = -1 ' Orologio time of the return to the application, -1 none
 
     ''' <summary>Called by the serial loop in monitor mode: buf holds the bytes since the last pause,
@@ -52,13 +60,24 @@ Public Class Monitor
         Return 3 + buf(2)
     End Function
 
-    ''' <summary>>>> Firmware upgrade: one line received; return the answer byte.
-    ''' For now: S-record checksum (count..checksum add up to FF), the line is kept, S7/S8/S9 end
-    ''' the image.</summary>
+    ''' <summary>One firmware line received: checked and kept; returns the answer byte.</summary>
     Public Shared Function GestisciRiga(riga As Byte()) As Byte
-        If (riga.Skip(2).Sum(Function(b) CInt(b)) And &HFF) <> &HFF Then Return AscW("2"c)
+        Dim tipo = ChrW(riga(1))
+        Dim lungInd = If(tipo = "2"c OrElse tipo = "8"c, 3, If(tipo = "3"c OrElse tipo = "7"c, 4, 2))
+        If riga.Length < 4 + lungInd Then Return AscW("1"c)
+        Dim ind As Long = 0
+        For i = 3 To 2 + lungInd
+            ind = ind * 256 + riga(i)
+        Next
+        If (riga.Skip(2).Sum(Function(b) CInt(b)) And &HFF) <> &HFF OrElse "01235789".IndexOf(tipo) < 0 OrElse
+           ("123".IndexOf(tipo) >= 0 AndAlso ind + riga.Length - 4 - lungInd > FINE_FLASH) Then Return AscW("1"c)
+        If tipo = "0"c Then
+            Righe.Clear()
+            ImmagineCompleta = False
+            VersioneImmagine = Text.Encoding.ASCII.GetString(riga, 5, riga.Length - 6).Trim(ChrW(0), " "c)
+        End If
         Righe.Add(riga)
-        If riga(1) >= AscW("7"c) AndAlso riga(1) <= AscW("9"c) Then ImmagineCompleta = True
+        If "789".IndexOf(tipo) >= 0 Then ImmagineCompleta = True
         Return AscW("0"c)
     End Function
 
@@ -71,11 +90,22 @@ Public Class Monitor
         InMonitor = True
         Righe.Clear()
         ImmagineCompleta = False
+        VersioneImmagine = Nothing
         uscitaMs = -1
         Log("in monitor")
     End Sub
 
     Public Shared Sub TornaInApplicazione()
+        If ImmagineCompleta Then ' the new application: its CRC (data of S1-S3) and version
+            Dim dati As New List(Of Byte)
+            For Each riga In Righe.Where(Function(x) "123".IndexOf(ChrW(x(1))) >= 0)
+                Dim lungInd = AscW(ChrW(riga(1))) - AscW("0"c) + 1
+                dati.AddRange(riga.Skip(3 + lungInd).Take(riga.Length - 4 - lungInd))
+            Next
+            CrcApplicazione = Programmazione.Crc(dati.ToArray(), 0, dati.Count)
+            If VersioneImmagine <> "" Then Identita.Revisione = VersioneImmagine
+            Log(String.Format("nuova applicazione: {0} byte, CRC {1:X4}, versione {2}", dati.Count, CrcApplicazione, Identita.Revisione))
+        End If
         InMonitor = False
         uscitaMs = -1
         Log("in applicazione")
@@ -84,6 +114,11 @@ Public Class Monitor
 
     Public Overrides Function GestisciFrame(r As Richiesta) As Risposta
         If r.Comando(&HFF, 6) Then Return New Risposta With {.Dopo = AddressOf EntraInMonitor}
+        If r.Comando(&HC5) Then
+            Dim testo = Text.Encoding.ASCII.GetBytes(Identita.Revisione)
+            Dim c = If(CrcApplicazione >= 0, CrcApplicazione, Programmazione.Crc(testo, 0, testo.Length))
+            Return Risposta.ConDati(CByte(c >> 8), CByte(c And &HFF))
+        End If
         Return Nothing
     End Function
 
