@@ -1385,9 +1385,7 @@ Public Class FormLettoreCalibrazione
                                 If correnti_sensori(i) <> corrente_sensor(i) Then err += 1
                             Next
                             If err = 0 Then
-                                If debug_on Then
-                                    ScriviLogCalibrazione()
-                                End If
+                                ScriviLogCalibrazione()
                                 risultato = CODICI_RESULT_COLLAUDO.OK
                                 Return True
                             End If
@@ -2496,17 +2494,14 @@ Public Class FormLettoreCalibrazione
 
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         ' The timer is off while Automa runs, so ticks cannot pile up. It is re-armed at 1 so the
-        ' next step runs as soon as the message loop allows.
+        ' next step runs as soon as the message loop allows, unless Automa closed the form.
         Timer1.Enabled = False
         Automa()
         Timer1.Interval = 1
-        Timer1.Enabled = True
+        Timer1.Enabled = Not IsDisposed
     End Sub
 
     Private Sub ButtonOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonOk.Click
-        ' Click events raised with EventArgs.Empty, as Button.PerformClick raises them, are
-        ' ignored. Only a click that carries its own event data sets the flag.
-        If e Is System.EventArgs.Empty Then Exit Sub
         flag_bottone_ok = True
         ButtonOk.Enabled = False
         ButtonOk.UseVisualStyleBackColor = True
@@ -2514,7 +2509,6 @@ Public Class FormLettoreCalibrazione
     End Sub
 
     Private Sub ButtonAnnulla_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonAnnulla.Click
-        If e Is System.EventArgs.Empty Then Exit Sub
         ButtonAnnulla.Enabled = False
         ButtonAnnulla.UseVisualStyleBackColor = True
         ButtonOk.Enabled = False

@@ -615,11 +615,12 @@ Public Class FormLettoreTestBanconote
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         ' The timer stays off while Automa runs, so no tick enters it again during its waits.
-        ' After the first 100 ms tick it runs again as soon as the timer allows.
+        ' After the first 100 ms tick it runs again as soon as the timer allows, unless Automa
+        ' closed the form.
         Timer1.Enabled = False
         Automa()
         Timer1.Interval = 1
-        Timer1.Enabled = True
+        Timer1.Enabled = Not IsDisposed
     End Sub
 
     Private Sub ButtonAnnulla_Click(sender As System.Object, e As System.EventArgs) Handles ButtonAnnulla.Click

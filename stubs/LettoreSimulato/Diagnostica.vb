@@ -5,6 +5,7 @@
 ' FF 26 reset of the fraud-attempt counter.
 ' Other areas change the state through the Shared fields (e.g. calibration sets
 ' StatoAutomaForzato = 17, a fault injection sets a bit in MaschereErrore).
+' Command "maschere m1 m2" (hexadecimal) sets the two error masks of FF 12.
 Public Class Diagnostica
     Inherits AreaLettore
 
@@ -42,6 +43,13 @@ Public Class Diagnostica
                 Return Risposta.Ack()
         End Select
         Return Nothing
+    End Function
+
+    Public Overrides Function GestisciComando(parole As String()) As Boolean
+        If parole(0) <> "maschere" OrElse parole.Length <> 3 Then Return False
+        MaschereErrore(0) = Convert.ToUInt32(parole(1), 16)
+        MaschereErrore(1) = Convert.ToUInt32(parole(2), 16)
+        Return True
     End Function
 
     Public Overrides Sub Reset()
