@@ -456,8 +456,8 @@ Public Class CMyCCTalk
     Public Function Abilitazione_Comandi_Fabbrica(ByVal flagBroadcast As Boolean, ByRef res As RISULTATO_COMUNICAZIONE, ByVal flag_en_log As Boolean) As Boolean
         Try
             Dim password As String = If(sPasswordComandiFabbricaFissa, "")
-            Dim pw() As Byte = Nothing
-            If Not HexInBytes(password, pw) Then pw = password.Select(Function(c) CByte(AscW(c) And &HFF)).ToArray()
+            Dim pw() As Byte = password.Select(Function(c) CByte(AscW(c) And &HFF)).ToArray()
+            If IsValidHex(password) Then HexInBytes(password, pw)
             Dim msgTx As tCCTalkMsg = NuovoMsgTx(CCTALK_HEADER.FACTORY_COMAND, CLettoreBanconote.ABILITA_FACTORY_COMAND, "", 500, 5)
             Dim msgRx As New tCCTalkMsg
             msgTx.bufferData = pw
@@ -533,24 +533,18 @@ Public Class CMyCCTalk
             Dim msgTx As tCCTalkMsg = NuovoMsgTx(CCTALK_HEADER.FACTORY_COMAND, "08", "", 200, 1)
             Dim msgRx As New tCCTalkMsg
             Dim primo As Byte = destination_address
+            Dim indirizzi = {primo}.Concat(Enumerable.Range(40, 8).Select(Function(a) CByte(a)).Where(Function(a) a <> primo))
 
-            If EseguiComando(msgTx, msgRx, res, primo) Then
-                indirizzo = primo
-                sScheda = msgRx.sRxDataAscii.Trim
-                log.Msg("CercoIndirizzo: trovato 0x" & primo.ToString("X2") & " scheda=" & sScheda, True)
-                Return True
-            End If
-            If res = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE Then Return False
-
-            msgTx.rx_timeout_ms = TIMEOUT_RICERCA_INDIRIZZO_MS
-            msgTx.num_max_retry = 0
-            For a As Integer = 40 To 47
-                If a = primo Then Continue For
-                If EseguiComando(msgTx, msgRx, res, CByte(a)) Then
-                    destination_address = CByte(a)
-                    indirizzo = CByte(a)
+            For Each a As Byte In indirizzi
+                If a <> primo Then
+                    msgTx.rx_timeout_ms = TIMEOUT_RICERCA_INDIRIZZO_MS
+                    msgTx.num_max_retry = 0
+                End If
+                If EseguiComando(msgTx, msgRx, res, a) Then
+                    destination_address = a
+                    indirizzo = a
                     sScheda = msgRx.sRxDataAscii.Trim
-                    log.Msg("CercoIndirizzo: trovato 0x" & indirizzo.ToString("X2") & " scheda=" & sScheda, True)
+                    log.Msg("CercoIndirizzo: trovato 0x" & a.ToString("X2") & " scheda=" & sScheda, True)
                     Return True
                 End If
                 If res = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE Then Return False
@@ -626,21 +620,13 @@ Public Class CMyCCTalk
 #Region "CONVERSIONI"
 
     ''' <summary>
-    ''' Converte una stringa di coppie hex in byte. Nothing o "" danno un array vuoto; False se
-    ''' la stringa non è esadecimale o ha lunghezza dispari.
+    ''' Coppie hex in byte con RicostruisciArrayDaStringaHexSenzaSeparatori; Nothing o "" danno
+    ''' un array vuoto (subheader e dati facoltativi).
     ''' </summary>
     Private Function HexInBytes(ByVal s As String, ByRef buf() As Byte) As Boolean
         buf = New Byte() {}
-        If s Is Nothing Then Return True
-        s = s.Replace(" ", "")
-        If s.Length Mod 2 <> 0 Then Return False
-        Dim risultato(s.Length \ 2 - 1) As Byte
-        For i As Integer = 0 To risultato.Length - 1
-            If Not Uri.IsHexDigit(s(2 * i)) OrElse Not Uri.IsHexDigit(s(2 * i + 1)) Then Return False
-            risultato(i) = Convert.ToByte(s.Substring(2 * i, 2), 16)
-        Next
-        buf = risultato
-        Return True
+        If IsEmpty(s) Then Return True
+        Return RicostruisciArrayDaStringaHexSenzaSeparatori(s, buf)
     End Function
 
     Private Function BytesInHex(ByVal buf() As Byte, ByVal separatore As String) As String
