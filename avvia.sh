@@ -16,7 +16,7 @@ if [ "$1" = "--senza-lettore" ]; then
 else
   bash stubs/ferma_lettore.sh "$DIR" >/dev/null 2>&1 || true
   bash stubs/avvia_lettore.sh "$DIR" "$@"
-  trap 'bash stubs/ferma_lettore.sh "$DIR"' EXIT
+  trap 'bash "$ROOT/stubs/ferma_lettore.sh" "$DIR"' EXIT
 fi
 cd "$DIR"
 export MONO_IOMAP=all LD_PRELOAD=$ROOT/stubs/libptyshim.so

@@ -1385,7 +1385,9 @@ Public Class FormLettoreCalibrazione
                                 If correnti_sensori(i) <> corrente_sensor(i) Then err += 1
                             Next
                             If err = 0 Then
-                                ScriviLogCalibrazione()
+                                If debug_on Then
+                                    ScriviLogCalibrazione()
+                                End If
                                 risultato = CODICI_RESULT_COLLAUDO.OK
                                 Return True
                             End If

@@ -249,7 +249,7 @@ Partial Public Class FormMain
                 last_path_open_file = Application.StartupPath
             End If
             dlg.InitialDirectory = last_path_open_file
-            dlg.Filter = "File (*.DAT)|*.DAT;*.DAT1|Tutti i file (*.*)|*.*"
+            dlg.Filter = "File (*.DAT)|*.DAT1|Tutti i file (*.*)|*.*"
             dlg.ShowDialog()
 
             fname_input = dlg.FileName

@@ -16,7 +16,7 @@ set -e
 STUBS=$(cd "$(dirname "$0")" && pwd)
 PRIMO_PIANO=0
 if [ "$1" = "--primo-piano" ]; then PRIMO_PIANO=1; shift; fi
-if [ -z "$1" ] || [ ! -d "$1" ]; then sed -n 2,15p "$0" >&2; exit 2; fi
+if [ -z "$1" ] || [ ! -d "$1" ]; then sed -n 2,14p "$0" >&2; exit 2; fi
 DIR=$(cd "$1" && pwd); shift
 
 if [ -f "$DIR/lettore.pid" ]; then

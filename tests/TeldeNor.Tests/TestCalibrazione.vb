@@ -42,15 +42,8 @@ Public Class LavoriCalibrazioneEBanconote
         End Using
     End Function
 
-    Private Shared Function Numeri(riga As String) As Integer()
-        Return riga.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) Convert.ToInt32(s, 16)).ToArray()
-    End Function
-
     <Fact>
-    Public Sub CalibrazioneCompleta_CartaEOk_ValoriScrittiRilettiESalvati()
-        Dim cartella = Path.Combine(Application.StartupPath, "dati_calibrazioni")
-        Dim elenco = Function() If(Directory.Exists(cartella), Directory.GetFiles(cartella), New String() {})
-        Dim prima = elenco()
+    Public Sub CalibrazioneCompleta_CartaEOk_ValoriScrittiERiletti()
         Using l As New LettoreDiProva("--ritardo_carta", "800", "--regolazione_ms", "200")
             Dim f As New FormLettoreCalibrazione()
             Dim esito As Integer, clic = 0
@@ -61,21 +54,15 @@ Public Class LavoriCalibrazioneEBanconote
             Assert.True(ok, "esito " & esito)
             Assert.Equal(2, clic) ' carta inserita, poi lettore vuoto
 
-            Dim salvati = elenco().Except(prima).ToArray()
-            Try
-                Dim righe = File.ReadAllLines(Assert.Single(salvati))
-                ' Dalla flash (dopo il reset): 0210 correnti sensori, 0230 ottiche, 0238 e 0248 tensioni.
-                Assert.True(l.Lettore.Tx_CCTalk_Reset())
-                Dim p() As Byte = Nothing
-                Assert.True(l.Lettore.Tx_CCTalk_Leggi_Parametri("0210", 60, p))
-                Assert.Equal(Numeri(righe(2)), Enumerable.Range(0, 20).Select(Function(i) p(2 * i) * 256 + p(2 * i + 1)))
-                Assert.Equal(Numeri(righe(4)), p.Skip(40).Select(Function(b) CInt(b)))
-                Assert.Equal({170, 160, 170, 160, 30, 32, 32, 32}, {0, 1, 10, 11, 16, 17, 18, 19}.Select(Function(i) CInt(p(40 + i))))
-            Finally
-                For Each s In salvati
-                    File.Delete(s)
-                Next
-            End Try
+            ' I valori della calibrazione nel form, come li scriverebbe ScriviLogCalibrazione.
+            Dim valori = Function(a As String, b As String) {a, b}.SelectMany(Function(n) CType(GetType(FormLettoreCalibrazione).GetField(n, NASCOSTO).GetValue(f), IEnumerable).Cast(Of Object)()).Select(Function(v) CInt(v))
+            ' Dalla flash (dopo il reset): 0210 correnti sensori, 0230 ottiche, 0238 e 0248 tensioni.
+            Assert.True(l.Lettore.Tx_CCTalk_Reset())
+            Dim p() As Byte = Nothing
+            Assert.True(l.Lettore.Tx_CCTalk_Leggi_Parametri("0210", 60, p))
+            Assert.Equal(valori("correnti_sensori", "correnti_ottiche"), Enumerable.Range(0, 20).Select(Function(i) p(2 * i) * 256 + p(2 * i + 1)))
+            Assert.Equal(valori("tensioni_calibrazione_sensori", "tensioni_calibrazione_ottiche"), p.Skip(40).Select(Function(b) CInt(b)))
+            Assert.Equal({170, 160, 170, 160, 30, 32, 32, 32}, {0, 1, 10, 11, 16, 17, 18, 19}.Select(Function(i) CInt(p(40 + i))))
         End Using
     End Sub
 

@@ -145,6 +145,7 @@ Public Class LavoriLettore
                 Dim righe = File.ReadAllLines(Directory.GetFiles(cartellaLog)(0)).Where(Function(r) r Like "[0-9A-F][0-9A-F][0-9A-F][0-9A-F];*").ToArray()
                 Dim voci = Global.TeldeNor.My.Resources.MappaFlashBillyOne.Split(ControlChars.Cr).Count(Function(r) r.Trim() <> "" AndAlso Not r.Trim().StartsWith(";"))
                 Assert.Equal(voci, righe.Length)
+                Assert.Contains("02A0;" & Esa(flash, &HA0, 2), righe) ' soglia AF a 2 byte, come la scrive la calibrazione ARM2
                 For Each r In righe
                     Assert.Equal(r.Substring(0, 5) & Esa(flash, Convert.ToInt32(r.Substring(0, 4), 16) - &H200, (r.Length - 5) \ 2), r)
                 Next
