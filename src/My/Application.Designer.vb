@@ -12,6 +12,9 @@ Namespace My
             Me.EnableVisualStyles = True
             Me.SaveMySettingsOnExit = True
             Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+            ' FormStart ends the process with End, so it and the forms it owns are never disposed;
+            ' disposed here, before the finalizers run at exit, they release the owned forms in order.
+            AddHandler Global.System.AppDomain.CurrentDomain.ProcessExit, Sub() If MainForm IsNot Nothing Then MainForm.Dispose()
         End Sub
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
