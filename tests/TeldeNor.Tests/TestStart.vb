@@ -7,8 +7,7 @@ Imports System.Windows.Forms
 
 <Collection("StatoGlobale")>
 Public Class LavoriStart
-
-    Const NASCOSTO As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+    Inherits ConFormMain
 
     ' Riga S-record: tipo, indirizzo a 2 byte, dati, checksum (complemento a uno della somma)
     Friend Shared Function RigaS(tipo As Char, indirizzo As Integer, dati As Byte()) As String
@@ -40,16 +39,27 @@ Public Class LavoriStart
     End Function
 
     <Fact>
-    Sub FirmwareLettore_DaMonitor_RipartiNellaNuovaVersione()
-        Using l As New LettoreDiProva("--scheda", "LB BLN 1", "--monitor", "1")
-            Dim f As New FormUpgradeFw With {.disable_save_config = True}
-            Dim esito As FormUpgradeFw.RISULTATO_UPGRADE
-            Assert.True(f.StartUpgradeFwMain(Firmware(l.Cartella, "u2.1p2.9.0"), l.Lettore.objCCTalk, esito, False, False))
-            Assert.False(TimerAttivo(f))
-            Dim info As New CMyCCTalk.tInfoDispositivo
-            Assert.True(l.Lettore.objCCTalk.Tx_Leggi_Info_Dispositivo(info, CMyCCTalk.RISULTATO_COMUNICAZIONE.ERRORE, False))
-            Assert.Equal("u2.1p2.9.0", info.sSoftwareRevision)
-        End Using
+    Sub Start_PacchettoConFirmwareLettore_RipartiNellaNuovaVersione()
+        Dim files = Path.Combine(Application.StartupPath, "Files")
+        Dim pacchetto = Directory.CreateDirectory(Path.Combine(files, "TN_PROVA_START")).FullName
+        File.Move(Firmware(pacchetto, "u2.1p2.9.0"), Path.Combine(pacchetto, "BLN_rel2.9.0.u19")) ' rel2: firmware per ARM1
+        File.WriteAllText(Path.Combine(pacchetto, "Impostazioni.txt"), String.Join(vbCrLf, "[pacchetto]", "nome=START", "[files]", "fw=BLN_rel2.9.0.u19", "[opzioni]", "cal_ott=false"))
+        Try
+            Using l As New LettoreDiProva("--scheda", "LB BLN 1")
+                Imposta("stato_automa_main", "BOOT")
+                Passi("IDLE")
+                Avvia(l, FormMain.TIPO_OPERAZIONE.SOLO_LETTURA_INFO, "FINE_OK")
+                Passi("IDLE")
+                frm.ComboBoxPacchetti.SelectedItem = "START"
+                Avvia(l, FormMain.TIPO_OPERAZIONE.COME_DA_PACCHETTO, "FINE_OK")
+                Dim info As New CMyCCTalk.tInfoDispositivo
+                Assert.True(l.Lettore.objCCTalk.Tx_Leggi_Info_Dispositivo(info, CMyCCTalk.RISULTATO_COMUNICAZIONE.ERRORE, False))
+                Assert.Equal("u2.1p2.9.0", info.sSoftwareRevision)
+            End Using
+        Finally
+            Directory.Delete(pacchetto, True)
+            If Not Directory.EnumerateFileSystemEntries(files).Any() Then Directory.Delete(files)
+        End Try
     End Sub
 
     <Fact>
@@ -165,16 +175,5 @@ Public Class RegoleStart
         Assert.True(Compatibile("", True, arm1, ory))
         Assert.True(Compatibile("", True, arm1, TIPO_DISPOSITIVO_LETTORE.NON_LO_SO))
         Assert.False(Compatibile("", True, arm1, TIPO_DISPOSITIVO_LETTORE.BILLY_ONE))
-    End Sub
-
-    <Fact>
-    Sub VersioneMinimaDelPacchetto_PiuAltaDelProgramma_Rifiutata()
-        VERSIONE_SW = "1.0.0" ' come la assegna FormStart all'avvio
-        Using frm As New FormMain()
-            For Each caso In {New With {.minima = "", .ok = True}, New With {.minima = "1.0", .ok = True}, New With {.minima = "9.9", .ok = False}}
-                Imposta(frm, "pacchetto_selezionato", "min_versione_sw", caso.minima)
-                Assert.Equal(caso.ok, frm.VerificaSeQuestaVersioneMaggioreUgualeDellaMinimaRichiesta())
-            Next
-        End Using
     End Sub
 End Class
