@@ -27,11 +27,9 @@ Public Class CMyCCTalk
         ERRORE_NESSUNA_RISPOSTA
     End Enum
 
-    ' Tipo di trama: si usa solo CHECKSUM (8 bit). CRC16 esiste nel protocollo ma l'host non
-    ' lo seleziona mai: le trame partono comunque con il checksum.
+    ' Tipo di trama: l'host usa solo CHECKSUM (8 bit).
     Public Enum TIPO_CCT_MSG
         CHECKSUM = 0
-        CRC16 = 1
     End Enum
 
     ''' <summary>
@@ -241,10 +239,6 @@ Public Class CMyCCTalk
             Dim header As Byte
             Dim dati() As Byte = Nothing
             If Not PreparaDatiTx(msgTx, header, dati) Then Return False
-            If dati.Length > 255 Then
-                log.Err("TxCommand: troppi dati (" & dati.Length & ")")
-                Return False
-            End If
             If Not ComIsOpen Then
                 result = RISULTATO_COMUNICAZIONE.ERRORE_SERIALE
                 log.Err("TxCommand: seriale non aperta")
@@ -276,7 +270,6 @@ Public Class CMyCCTalk
                         CompilaMsgRx(msgRx, risposta)
                         Return True
                     Case RISULTATO_COMUNICAZIONE.ERRORE_NACK
-                        msgRx.header = "05"
                         Return False
                 End Select
                 ' Nessuna risposta o risposta non valida: si ritenta (se previsto).
@@ -418,7 +411,6 @@ Public Class CMyCCTalk
         Dim n As Integer = risposta(1)
         Dim dati(n - 1) As Byte
         Array.Copy(risposta, 4, dati, 0, n)
-        msgRx.header = risposta(3).ToString("X2")
         msgRx.numByteData = n
         msgRx.bufferData = dati
         msgRx.sData = BytesInHex(dati, "")

@@ -1,6 +1,6 @@
 ' Stand-in for the banknote reader (a device, not rebuilt): its identity.
 ' FF 08 board string (answered without factory enable, the host's address search uses it),
-' the standard ccTalk info headers F6/F5/F4/F3/F2/F1/C0/04. Values come from the settings;
+' the standard ccTalk info headers F6/F5/F4/F2/F1. Values come from the settings;
 ' the serial number (F2) is read from the parameter page at 0x0200, 3 bytes LSB first.
 Public Class Identita
     Inherits AreaLettore
@@ -13,7 +13,6 @@ Public Class Identita
     Public Shared Produttore As String
     Public Shared Categoria As String
     Public Shared CodiceProdotto As String
-    Public Shared CodiceBuild As String
 
     Public Sub New()
         Scheda = Impostazione("scheda", "LB BLN 2")
@@ -22,7 +21,6 @@ Public Class Identita
         Produttore = Impostazione("produttore", "SIM")
         Categoria = Impostazione("categoria", "Bill Validator")
         CodiceProdotto = Impostazione("prodotto", "LETTORE SIM")
-        CodiceBuild = Impostazione("build", "SIM01")
     End Sub
 
     Public Overrides Function GestisciFrame(r As Richiesta) As Risposta
@@ -31,11 +29,8 @@ Public Class Identita
             Case &HF6 : Return Risposta.Testo(Produttore)
             Case &HF5 : Return Risposta.Testo(Categoria)
             Case &HF4 : Return Risposta.Testo(CodiceProdotto)
-            Case &HF3 : Return Risposta.ConDati(1) ' database version
             Case &HF2 : Return Risposta.ConDati(Parametri.Leggi(&H200, 3))
             Case &HF1 : Return Risposta.Testo(Revisione)
-            Case &HC0 : Return Risposta.Testo(CodiceBuild)
-            Case 4 : Return Risposta.ConDati(1, 4, 2) ' comms revision: release, major, minor
         End Select
         Return Nothing
     End Function

@@ -98,11 +98,6 @@ Public Module Lettore
     Public Indirizzo As Byte = &H28
     ''' <summary>Bootloader mode: ccTalk frames are echoed but not answered (see Monitor.vb).</summary>
     Public InMonitor As Boolean
-    Public AbilitatoFabbrica As Boolean
-    ''' <summary>FF 25 xx: 0 checksum, 1 CRC16. Only recorded: replies always use the checksum.</summary>
-    Public TipoFraming As Byte
-    ''' <summary>FF 20 xx: 00 = 9600, 01 = 38400. Only recorded: a pty has no speed.</summary>
-    Public BaudRichiesto As Integer = 9600
     Public ContatoreAccensioni As Integer
     ''' <summary>Orologio time (ms) of the last reset.</summary>
     Public IstanteReset As Long
@@ -250,9 +245,6 @@ Public Module Lettore
     ''' <summary>Header 01 and start-up: volatile state back to power-on, in every area.</summary>
     Public Sub ResetLettore()
         ContatoreAccensioni = (ContatoreAccensioni + 1) And &HFFFF
-        AbilitatoFabbrica = False
-        TipoFraming = 0
-        BaudRichiesto = 9600
         IstanteReset = Orologio.ElapsedMilliseconds
         For Each a In Aree
             a.Reset()
@@ -388,26 +380,15 @@ Comandi (file comandi o stdin, uno per riga): stop, reset, monitor, applicazione
     End Function
 End Module
 
-''' <summary>The reader's own commands: reset (01), simple poll (FE), factory enable (FF 01),
-''' framing (FF 25) and baud (FF 20); control commands stop and reset.</summary>
+''' <summary>The reader's own commands: reset (01), factory enable (FF 01), framing (FF 25: replies
+''' always use the checksum) and baud (FF 20: a pty has no speed); control commands stop and reset.</summary>
 Public Class Sistema
     Inherits AreaLettore
 
     Public Overrides Function GestisciFrame(r As Richiesta) As Risposta
         If r.Comando(1) Then Return New Risposta With {.Dopo = AddressOf ResetLettore} ' ACK, then reset
-        If r.Comando(&HFE) Then Return Risposta.Ack()
-        If r.Comando(&HFF, 1) Then ' any password: the host's is a hidden string
-            AbilitatoFabbrica = True
-            Return Risposta.Ack()
-        End If
-        If r.Comando(&HFF, &H25) AndAlso r.Dati.Length = 2 Then
-            TipoFraming = r.Dati(1)
-            Return Risposta.Ack()
-        End If
-        If r.Comando(&HFF, &H20) AndAlso r.Dati.Length = 2 Then
-            BaudRichiesto = If(r.Dati(1) = 1, 38400, 9600)
-            Return Risposta.Ack()
-        End If
+        If r.Comando(&HFF, 1) Then Return Risposta.Ack() ' any password: the host's is a hidden string
+        If (r.Comando(&HFF, &H25) OrElse r.Comando(&HFF, &H20)) AndAlso r.Dati.Length = 2 Then Return Risposta.Ack()
         Return Nothing
     End Function
 

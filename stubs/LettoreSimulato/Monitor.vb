@@ -37,7 +37,6 @@ Public Class Monitor
                     Invia({AscW("0"c)}, "  '0'")
                     If ImmagineCompleta Then uscitaMs = Orologio.ElapsedMilliseconds + 500
                 Case "&"c
-                    BaudRichiesto = 38400
                     Invia({AscW("0"c)}, "  '0'")
             End Select
             Return
