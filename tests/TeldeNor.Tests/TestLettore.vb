@@ -1,6 +1,7 @@
 ' I primi tre lavori sul lettore (Leggi info, Log: Read Flash Parameters, Modifica parametri lettore)
 ' e le regole su cui poggiano. FormMain lavora come al clic dell'utente: StartOperazione e poi i tick
 ' del suo automa, sul CLettoreBanconote di LettoreDiProva. Il log va in una cartella temporanea.
+Imports System.Collections.Generic
 Imports System.Diagnostics
 Imports System.Linq
 Imports System.Reflection
@@ -15,6 +16,7 @@ Public MustInherit Class ConFormMain
     Private ReadOnly config As tPrmConfig = prmConfig
     Private ReadOnly logSalvato As CMyLog = ModulePublic.log
     Private ReadOnly timer As New Timer With {.Interval = 50}
+    Private ReadOnly pacchetti As New List(Of String)
 
     Sub New()
         prmConfig.num_porta_com = CStr(LettoreDiProva.NUM_PORTA)
@@ -30,7 +32,19 @@ Public MustInherit Class ConFormMain
         prmConfig = config
         ModulePublic.log = logSalvato
         Directory.Delete(cartellaLog, True)
+        For Each p In pacchetti
+            Directory.Delete(p, True)
+            If Not Directory.EnumerateFileSystemEntries(Path.GetDirectoryName(p)).Any() Then Directory.Delete(Path.GetDirectoryName(p))
+        Next
     End Sub
+
+    ' Cartella pacchetto in Files\ con le righe date in Impostazioni.txt; Dispose la toglie, e Files\ se resta vuota.
+    Protected Function PacchettoInFiles(nome As String, ParamArray impostazioni() As String) As String
+        Dim cartella = Directory.CreateDirectory(Path.Combine(Application.StartupPath, "Files", nome)).FullName
+        File.WriteAllText(Path.Combine(cartella, "Impostazioni.txt"), String.Join(vbCrLf, impostazioni))
+        pacchetti.Add(cartella)
+        Return cartella
+    End Function
 
     Protected Function Chiama(nome As String, ParamArray args() As Object) As Object
         Return GetType(FormMain).GetMethod(nome, NASCOSTO).Invoke(frm, args)
@@ -95,40 +109,32 @@ Public Class LavoriLettore
 
     <Fact>
     Public Sub LeggiInfo_TrovaIlLettoreSu29EMostraLeInfo_SenzaLettoreErroreDiComunicazione()
-        Dim files = Path.Combine(Application.StartupPath, "Files")
-        Dim pacchetto = Path.Combine(files, "TN_PROVA_LETTORE")
-        Directory.CreateDirectory(pacchetto)
-        File.WriteAllText(Path.Combine(pacchetto, "Impostazioni.txt"), "[pacchetto]" & vbCrLf & "nome=PROVA" & vbCrLf)
-        Try
-            Imposta("stato_automa_main", "BOOT")
+        PacchettoInFiles("TN_PROVA_LETTORE", "[pacchetto]", "nome=PROVA")
+        Imposta("stato_automa_main", "BOOT")
+        Passi("IDLE")
+        Assert.False(frm.ButtonStart.Enabled)
+        Using p As New LettoreDiProva("--indirizzo", "29")
+            Avvia(p, FormMain.TIPO_OPERAZIONE.SOLO_LETTURA_INFO, "FINE_OK")
+            ' Ricerca finita: ora il flag decide solo il MessageBox con l'indirizzo trovato.
+            prmConfig.flag_en_cct_address_automatic_search = False
             Passi("IDLE")
-            Assert.False(frm.ButtonStart.Enabled)
-            Using p As New LettoreDiProva("--indirizzo", "29")
-                Avvia(p, FormMain.TIPO_OPERAZIONE.SOLO_LETTURA_INFO, "FINE_OK")
-                ' Ricerca finita: ora il flag decide solo il MessageBox con l'indirizzo trovato.
-                prmConfig.flag_en_cct_address_automatic_search = False
-                Passi("IDLE")
-                Assert.Equal(&H29, CInt(p.Lettore.objCCTalk.destination_address))
-                For Each riga In {"ORYONE", "Micro Serial Number = 123456", "Micro Fw Version = u2.1p2.1.8",
-                                  "Stacker Fw Version = 1.0.3", "ccTalk address = 41 (0x29)"}
-                    Assert.Contains(riga, frm.LabelInfo.Text)
-                Next
-                Assert.True(frm.ButtonStart.Enabled)
-                Assert.Contains("PROVA", frm.ComboBoxPacchetti.Items.Cast(Of String)())
+            Assert.Equal(&H29, CInt(p.Lettore.objCCTalk.destination_address))
+            For Each riga In {"ORYONE", "Micro Serial Number = 123456", "Micro Fw Version = u2.1p2.1.8",
+                              "Stacker Fw Version = 1.0.3", "ccTalk address = 41 (0x29)"}
+                Assert.Contains(riga, frm.LabelInfo.Text)
+            Next
+            Assert.True(frm.ButtonStart.Enabled)
+            Assert.Contains("PROVA", frm.ComboBoxPacchetti.Items.Cast(Of String)())
 
-                prmConfig.flag_en_cct_address_automatic_search = True
-                p.Comando("stop")
-                Avvia(p, FormMain.TIPO_OPERAZIONE.SOLO_LETTURA_INFO)
-                Assert.Contains("(ERR_COMUNICAZIONE #", frm.LabelMsg.Text)
-                ' Anche se il lettore tace dopo la ricerca, LEGGI_INFO_DISPOSITIVO riceve il codice.
-                Dim codice() As Object = {CODICI_RESULT_COLLAUDO.OK}
-                Assert.False(CBool(Chiama("LeggiInfoDalLettore", codice)))
-                Assert.Equal(CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE, CType(codice(0), CODICI_RESULT_COLLAUDO))
-            End Using
-        Finally
-            Directory.Delete(pacchetto, True)
-            If Not Directory.EnumerateFileSystemEntries(files).Any() Then Directory.Delete(files)
-        End Try
+            prmConfig.flag_en_cct_address_automatic_search = True
+            p.Comando("stop")
+            Avvia(p, FormMain.TIPO_OPERAZIONE.SOLO_LETTURA_INFO)
+            Assert.Contains("(ERR_COMUNICAZIONE #", frm.LabelMsg.Text)
+            ' Anche se il lettore tace dopo la ricerca, LEGGI_INFO_DISPOSITIVO riceve il codice.
+            Dim codice() As Object = {CODICI_RESULT_COLLAUDO.OK}
+            Assert.False(CBool(Chiama("LeggiInfoDalLettore", codice)))
+            Assert.Equal(CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE, CType(codice(0), CODICI_RESULT_COLLAUDO))
+        End Using
     End Sub
 
     <Fact>

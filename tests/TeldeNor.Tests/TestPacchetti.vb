@@ -5,9 +5,10 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports Ionic.Zip
 
-' Pacchetti e strumenti file, attraverso il codice del programma. Sotto il runner StartupPath è la
-' cartella del runner: Files\ e ConfigCalibrazione.dat1 vengono creati e tolti lì. Stato globale
-' e finestre modali sono del processo, quindi la collezione è quella degli altri test che li usano.
+' Pacchetti e strumenti file, attraverso il codice del programma. StartupPath è la cartella del
+' runner, che tests/esegui.sh copia in quella dei test: Files\ e ConfigCalibrazione.dat1 vengono
+' creati e tolti lì. Stato globale e finestre modali sono del processo, quindi la collezione è
+' quella degli altri test che li usano.
 <Collection("StatoGlobale")>
 Public Class TestPacchetti
     Implements IDisposable

@@ -40,26 +40,19 @@ Public Class LavoriStart
 
     <Fact>
     Sub Start_PacchettoConFirmwareLettore_RipartiNellaNuovaVersione()
-        Dim files = Path.Combine(Application.StartupPath, "Files")
-        Dim pacchetto = Directory.CreateDirectory(Path.Combine(files, "TN_PROVA_START")).FullName
+        Dim pacchetto = PacchettoInFiles("TN_PROVA_START", "[pacchetto]", "nome=START", "[files]", "fw=BLN_rel2.9.0.u19", "[opzioni]", "cal_ott=false")
         File.Move(Firmware(pacchetto, "u2.1p2.9.0"), Path.Combine(pacchetto, "BLN_rel2.9.0.u19")) ' rel2: firmware per ARM1
-        File.WriteAllText(Path.Combine(pacchetto, "Impostazioni.txt"), String.Join(vbCrLf, "[pacchetto]", "nome=START", "[files]", "fw=BLN_rel2.9.0.u19", "[opzioni]", "cal_ott=false"))
-        Try
-            Using l As New LettoreDiProva("--scheda", "LB BLN 1")
-                Imposta("stato_automa_main", "BOOT")
-                Passi("IDLE")
-                Avvia(l, FormMain.TIPO_OPERAZIONE.SOLO_LETTURA_INFO, "FINE_OK")
-                Passi("IDLE")
-                frm.ComboBoxPacchetti.SelectedItem = "START"
-                Avvia(l, FormMain.TIPO_OPERAZIONE.COME_DA_PACCHETTO, "FINE_OK")
-                Dim info As New CMyCCTalk.tInfoDispositivo
-                Assert.True(l.Lettore.objCCTalk.Tx_Leggi_Info_Dispositivo(info, CMyCCTalk.RISULTATO_COMUNICAZIONE.ERRORE, False))
-                Assert.Equal("u2.1p2.9.0", info.sSoftwareRevision)
-            End Using
-        Finally
-            Directory.Delete(pacchetto, True)
-            If Not Directory.EnumerateFileSystemEntries(files).Any() Then Directory.Delete(files)
-        End Try
+        Using l As New LettoreDiProva("--scheda", "LB BLN 1")
+            Imposta("stato_automa_main", "BOOT")
+            Passi("IDLE")
+            Avvia(l, FormMain.TIPO_OPERAZIONE.SOLO_LETTURA_INFO, "FINE_OK")
+            Passi("IDLE")
+            frm.ComboBoxPacchetti.SelectedItem = "START"
+            Avvia(l, FormMain.TIPO_OPERAZIONE.COME_DA_PACCHETTO, "FINE_OK")
+            Dim info As New CMyCCTalk.tInfoDispositivo
+            Assert.True(l.Lettore.objCCTalk.Tx_Leggi_Info_Dispositivo(info, CMyCCTalk.RISULTATO_COMUNICAZIONE.ERRORE, False))
+            Assert.Equal("u2.1p2.9.0", info.sSoftwareRevision)
+        End Using
     End Sub
 
     <Fact>
