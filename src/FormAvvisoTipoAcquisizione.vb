@@ -24,10 +24,11 @@ Public Class FormAvvisoTipoAcquisizione
             bottone_premuto = DialogResult.Cancel 'Di default è premuto il tasto annulla
             flag_centrale = flag_bocca_centrale ' Memorizzo il valore che mi è stato passato
 
-            ' Nothing is preselected, so OK waits until the operator picks a mouth type.
-            ButtonOk.Enabled = False
+            ' Nothing is preselected, so OK waits until the operator picks a mouth type. OK is
+            ' disabled after the unchecks, whose CheckedChanged enables it.
             RadioButtonCentrale.Checked = False
             RadioButtonLaterale.Checked = False
+            ButtonOk.Enabled = False
 
             Me.ShowDialog()
 

@@ -76,7 +76,9 @@ Public Class FormCom
 
         Dim j As String = Me.ComboBoxCom.Text
 
-        ' The digits of the port name give its number: "COM12" gives 12, "/dev/ttyS0" gives 0.
+        ' The digits of the port name give its number: "COM12" gives 12, "/dev/ttyS0" gives 0. A
+        ' name with no digits has no number, and the dialog stays open.
+        If EstraiNumeri(j) = "" Then Exit Sub
         Me.selected_port_number = CInt(EstraiNumeri(j))
 
         Me.bottone_premuto = DialogResult.OK

@@ -106,8 +106,12 @@ Public Class FormConfiguraParametriFlash
         Me.tipo_dispositivo_scelto = TIPO_DISPOSITIVO_LETTORE.BILLY_ONE
         If (Me.RadioButtonOryOne.Checked = True) Then Me.tipo_dispositivo_scelto = TIPO_DISPOSITIVO_LETTORE.ORY_ONE
         '
-        Me.time_on_ms_scelto = CByte(Me.NumericUpDownPulseOn.Value)
-        Me.time_off_ms_scelto = CByte(Me.NumericUpDownPulseOff.Value)
+        ' With time editing off the controls are hidden and never loaded, so the times passed in
+        ' are kept.
+        If Me.flag_enable_modifica_time Then
+            Me.time_on_ms_scelto = CByte(Me.NumericUpDownPulseOn.Value)
+            Me.time_off_ms_scelto = CByte(Me.NumericUpDownPulseOff.Value)
+        End If
         '
         Me.bottone_premuto = DialogResult.OK
         Me.Close()

@@ -748,6 +748,9 @@ Public Class FormLettoreCalibrazione
                     End If
 
                 Case StatiCalibra.CALIBRA_DA_FILE       ' 24
+                    ' As in CALIBRA_INIT, the request is cleared so the next tick does not force
+                    ' this state again.
+                    flag_req_start = False
                     If debug_on Then
                         LeggiDatiCalibrazione()
                     End If
@@ -1770,12 +1773,12 @@ Public Class FormLettoreCalibrazione
                 End If
             Next
             log.Msg("TestaStatoOtticheLettore: stato ottiche= " + stringa, True)
-            ' If all enabled optics read 0 the reader is closed. If the 0 and 1 counts are equal
-            ' it is open. Otherwise something is inside, and optics 0 and 1 both reading 1 mark
-            ' the sample card.
+            ' If all enabled optics read 0 the reader is closed, and if all read 1 it is open.
+            ' Otherwise something is inside, and optics 0 and 1 both reading 1 mark the sample
+            ' card.
             If cont_zero = cont_abilitate Then
                 stato = StateBilly.LETTORE_CHIUSO
-            ElseIf cont_zero = cont_uno Then
+            ElseIf cont_uno = cont_abilitate Then
                 stato = StateBilly.LETTORE_APERTO
             Else
                 stato = StateBilly.LETTORE_NON_VUOTO

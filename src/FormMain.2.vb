@@ -574,8 +574,8 @@ Partial Public Class FormMain
 
                 Case STATI_AUTOMA_MAIN.UPGRADE_FW_STACKER '========================================================================
 
-                    ' With the stacker phase on, the next state is SCRITTURA_DATI. CALIBRAZIONE is
-                    ' reached only when phase 1 is off.
+                    ' CALIBRAZIONE follows both with the stacker phase off and after a stacker phase
+                    ' that went well.
                     If fase_abilitata(1) = True Then
 
                         Dim valid As Boolean = True
@@ -622,7 +622,7 @@ Partial Public Class FormMain
 
                         If valid = True Then
                             ' A package with no stacker file for this board only shows a warning.
-                            ' The upgrade is skipped but the state still moves to SCRITTURA_DATI.
+                            ' The upgrade is skipped but the state still moves to CALIBRAZIONE.
                             If IsEmpty(nome_file_fw_stacker) Then
                                 flag_file_stacker_presente = False
                                 MostraMessageBox_Warning(ModuleLanguage.Traduci(FRASI.STACKER_COMPATIBILITA_FILE, OPZIONI_TRADUCI_FRASE.AS_IT_IS), "Stacker")
@@ -668,7 +668,7 @@ Partial Public Class FormMain
                         End If
 
                         If valid = True Then
-                            stato_automa_main = STATI_AUTOMA_MAIN.SCRITTURA_DATI
+                            stato_automa_main = STATI_AUTOMA_MAIN.CALIBRAZIONE
                         Else
                             stato_automa_main = STATI_AUTOMA_MAIN.FINE_ERROR
                         End If

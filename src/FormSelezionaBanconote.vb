@@ -89,7 +89,7 @@ Public Class FormSelezionaBanconote
                     'ricerco la stringa di banconota distinta nodo
                     For w = 0 To UBound(banconote, 1)
                         If banconote(w, ie).flagEnableCheckBox Then
-                            If banconote(w, ie).sDescrizione = sd(x) Then
+                            If banconote(w, ie).sDescrizione = sd(x) AndAlso banconote(w, ie).indiceBanconotaNodo < 0 Then
                                 'inserisco la banconota nel banco
                                 ReDim Preserve _banconota(ie)(x)
                                 _banconota(ie)(x) = New TreeNode
@@ -99,8 +99,8 @@ Public Class FormSelezionaBanconote
                                 banco(ie).Checked = True
 
                                 banconote(w, ie).indiceBanconotaNodo = x
-                                ' Only the first enabled entry with this text is linked, so
-                                ' entries repeating a description keep -1.
+                                ' The first enabled entry with this text not yet linked takes the
+                                ' node, so entries repeating a description get one node each.
                                 Exit For
                             End If
                         End If
@@ -203,8 +203,6 @@ Public Class FormSelezionaBanconote
 
     Private Sub ButtonOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonOk.Click
 
-        codice_ritorno = 0 'buttonok
-
         Dim count_banconote_selezionate(1) As Integer
 
         For i = 0 To UBound(banconote, 2)
@@ -230,7 +228,9 @@ Public Class FormSelezionaBanconote
             End If
         Next
 
-
+        ' Set only once the selection is accepted, so a refusal followed by closing the window
+        ' still returns 2.
+        codice_ritorno = 0 'buttonok
         Me.Close()
     End Sub
 

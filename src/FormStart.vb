@@ -6,7 +6,10 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class FormStart
 
-    Const PASSWORD_SUPER_USER = "adm1n"
+    ' La password delle funzioni avanzate non sta in chiaro: solo il suo PBKDF2 (SHA-256, 100000
+    ' iterazioni) con il sale qui sotto, entrambi in Base64.
+    Const SALE_PASSWORD_SUPER_USER = "RCEpPCbMT83/zyPgcbdsUA=="
+    Const HASH_PASSWORD_SUPER_USER = "2TgPqN9bsuZ4WeWvqwgcHgQWzx7nOJJd8/0mgWVdqDo="
     Const USER_SUPER_USER = "bratevia"
 
     Private Sub Main()
@@ -71,9 +74,14 @@ Public Class FormStart
                 End Try
                 ' InputBox returns an empty string on Cancel, so cancelling leaves advanced mode
                 ' off.
-                If str_password = PASSWORD_SUPER_USER Then
+                Dim hash_password As Byte()
+                Using pbkdf2 As New Security.Cryptography.Rfc2898DeriveBytes(str_password, Convert.FromBase64String(SALE_PASSWORD_SUPER_USER), 100000, Security.Cryptography.HashAlgorithmName.SHA256)
+                    hash_password = pbkdf2.GetBytes(32)
+                End Using
+                If Convert.ToBase64String(hash_password) = HASH_PASSWORD_SUPER_USER Then
                     prmConfig.flag_enable_super_user = True
                     prmConfig.flag_enable_log = True
+                    log.EnableLog = True
 
                 End If
             End If

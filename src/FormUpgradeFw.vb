@@ -567,6 +567,8 @@ Public Class FormUpgradeFw
                             End If
                         Else
                             log.Err("Tx_CCTalk_Calculate_Crc_Applicazione=false")
+                            risultato = RISULTATO_UPGRADE.ERRORE_COMUNICAZIONE
+                            err = True
                         End If
                     End If
                     ' The final state here depends only on err, so the FINE_OK assignment above is

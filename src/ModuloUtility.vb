@@ -124,6 +124,8 @@ Module ModuloUtility
                 log.Err("RicostruisciArrayDaStringaHexSenzaSeparatori: sDati=" & sDati)
                 Return False
             End If
+            ' IsValidHex accepts outer spaces, so the pairs are read from the trimmed text.
+            sDati = sDati.Trim
             ' A Byte counter limits the result to 255 bytes; the 256th increment overflows and the
             ' method returns False.
             Dim contatore As Byte = 0

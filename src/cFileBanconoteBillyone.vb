@@ -214,7 +214,7 @@ Public Class cFileBanconoteBillyone
             cf = False
 
             'per vedere se devo leggere file criptato
-            If Path.GetExtension(FileName) = ".txt" Then cf = False Else cf = True
+            If Path.GetExtension(FileName).ToLower = ".txt" Then cf = False Else cf = True
 
             If cf Then
                 Dim userstr As String = ""
@@ -241,7 +241,7 @@ Public Class cFileBanconoteBillyone
                 ' starting with BAN_ID gives an empty tag.
                 If s.Trim.ToUpper Like "*BAN_ID*" Then
                     Dim i As Integer
-                    i = InStr(s, "BAN_ID")
+                    i = InStr(s.ToUpper, "BAN_ID")
                     sTag = s.Substring(0, i - 1)
                     Exit For
                 End If
@@ -430,7 +430,7 @@ Public Class cFileBanconoteBillyone
                 log.Err(String.Format("LeggiDatiDaFile: valuta={0}", DatiFile.valuta))
                 Return False
             End If
-            If IsEmpty(DatiFile.valuta.Length <> 2) Then
+            If DatiFile.valuta.Length <> 2 Then
                 log.Err(String.Format("LeggiDatiDaFile: valuta={0}", DatiFile.valuta))
                 Return False
             End If

@@ -162,14 +162,18 @@ Module ModulePublic
             ' The last line has no trailing vbCrLf; the loader does not need one.
             sGenericBuffer &= "flag_calibra_trasm_a_vuoto_loop_pc=" & prmConfigCalibrazione.flag_calibra_ir_trasm_con_loop
 
-            ' This is the .dat path, which Load_Config_Calibrazione_Criptato deletes at its start;
-            ' that loader reads the .dat1 path.
-            Dim fname As String = FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT
-            If CreaFileCriptatoDaTesto_DAT(sGenericBuffer, fname) Then
+            ' Written to the .dat1 path that Load_Config_Calibrazione_Criptato reads. The DAT1
+            ' method encrypts a file, so the text goes through a temporary file.
+            Dim fname As String = FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1
+            Dim fname_testo As String = Path.GetTempFileName()
+            File.WriteAllText(fname_testo, sGenericBuffer)
+            Dim ok As Boolean = CreaFileCriptatoDaFile_DAT1(fname_testo, fname, GenerateKey())
+            File.Delete(fname_testo)
+            If ok Then
                 log.Msg("Create_File_Config_Calibrazione_Criptato: ok! fname=" & fname, True)
                 Return True
             End If
-            log.Err("Create_File_Config_Calibrazione_Criptato: CreaFileCriptatoDaTesto=false")
+            log.Err("Create_File_Config_Calibrazione_Criptato: CreaFileCriptatoDaFile_DAT1=false")
 
         Catch ex As Exception
             log.Err("Create_File_Config_Calibrazione_Criptato: " & ex.ToString)
@@ -184,8 +188,8 @@ Module ModulePublic
             If System.IO.File.Exists(FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT) Then
                 Try
                     ' The .dat file is removed on every load and is never read here. Only the
-                    ' .dat1 file below is parsed, while Create_File_Config_Calibrazione_Criptato
-                    ' writes to the .dat name.
+                    ' .dat1 file below is parsed, the one Create_File_Config_Calibrazione_Criptato
+                    ' writes.
                     File.Delete(FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT)
                     log.Msg("Load_Config_Calibrazione_Criptato: delete old file=" & FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT, True)
 

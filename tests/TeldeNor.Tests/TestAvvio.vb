@@ -145,6 +145,26 @@ Public Class RegoleAvvio
     End Sub
 
     <Fact>
+    Public Sub Calibrazione_SalvataERiletta()
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+        Dim salvati = {FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT, FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1}
+        Try
+            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT = Path.Combine(dir, "c.dat")
+            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1 = Path.Combine(dir, "c.dat1")
+            Assert.True(Load_Config_Calibrazione_Criptato()) ' nessun file: i default
+            prmConfigCalibrazione.ottiche_aperte = "190,180,170,160"
+            Assert.True(Create_File_Config_Calibrazione_Criptato())
+            prmConfigCalibrazione = Nothing
+            Assert.True(Load_Config_Calibrazione_Criptato())
+            Assert.Equal("190,180,170,160", prmConfigCalibrazione.ottiche_aperte)
+        Finally
+            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT = salvati(0)
+            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1 = salvati(1)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Config_FileOChiaveMancante_DannoIDefault()
         Dim salvato = FILE_CONFIG
         FILE_CONFIG = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".ini")

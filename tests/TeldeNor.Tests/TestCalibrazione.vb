@@ -90,6 +90,40 @@ Public Class LavoriCalibrazioneEBanconote
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CalibrazioneDaFile_ValoriDelFileInFlash_UnSoloDialogo()
+        Using l As New LettoreDiProva()
+            ' Riga 3: correnti dei 16 sensori e delle 4 ottiche; riga 5: le tensioni; in esadecimale.
+            Dim correnti = Enumerable.Range(300, 20).ToArray(), tensioni = Enumerable.Range(100, 20).ToArray()
+            ' Nella cartella dove il dialogo si apre, che resta: Mono la ricorda per i dialoghi dopo.
+            Dim dati = Path.Combine(Application.StartupPath, "dati_calibrazioni", "calibrazione_prova.txt")
+            Directory.CreateDirectory(Path.GetDirectoryName(dati))
+            File.WriteAllLines(dati, {"", "", String.Join(" ", correnti.Select(Function(c) c.ToString("X"))), "", String.Join(" ", tensioni.Select(Function(t) t.ToString("X")))})
+            Dim f As New FormLettoreCalibrazione()
+            Dim esito As Integer, dialoghi = 0, ultimo As Form = Nothing
+            Dim ok = Modale(f, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Modal AndAlso x.Visible AndAlso x IsNot f)
+                                   Dim nome = If(d Is Nothing, Nothing, TestPacchetti.Tutti(Of ComboBox)(d).FirstOrDefault(Function(c) c.Focused))
+                                   If nome Is Nothing OrElse d Is ultimo Then Return
+                                   ultimo = d
+                                   dialoghi += 1
+                                   ' Un dialogo in più vuol dire che si riapre a ogni tick: il ciclo si ferma qui.
+                                   If dialoghi > 1 Then GetType(FormLettoreCalibrazione).GetField("flag_req_start", NASCOSTO).SetValue(f, False)
+                                   nome.Text = If(dialoghi = 1, dati, "")
+                                   TestPacchetti.Tutti(Of Button)(d).First(Function(b) b.Text.Replace("&", "") = If(dialoghi = 1, "Open", "Cancel")).PerformClick()
+                               End Sub,
+                            Function() f.StartCalibrazioneDaFile(l.Lettore, esito, ConfigPredefinita(), False, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2))
+            File.Delete(dati)
+            Assert.Equal(1, dialoghi)
+            Assert.True(ok, "esito " & esito)
+            Dim p() As Byte = Nothing
+            Assert.True(l.Lettore.Tx_CCTalk_Reset())
+            Assert.True(l.Lettore.Tx_CCTalk_Leggi_Parametri("0210", 60, p))
+            Assert.Equal(correnti, Enumerable.Range(0, 20).Select(Function(i) p(2 * i) * 256 + p(2 * i + 1)))
+            Assert.Equal(tensioni, p.Skip(40).Select(Function(b) CInt(b)))
+        End Using
+    End Sub
+
     Private Shared Function Contatore(f As FormLettoreTestBanconote, canale As Integer) As String
         Dim c = f.GroupBoxCounter.Controls.Find("LabelCounterCh" & (canale - 1), False)
         Return If(c.Length = 0, Nothing, c(0).Text)
@@ -160,6 +194,19 @@ Public Class RegoleCalibrazioneEBanconote
         Finally
             f.Dispose()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub StatoOttiche_TutteLeAbilitateSopraLaSoglia_LettoreAperto()
+        Using l As New LettoreDiProva(), f As New FormLettoreCalibrazione()
+            Dim tipo = GetType(FormLettoreCalibrazione), n = LavoriCalibrazioneEBanconote.NASCOSTO
+            tipo.GetField("objLettore", n).SetValue(f, l.Lettore)
+            f.enable_ottiche = {True, True, True, False}
+            tipo.GetField("ottiche_aperto", n).SetValue(f, New Byte() {0, 0, 0, 0}) ' ogni tensione legge 1
+            Dim args = New Object() {Nothing, CByte(0), 0}
+            Assert.True(CBool(tipo.GetMethod("TestaStatoOtticheLettore", n).Invoke(f, args)))
+            Assert.Equal("LETTORE_APERTO", args(0).ToString())
+        End Using
     End Sub
 
     <Fact>

@@ -257,6 +257,37 @@ Public Class RegoleLettore
         Assert.Null(LeggiMappa("5;1;a" & vbCrLf & "310;2;b;01"))
     End Sub
 
+    ' ARM1 senza revisione: il tipo di bocca lo sceglie l'operatore nel dialogo, con azione.
+    Private Function IdentificaArm1(azione As Action(Of FormAvvisoTipoAcquisizione)) As String
+        Return LavoriCalibrazioneEBanconote.Modale(frm, Sub()
+                                                            Dim d = Application.OpenForms.OfType(Of FormAvvisoTipoAcquisizione)().FirstOrDefault(Function(x) x.Visible)
+                                                            If d IsNot Nothing Then azione(d)
+                                                        End Sub,
+                                                   Function() Identifica("LB BLN 1", "", False, False))
+    End Function
+
+    <Fact>
+    Public Sub IdentificaArm1SenzaRevisione_BoccaDalDialogo_OkSpentoAncheAllaRiapertura()
+        Assert.Equal("SCHEDA_ARM1_DX NON_LO_SO False", IdentificaArm1(Sub(d)
+                                                                          d.RadioButtonLaterale.Checked = True
+                                                                          d.ButtonOk.PerformClick()
+                                                                      End Sub))
+        Dim okAllApertura = True
+        Assert.Equal("SCHEDA_ARM1 NON_LO_SO False", IdentificaArm1(Sub(d)
+                                                                       okAllApertura = d.ButtonOk.Enabled
+                                                                       d.RadioButtonCentrale.Checked = True
+                                                                       d.ButtonOk.PerformClick()
+                                                                   End Sub))
+        Assert.False(okAllApertura)
+    End Sub
+
+    <Fact>
+    Public Sub HexSenzaSeparatori_SpaziEsterni_CoppieDalTestoRipulito()
+        Dim b() As Byte = Nothing
+        Assert.True(RicostruisciArrayDaStringaHexSenzaSeparatori(" 0A1B ", b, 2))
+        Assert.Equal(New Byte() {&HA, &H1B}, b)
+    End Sub
+
     <Fact>
     Public Sub CodiceDaErrComunicazione_NakENessunaRisposta()
         Assert.Equal(CODICI_RESULT_COLLAUDO.ERR_COMUN_NACK, Get_Codice_Da_Err_Comunicazione(CMyCCTalk.RISULTATO_COMUNICAZIONE.ERRORE_NACK))

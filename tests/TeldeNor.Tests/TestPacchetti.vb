@@ -105,7 +105,7 @@ Public Class TestPacchetti
         t.Start()
     End Sub
 
-    Private Shared Iterator Function Tutti(Of T As Control)(c As Control) As IEnumerable(Of T)
+    Friend Shared Iterator Function Tutti(Of T As Control)(c As Control) As IEnumerable(Of T)
         For Each x As Control In c.Controls
             If TypeOf x Is T Then Yield CType(x, T)
             For Each y In Tutti(Of T)(x)

@@ -73,7 +73,7 @@ Public Class LavoriStart
     End Sub
 
     ' File parametri banconota nel formato di testo di cFileBanconoteBillyone
-    Private Shared Sub FileBanconota(f As String, banId As Integer, valore As Integer, banco As Integer)
+    Friend Shared Sub FileBanconota(f As String, banId As Integer, valore As Integer, banco As Integer)
         Dim r As New List(Of String) From {"FILEVERS EU.02.00.00.01", "SEL_BANCO " & banco, "TIPO_PARAM 0", "LENG 120",
                                            "LENGT 6", "BAN_ID " & banId, "VALORE " & valore, "TYPE AA", "CURR EU"}
         For Each v In {"FF", "FB", "BF", "BB"}
@@ -127,6 +127,38 @@ Public Class RegoleStart
             Assert.True(l.Lettore.Tx_Monitor_V(scheda, 3))
             Assert.Equal("LB BLN 1", scheda)
         End Using
+    End Sub
+
+    <Fact>
+    Sub FileBanconota_ChiaviMinuscole_Letto()
+        Dim f = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".txt")
+        LavoriStart.FileBanconota(f, 3, 20, 1)
+        File.WriteAllText(f, File.ReadAllText(f).ToLower())
+        Try
+            Dim b As New cFileBanconoteBillyone(f)
+            Assert.True(b.Refresh())
+            Assert.Equal(3, CInt(b.DatiFile.ban_id))
+        Finally
+            File.Delete(f)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub SelezionaBanconote_BancoSenzaSceltaRespinto_PoiChiuso_Codice2()
+        Dim f As New FormSelezionaBanconote With {.banconote = New FormSelezionaBanconote.tBanconote(1, 0) {}}
+        f.banconote(0, 0) = New FormSelezionaBanconote.tBanconote With {.flagEnableCheckBox = True, .sDescrizione = "EU 5"}
+        f.banconote(1, 0) = New FormSelezionaBanconote.tBanconote With {.flagEnableCheckBox = True, .sDescrizione = "EU 10"}
+        Dim passo = 0
+        LavoriCalibrazioneEBanconote.Modale(f, Sub()
+                                                   passo += 1
+                                                   Select Case passo
+                                                       Case 1 : f.BeginInvoke(New MethodInvoker(AddressOf f.ButtonOk.PerformClick)) ' nessuna scelta: il messaggio d'errore, fuori dal tick
+                                                       Case 2 : Application.OpenForms.Cast(Of Form)().Last(Function(x) x.Modal AndAlso x IsNot f).Close()
+                                                       Case 3 : f.Close() ' dalla barra del titolo
+                                                   End Select
+                                               End Sub, Function() f.ShowDialog())
+        Assert.Equal(2, f.codice_ritorno)
+        f.Dispose()
     End Sub
 
     <Fact>
