@@ -164,6 +164,7 @@ Partial Public Class FormMain
 
         Catch ex As Exception
             log.Ex("PreparaCartellaBanconoteConFileCriptati", ex)
+            Call MostraMessageBox(ModuleLanguage.FRASI.ERRORE, MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
 
     End Sub
@@ -249,7 +250,7 @@ Partial Public Class FormMain
                 last_path_open_file = Application.StartupPath
             End If
             dlg.InitialDirectory = last_path_open_file
-            dlg.Filter = "File (*.DAT)|*.DAT1|Tutti i file (*.*)|*.*"
+            dlg.Filter = "File (*.DAT;*.DAT1)|*.DAT;*.DAT1|Tutti i file (*.*)|*.*"
             dlg.ShowDialog()
 
             fname_input = dlg.FileName
@@ -259,7 +260,7 @@ Partial Public Class FormMain
                 fname_criptato = Path.GetFileNameWithoutExtension(fname_input)
                 ' The output is a new .txt beside the input, named from the base name and the
                 ' current time.
-                fname_decodificato = fname_criptato & "_" & Format(Date.Now, "yyMMddhhmmss") & ".txt"    'aggiungi pure la data!
+                fname_decodificato = fname_criptato & "_" & Format(Date.Now, "yyMMddHHmmss") & ".txt"    'aggiungi pure la data!
 
                 Dim path_cripto As String
                 path_cripto = Path.GetDirectoryName(fname_input)
@@ -671,7 +672,7 @@ Partial Public Class FormMain
                 pre_sel = pacchetto_selezionato.nome_dir
             End If
 
-            Call LoadListaPacchetti(pacchetto_selezionato.nome_dir)
+            Call LoadListaPacchetti(pre_sel)
 
             Call AbilitaControlliForm(True)
 

@@ -14,24 +14,25 @@ Module ModuleCryptoFile
     Public Function CreaFileCriptatoDaFile_DAT1(ByVal sInputFilename As String, ByVal sOutputFilename As String, ByVal sKey As String) As Boolean
         Try
             ' Create the file streams to handle the input and output files.
-            Dim fsInputFile As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-            Dim fsOutputFile As New System.IO.FileStream(sOutputFilename, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+            Using fsInputFile As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read),
+                  fsOutputFile As New System.IO.FileStream(sOutputFilename, System.IO.FileMode.Create, System.IO.FileAccess.Write)
 
-            ' Create variables to help with read and write.
-            Dim des As New System.Security.Cryptography.DESCryptoServiceProvider() 'Declare DES Encryption Provider.
+                ' Create variables to help with read and write.
+                Dim des As New System.Security.Cryptography.DESCryptoServiceProvider() 'Declare DES Encryption Provider.
 
-            des.Key = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
-            des.IV = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
+                des.Key = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
+                des.IV = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
 
-            Dim desencrypt As ICryptoTransform = des.CreateEncryptor()
-            Dim cryptostream As New CryptoStream(fsOutputFile, desencrypt, System.Security.Cryptography.CryptoStreamMode.Write)
+                Dim desencrypt As ICryptoTransform = des.CreateEncryptor()
+                Dim cryptostream As New CryptoStream(fsOutputFile, desencrypt, System.Security.Cryptography.CryptoStreamMode.Write)
 
-            Dim bytearrayinput(fsInputFile.Length - 1) As Byte
-            fsInputFile.Read(bytearrayinput, 0, bytearrayinput.Length)
-            cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
-            cryptostream.Close()
-            fsInputFile.Close()
-            fsOutputFile.Close()
+                Dim bytearrayinput(fsInputFile.Length - 1) As Byte
+                fsInputFile.Read(bytearrayinput, 0, bytearrayinput.Length)
+                cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
+                cryptostream.Close()
+                fsInputFile.Close()
+                fsOutputFile.Close()
+            End Using
 
 
             log.Msg("CreaFileCriptatoDaFile_DAT1: ok", True)
@@ -51,13 +52,14 @@ Module ModuleCryptoFile
             des.Key = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
             des.IV = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
 
-            Dim fsInputFile As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-            Dim desdecrypt As ICryptoTransform = des.CreateDecryptor()
-            Dim cryptostream As New CryptoStream(fsInputFile, desdecrypt, System.Security.Cryptography.CryptoStreamMode.Read)
-            Dim fsOutputFile As New System.IO.StreamWriter(sOutputFilename)
-            fsOutputFile.Write(New System.IO.StreamReader(cryptostream).ReadToEnd)
-            fsOutputFile.Flush()
-            fsOutputFile.Close()
+            Using fsInputFile As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                Dim desdecrypt As ICryptoTransform = des.CreateDecryptor()
+                Dim cryptostream As New CryptoStream(fsInputFile, desdecrypt, System.Security.Cryptography.CryptoStreamMode.Read)
+                ' The bytes are copied as they are, so the file comes back identical to the original.
+                Using fsOutputFile As New System.IO.FileStream(sOutputFilename, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+                    cryptostream.CopyTo(fsOutputFile)
+                End Using
+            End Using
 
             log.Msg("CreaFileDecriptato_DAT1: ok", True)
 
@@ -76,13 +78,14 @@ Module ModuleCryptoFile
             des.Key = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
             des.IV = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
 
-            Dim fsInputFile As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-            Dim desdecrypt As ICryptoTransform = des.CreateDecryptor()
-            Dim cryptostream As New CryptoStream(fsInputFile, desdecrypt, System.Security.Cryptography.CryptoStreamMode.Read)
+            Using fsInputFile As New System.IO.FileStream(sInputFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                Dim desdecrypt As ICryptoTransform = des.CreateDecryptor()
+                Dim cryptostream As New CryptoStream(fsInputFile, desdecrypt, System.Security.Cryptography.CryptoStreamMode.Read)
 
-            Dim fsinput As New System.IO.StreamReader(cryptostream)
-            sTestoInChiaro = fsinput.ReadToEnd
-            fsinput.Close()
+                Dim fsinput As New System.IO.StreamReader(cryptostream)
+                sTestoInChiaro = fsinput.ReadToEnd
+                fsinput.Close()
+            End Using
 
             log.Msg("LeggiFileCriptato_DAT1: ok", True)
 

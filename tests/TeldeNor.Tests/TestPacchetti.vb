@@ -196,6 +196,17 @@ Public Class TestPacchetti
     End Sub
 
     <Fact>
+    Sub DecriptaDat1_GliStessiByteEFileLibero()
+        Dim testo = Path.Combine(prova, "banconote.txt"), criptato = Path.Combine(prova, "nuovo.DAT1"), decriptato = Path.Combine(prova, "nuovo.txt")
+        File.WriteAllBytes(testo, {&H45, &H55, &H52, &H20, &H35, &H80, &HE8, &HD, &HA}) ' "EUR 5€è" in ANSI
+        Assert.True(CreaFileCriptatoDaFile_DAT1(testo, criptato, GenerateKey()))
+        Assert.True(CreaFileDecriptato_DAT1(criptato, decriptato, GenerateKey()))
+        Assert.Equal(File.ReadAllBytes(testo), File.ReadAllBytes(decriptato))
+        Using New FileStream(criptato, FileMode.Open, FileAccess.ReadWrite, FileShare.None) ' non più aperto
+        End Using
+    End Sub
+
+    <Fact>
     Sub EntryDentroCartella_RifiutaRisalitaEPercorsoAssoluto()
         Assert.True(CBool(Chiama("EntryDentroCartella", files & "\P", "sub\a.txt")))
         Assert.False(CBool(Chiama("EntryDentroCartella", files & "\P", "..\x")))
