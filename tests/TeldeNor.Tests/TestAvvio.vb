@@ -109,27 +109,33 @@ Public Class RegoleAvvio
         "pre_test_sensori_tensioni_min", "pre_test_sensori_tensioni_perc_max", "ottiche_aperto", "ottiche_start",
         "flag_calibra_trasm_a_vuoto_loop_pc"}
 
-    ' Scrive il testo in chiaro e lo cripta in .dat1 con la chiave che usa il programma.
-    Private Shared Function CaricaCalibrazione(chiavi As IEnumerable(Of String)) As Boolean
-        Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(dir)
+    ' azione(cartella) con i file della configurazione di calibrazione in una cartella temporanea.
+    Private Shared Function ConCalibrazioneIn(Of T)(azione As Func(Of String, T)) As T
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
         Dim salvati = {FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT, FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1}
         Try
-            Dim testo = "[info]" & vbCrLf & "version=v.9.9" & vbCrLf & "[parametri]" & vbCrLf
-            For Each c In chiavi
-                testo &= c & "=" & If(c Like "flag_*", "True", "77") & vbCrLf
-            Next
-            File.WriteAllText(Path.Combine(dir, "chiaro.txt"), testo)
             FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT = Path.Combine(dir, "c.dat")
             FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1 = Path.Combine(dir, "c.dat1")
-            Assert.True(CreaFileCriptatoDaFile_DAT1(Path.Combine(dir, "chiaro.txt"), FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1, GenerateKey()))
-            prmConfigCalibrazione = Nothing
-            Return Load_Config_Calibrazione_Criptato()
+            Return azione(dir)
         Finally
             FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT = salvati(0)
             FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1 = salvati(1)
             Directory.Delete(dir, True)
         End Try
+    End Function
+
+    ' Scrive il testo in chiaro e lo cripta in .dat1 con la chiave che usa il programma.
+    Private Shared Function CaricaCalibrazione(chiavi As IEnumerable(Of String)) As Boolean
+        Return ConCalibrazioneIn(Function(dir)
+                                     Dim testo = "[info]" & vbCrLf & "version=v.9.9" & vbCrLf & "[parametri]" & vbCrLf
+                                     For Each c In chiavi
+                                         testo &= c & "=" & If(c Like "flag_*", "True", "77") & vbCrLf
+                                     Next
+                                     File.WriteAllText(Path.Combine(dir, "chiaro.txt"), testo)
+                                     Assert.True(CreaFileCriptatoDaFile_DAT1(Path.Combine(dir, "chiaro.txt"), FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1, GenerateKey()))
+                                     prmConfigCalibrazione = Nothing
+                                     Return Load_Config_Calibrazione_Criptato()
+                                 End Function)
     End Function
 
     <Fact>
@@ -146,22 +152,14 @@ Public Class RegoleAvvio
 
     <Fact>
     Public Sub Calibrazione_SalvataERiletta()
-        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
-        Dim salvati = {FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT, FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1}
-        Try
-            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT = Path.Combine(dir, "c.dat")
-            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1 = Path.Combine(dir, "c.dat1")
-            Assert.True(Load_Config_Calibrazione_Criptato()) ' nessun file: i default
-            prmConfigCalibrazione.ottiche_aperte = "190,180,170,160"
-            Assert.True(Create_File_Config_Calibrazione_Criptato())
-            prmConfigCalibrazione = Nothing
-            Assert.True(Load_Config_Calibrazione_Criptato())
-            Assert.Equal("190,180,170,160", prmConfigCalibrazione.ottiche_aperte)
-        Finally
-            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT = salvati(0)
-            FILE_CONFIG_CALIBRAZIONE_CRIPTATO_DAT1 = salvati(1)
-            Directory.Delete(dir, True)
-        End Try
+        Assert.Equal("190,180,170,160", ConCalibrazioneIn(Function(dir)
+                                                              Assert.True(Load_Config_Calibrazione_Criptato()) ' nessun file: i default
+                                                              prmConfigCalibrazione.ottiche_aperte = "190,180,170,160"
+                                                              Assert.True(Create_File_Config_Calibrazione_Criptato())
+                                                              prmConfigCalibrazione = Nothing
+                                                              Assert.True(Load_Config_Calibrazione_Criptato())
+                                                              Return prmConfigCalibrazione.ottiche_aperte
+                                                          End Function))
     End Sub
 
     <Fact>
