@@ -36,19 +36,28 @@ Namespace BrateviaClassLibrary
             Return True
         End Function
 
+        ' Decripta il file .DAT (IV in testa) e ne copia i byte in destinazione; le eccezioni le gestisce il chiamante
+        Private Sub Decripta(ByVal sInputFilename As String, ByVal destinazione As Stream)
+            Using aesAlg As Aes = CreaAes()
+                Using fsInputFile As New FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
+                    Dim iv(15) As Byte
+                    If fsInputFile.Read(iv, 0, iv.Length) <> iv.Length Then Throw New InvalidDataException("IV mancante")
+                    aesAlg.IV = iv
+                    Using cryptostream As New CryptoStream(fsInputFile, aesAlg.CreateDecryptor(), CryptoStreamMode.Read)
+                        cryptostream.CopyTo(destinazione)
+                    End Using
+                End Using
+            End Using
+        End Sub
+
         ' Legge e decripta il file .DAT come testo (UTF-8, come StreamReader in LeggiFileCriptato_DAT1)
         Public Function LeggiFileCriptato_DAT(ByVal sInputFilename As String, ByRef sTestoInChiaro As String) As Boolean
             Try
-                Using aesAlg As Aes = CreaAes()
-                    Using fsInputFile As New FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
-                        Dim iv(15) As Byte
-                        If fsInputFile.Read(iv, 0, iv.Length) <> iv.Length Then Return False
-                        aesAlg.IV = iv
-                        Using cryptostream As New CryptoStream(fsInputFile, aesAlg.CreateDecryptor(), CryptoStreamMode.Read)
-                            Using fsinput As New StreamReader(cryptostream)
-                                sTestoInChiaro = fsinput.ReadToEnd
-                            End Using
-                        End Using
+                Using dati As New MemoryStream()
+                    Decripta(sInputFilename, dati)
+                    dati.Position = 0
+                    Using fsinput As New StreamReader(dati)
+                        sTestoInChiaro = fsinput.ReadToEnd
                     End Using
                 End Using
                 Return True
@@ -68,23 +77,12 @@ Namespace BrateviaClassLibrary
             Return False
         End Function
 
-        ' Cripta un testo (UTF-8) nel file .DAT
-        Public Function CreaFileCriptatoDaTesto_DAT(ByVal sTesto As String, ByVal sOutputFilename As String) As Boolean
-            Try
-                Return ScriviCriptato(New UTF8Encoding(False).GetBytes(If(sTesto, "")), sOutputFilename)
-            Catch ex As Exception
-                Debug.WriteLine("CreaFileCriptatoDaTesto_DAT: " & ex.Message)
-            End Try
-            Return False
-        End Function
-
-        ' Decripta il file .DAT in un file di testo (StreamWriter, come CreaFileDecriptato_DAT1)
+        ' Decripta il file .DAT nel file dato, byte per byte (come CreaFileDecriptato_DAT1)
         Public Function CreaFileDecriptato_DAT(ByVal sInputFilename As String, ByVal sOutputFilename As String) As Boolean
             Try
-                Dim sTesto As String = ""
-                If Not LeggiFileCriptato_DAT(sInputFilename, sTesto) Then Return False
-                Using fsOutputFile As New StreamWriter(sOutputFilename)
-                    fsOutputFile.Write(sTesto)
+                Using dati As New MemoryStream()
+                    Decripta(sInputFilename, dati)
+                    File.WriteAllBytes(sOutputFilename, dati.ToArray())
                 End Using
                 Return True
             Catch ex As Exception
