@@ -2477,6 +2477,9 @@ Public Class FormLettoreCalibrazione
 #Region "EVENTI FORM"
 
     Private Sub FormLettoreCalibrazione_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        ' Closed by the operator (title bar) before CHIUDI_FORM: the steps already passed may have
+        ' left OK, but the calibration did not end, as with ANNULLA.
+        If stato_automa <> StatiCalibra.CHIUDI_FORM Then risultato = CODICI_RESULT_COLLAUDO.ABORT
         ' The form is disposed as soon as it closes, so each calibration needs a new instance.
         MyBase.Dispose()
     End Sub

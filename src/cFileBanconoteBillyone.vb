@@ -242,7 +242,8 @@ Public Class cFileBanconoteBillyone
                 If s.Trim.ToUpper Like "*BAN_ID*" Then
                     Dim i As Integer
                     i = InStr(s.ToUpper, "BAN_ID")
-                    sTag = s.Substring(0, i - 1)
+                    ' Upper case, as the lines it is matched against below.
+                    sTag = s.Substring(0, i - 1).ToUpper
                     Exit For
                 End If
 

@@ -67,6 +67,22 @@ Public Class LavoriCalibrazioneEBanconote
     End Sub
 
     <Fact>
+    Public Sub CalibrazioneCompleta_ChiusaDallaBarraDelTitolo_Abort()
+        Using l As New LettoreDiProva("--ritardo_carta", "800", "--regolazione_ms", "200")
+            Dim f As New FormLettoreCalibrazione()
+            Dim esito As Integer, clic = 0
+            Dim ok = Modale(f, Sub()
+                                   If Not f.ButtonOk.Enabled Then Return
+                                   clic += 1
+                                   If clic = 1 Then f.ButtonOk.PerformClick() Else f.Close() ' chiusa alla richiesta di togliere la carta
+                               End Sub,
+                            Function() f.StartCalibrazione(l.Lettore, esito, ConfigPredefinita(), False, False, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2))
+            Assert.False(ok)
+            Assert.Equal(CODICI_RESULT_COLLAUDO.ABORT, CType(esito, CODICI_RESULT_COLLAUDO))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CalibrazioneParziale_VerFixOtt_ScriveInFlashLeCorrentiMisurate()
         Using l As New LettoreDiProva(), f As New FormMain()
             GetType(FormMain).GetField("objLettore", NASCOSTO).SetValue(f, l.Lettore)

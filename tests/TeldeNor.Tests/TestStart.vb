@@ -130,10 +130,10 @@ Public Class RegoleStart
     End Sub
 
     <Fact>
-    Sub FileBanconota_ChiaviMinuscole_Letto()
+    Sub FileBanconota_ChiaviMinuscoleConPrefisso_Letto()
         Dim f = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".txt")
         LavoriStart.FileBanconota(f, 3, 20, 1)
-        File.WriteAllText(f, File.ReadAllText(f).ToLower())
+        File.WriteAllLines(f, File.ReadAllLines(f).Select(Function(r) "eu20_" & r.ToLower()))
         Try
             Dim b As New cFileBanconoteBillyone(f)
             Assert.True(b.Refresh())
