@@ -42,15 +42,29 @@ Public Class LavoriCalibrazioneEBanconote
         End Using
     End Function
 
+    ' Calibrazione completa ARM2 sul lettore l; a ogni tick con OK abilitato alOk(n) fa l'n-esima
+    ' risposta dell'operatore.
+    Private Shared Function Completa(l As LettoreDiProva, f As FormLettoreCalibrazione, alOk As Action(Of Integer), ByRef esito As Integer) As Boolean
+        Dim clic = 0, risultato As Integer
+        Dim ok = Modale(f, Sub()
+                               If Not f.ButtonOk.Enabled Then Return
+                               clic += 1
+                               alOk(clic)
+                           End Sub,
+                        Function() f.StartCalibrazione(l.Lettore, risultato, ConfigPredefinita(), False, False, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2))
+        esito = risultato
+        Return ok
+    End Function
+
     <Fact>
     Public Sub CalibrazioneCompleta_CartaEOk_ValoriScrittiERiletti()
         Using l As New LettoreDiProva("--ritardo_carta", "800", "--regolazione_ms", "200")
             Dim f As New FormLettoreCalibrazione()
             Dim esito As Integer, clic = 0
-            Dim ok = Modale(f, Sub()
-                                   If f.ButtonOk.Enabled Then f.ButtonOk.PerformClick() : clic += 1
-                               End Sub,
-                            Function() f.StartCalibrazione(l.Lettore, esito, ConfigPredefinita(), False, False, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2))
+            Dim ok = Completa(l, f, Sub(n)
+                                        clic = n
+                                        f.ButtonOk.PerformClick()
+                                    End Sub, esito)
             Assert.True(ok, "esito " & esito)
             Assert.Equal(2, clic) ' carta inserita, poi lettore vuoto
 
@@ -70,13 +84,10 @@ Public Class LavoriCalibrazioneEBanconote
     Public Sub CalibrazioneCompleta_ChiusaDallaBarraDelTitolo_Abort()
         Using l As New LettoreDiProva("--ritardo_carta", "800", "--regolazione_ms", "200")
             Dim f As New FormLettoreCalibrazione()
-            Dim esito As Integer, clic = 0
-            Dim ok = Modale(f, Sub()
-                                   If Not f.ButtonOk.Enabled Then Return
-                                   clic += 1
-                                   If clic = 1 Then f.ButtonOk.PerformClick() Else f.Close() ' chiusa alla richiesta di togliere la carta
-                               End Sub,
-                            Function() f.StartCalibrazione(l.Lettore, esito, ConfigPredefinita(), False, False, CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2))
+            Dim esito As Integer
+            Dim ok = Completa(l, f, Sub(n)
+                                        If n = 1 Then f.ButtonOk.PerformClick() Else f.Close() ' chiusa alla richiesta di togliere la carta
+                                    End Sub, esito)
             Assert.False(ok)
             Assert.Equal(CODICI_RESULT_COLLAUDO.ABORT, CType(esito, CODICI_RESULT_COLLAUDO))
         End Using
