@@ -458,7 +458,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             ' The frame is LEGGI_PARAMETRI, then a 4-hex-digit address, then a 2-hex-digit byte
             ' count. For example, address 0200 with 3 bytes gives "02020003". num_byte must stay
             ' within 0 to 255, or the count takes more than two digits.
@@ -512,7 +512,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = FACTORY_ANALOGICA
             msgTx.sData = ANALOG_SUB_LEGGI_DIPSWITCH
             If objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
@@ -537,7 +537,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = FACTORY_ANALOGICA
             ' The request is subcommand 15, then the step sent as passo + 1, then the current as 4
             ' hex digits. For example, passo 0 with corrente 550 gives "15010226". The reply must
@@ -570,7 +570,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = LEGGI_STATO_AUTOMA
             msgTx.num_max_retry = 1
             msgTx.rx_timeout_ms = 100
@@ -595,7 +595,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = FACTORY_ANALOGICA
             msgTx.sData = ANALOG_SUB_STATO_CALIBRA
             msgTx.rx_timeout_ms = 200
@@ -621,7 +621,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = FACTORY_ANALOGICA
             msgTx.sData = ANALOG_SUB_READ_VLOG
             If objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
@@ -688,7 +688,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = FACTORY_ANALOGICA
             If flagAvanti Then
                 msgTx.sData = ANALOG_SUB_MOTORE_FORW
@@ -731,7 +731,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = RESET_TENTATIVI_ANTIFRODE
             If objCCTalk.TxCommand(msgTx) Then Return True
         Catch ex As Exception
@@ -782,7 +782,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = LEGGI_TENSIONI_ISTANTANEE
             msgTx.sData = ""
             msgTx.rx_timeout_ms = 100
@@ -812,7 +812,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = FACTORY_ANALOGICA
             ' The request is ANALOG_SUB_LEGGI_CORRENTI_ISTA (07), then start step
             ' IND_CORRENTI_ISTA_PASSO17 (11), then NUM_PASSI_OTTICHE (04): four steps starting
@@ -848,7 +848,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = FACTORY_ANALOGICA
             ' Same layout as the optics read: sub 07, start at IND_CORRENTI_ISTA_PASSO1 (01), and
             ' NUM_PASSI_SENSORI (hex 10) for 16 steps. That needs 32 bytes.
@@ -926,7 +926,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "01"
+            msgTx.header = CCTALK_HEADER.RESET_DEVICE
             Return objCCTalk.TxCommand(msgTx)
         Catch ex As Exception
             log.Err("Tx_CCTalk_Reset: " & ex.ToString)
@@ -982,7 +982,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = SUB_REQ_ERROR_MASK
             msgTx.num_max_retry = 2
             If objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
@@ -1038,7 +1038,7 @@ Public Class CLettoreBanconote
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgRx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = "13"
             msgTx.num_max_retry = 2
             msgTx.rx_timeout_ms = 200
@@ -1145,7 +1145,7 @@ Public Class CLettoreBanconote
                 Dim msgTx As CMyCCTalk.tCCTalkMsg
                 msgTx = New CMyCCTalk.tCCTalkMsg
                 msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-                msgTx.header = "FF"
+                msgTx.header = CCTALK_HEADER.FACTORY_COMAND
                 ' 0405 is FACTORY_ANALOGICA followed by ANALOG_SUB_LEGGI_TENSIONE_PASSO.
                 msgTx.sData = "0405" & HexConv(passo, 2, False)
                 msgTx.num_max_retry = num_max_retry
@@ -1188,7 +1188,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.sData = "2100"
             If Not objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
                 log.Err("Tx_CCTalk_Leggi_Scan_Length: res=" & result_comunicazione.ToString)
@@ -1215,7 +1215,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             ' The LED code is appended as a decimal digit after "04C30", so BLU gives "04C303".
             ' QUALE_LED values must stay between 0 and 9 to keep that a two-digit field.
             msgTx.sData = "04C30" & CInt(come)
@@ -1241,7 +1241,7 @@ Public Class CLettoreBanconote
                 Dim msgTx As CMyCCTalk.tCCTalkMsg
                 msgTx = New CMyCCTalk.tCCTalkMsg
                 msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-                msgTx.header = "FF"
+                msgTx.header = CCTALK_HEADER.FACTORY_COMAND
                 msgTx.sData = "0408" & Hex(i).PadLeft(2, "0"c)
                 msgTx.rx_timeout_ms = 200
                 msgTx.num_max_retry = 2
@@ -1279,7 +1279,7 @@ Public Class CLettoreBanconote
             Dim msgTx As CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = SUB_REQ_STATISTICHE_ERRORI
             If objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
                 ' Five 2-byte counters sit at offsets 0, 2, 4, 6 and 8, in the order they are
@@ -1400,7 +1400,7 @@ Public Class CLettoreBanconote
             msgRx = New CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = SUB_REQ_STORICO_ERRORI
             msgTx.rx_timeout_ms = 500
 
@@ -1487,7 +1487,7 @@ Public Class CLettoreBanconote
             msgRx = New CMyCCTalk.tCCTalkMsg()
             msgTx = New CMyCCTalk.tCCTalkMsg()
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = SUB_RESET_STORICO_ERRORI
 
             If Me.objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
@@ -1510,7 +1510,7 @@ Public Class CLettoreBanconote
             msgTx = New CMyCCTalk.tCCTalkMsg()
             msgRx = New CMyCCTalk.tCCTalkMsg()
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = SUB_REQ_COUNTER_ACCENSIONI
 
             If Not Me.objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
@@ -1553,7 +1553,7 @@ Public Class CLettoreBanconote
                 msgRx = New CMyCCTalk.tCCTalkMsg()
                 msgTx = New CMyCCTalk.tCCTalkMsg()
                 msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-                msgTx.header = "FF"
+                msgTx.header = CCTALK_HEADER.FACTORY_COMAND
                 msgTx.sData = "0AC0"
                 If TxCommandTunnel(msgTx, msgRx, result_comunicazione) Then
                     If msgRx.numByteData > 0 Then
@@ -1598,7 +1598,7 @@ Public Class CLettoreBanconote
                 msgRx = New CMyCCTalk.tCCTalkMsg()
                 msgTx = New CMyCCTalk.tCCTalkMsg()
                 msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-                msgTx.header = "FF"
+                msgTx.header = CCTALK_HEADER.FACTORY_COMAND
                 msgTx.sData = "0AD003000000"
                 If TxCommandTunnel(msgTx, msgRx, result_comunicazione) Then
                     ' A reply shorter than 3 bytes, such as a lone ACK_TUNNEL, is retried. The
@@ -1649,7 +1649,7 @@ Public Class CLettoreBanconote
                 msgRx = New CMyCCTalk.tCCTalkMsg()
                 msgTx = New CMyCCTalk.tCCTalkMsg()
                 msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-                msgTx.header = "FF"
+                msgTx.header = CCTALK_HEADER.FACTORY_COMAND
                 msgTx.sData = "0AD003000003"
                 If TxCommandTunnel(msgTx, msgRx, result_comunicazione) Then
                     If msgRx.numByteData >= &H3 Then
@@ -1690,7 +1690,7 @@ Public Class CLettoreBanconote
             msgRx = New CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             ' The request goes out with subheader 08; the constant is used here only for its
             ' value.
             msgTx.subheader = CLettoreBanconote.NUM_CORRENTI_OTTICHE
@@ -1728,7 +1728,7 @@ Public Class CLettoreBanconote
             msgRx = New CMyCCTalk.tCCTalkMsg
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.subheader = CLettoreBanconote.SUB_FACTORY_ALL_DATA_BANK_RESET
 
             msgTx.numByteData = 1
