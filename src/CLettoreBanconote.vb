@@ -817,7 +817,7 @@ Public Class CLettoreBanconote
             ' The request is ANALOG_SUB_LEGGI_CORRENTI_ISTA (07), then start step
             ' IND_CORRENTI_ISTA_PASSO17 (11), then NUM_PASSI_OTTICHE (04): four steps starting
             ' from 17.
-            msgTx.sData = "071104"
+            msgTx.sData = ANALOG_SUB_LEGGI_CORRENTI_ISTA & IND_CORRENTI_ISTA_PASSO17 & NUM_PASSI_OTTICHE
             msgTx.rx_timeout_ms = 100
             msgTx.num_max_retry = 2
             If objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
@@ -852,7 +852,7 @@ Public Class CLettoreBanconote
             msgTx.subheader = FACTORY_ANALOGICA
             ' Same layout as the optics read: sub 07, start at IND_CORRENTI_ISTA_PASSO1 (01), and
             ' NUM_PASSI_SENSORI (hex 10) for 16 steps. That needs 32 bytes.
-            msgTx.sData = "070110"
+            msgTx.sData = ANALOG_SUB_LEGGI_CORRENTI_ISTA & IND_CORRENTI_ISTA_PASSO1 & NUM_PASSI_SENSORI
             msgTx.rx_timeout_ms = 100
             msgTx.num_max_retry = 2
             If objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
@@ -1147,7 +1147,7 @@ Public Class CLettoreBanconote
                 msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
                 msgTx.header = CCTALK_HEADER.FACTORY_COMAND
                 ' 0405 is FACTORY_ANALOGICA followed by ANALOG_SUB_LEGGI_TENSIONE_PASSO.
-                msgTx.sData = "0405" & HexConv(passo, 2, False)
+                msgTx.sData = FACTORY_ANALOGICA & ANALOG_SUB_LEGGI_TENSIONE_PASSO & HexConv(passo, 2, False)
                 msgTx.num_max_retry = num_max_retry
                 msgTx.rx_timeout_ms = rx_timeout_ms
                 ' Only the first frame carries the current, plus one gain byte for step 17 when
