@@ -1691,9 +1691,8 @@ Public Class CLettoreBanconote
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
             msgTx.header = CCTALK_HEADER.FACTORY_COMAND
-            ' The request goes out with subheader 08; the constant is used here only for its
-            ' value.
-            msgTx.subheader = CLettoreBanconote.NUM_CORRENTI_OTTICHE
+            ' The request goes out with subheader 08.
+            msgTx.subheader = "08"
 
             If objCCTalk.TxCommand(msgTx, msgRx, res) Then
                 If Not ((msgRx.numByteData > 0)) Then
