@@ -1878,11 +1878,11 @@ Public Class CLettoreBanconote
                                               ByRef cod_ritorno As Integer, _
                                                Optional ByVal flagEnConfirmFlash As Boolean = True _
                                               ) As Boolean
-        Dim t As Byte
+        Dim tensione As Byte
         Try
-            Dim v(0) As Integer
-            v(0) = 550
-            Dim b(0) As Byte
+            Dim correnti(0) As Integer
+            correnti(0) = 550
+            Dim dati_da_scrivere(0) As Byte
             gain = 1
             Dim esito As Boolean
             Dim corr As Integer
@@ -1891,24 +1891,24 @@ Public Class CLettoreBanconote
             ' Gain doubles on each pass: 1, 2, 4, 8, 16. If none passes, gain ends at 32, which
             ' still fits in a Byte.
             Do While gain <= 16
-                b(0) = gain
+                dati_da_scrivere(0) = gain
                 ' Each trial gain is written without flash confirm. Only the final result is
                 ' confirmed, below, when flagEnConfirmFlash is set.
-                If Not Tx_CCTalk_Scrivi_Parametri(IND_ARM2_GUADAGNO_OP_AMP, 1, b, False) Then
+                If Not Tx_CCTalk_Scrivi_Parametri(IND_ARM2_GUADAGNO_OP_AMP, 1, dati_da_scrivere, False) Then
                     cod_ritorno = 39
                     log.Err("Calibrazione_Guadagno_AF: Tx_CCTalk_Scrivi_Parametri=false")
                     Return False
                 End If
                 Aspetta(200)
                 esito = False
-                For i = 0 To UBound(v)
-                    corr = v(i)
-                    If Not Tx_CCTalk_Set_Corrente_Leggi_Tensione_AF(corr, t, cod_ritorno) Then
+                For i = 0 To UBound(correnti)
+                    corr = correnti(i)
+                    If Not Tx_CCTalk_Set_Corrente_Leggi_Tensione_AF(corr, tensione, cod_ritorno) Then
                         log.Err("Calibrazione_Guadagno_AF: Tx_CCTalk_Set_Corrente_Leggi_Tensione_AF=false")
                         Return False
                     End If
-                    log.Msg("gain=" & gain & "; i=" & v(i) & "; v=" & t, 1)
-                    If t < 100 Then
+                    log.Msg("gain=" & gain & "; i=" & correnti(i) & "; v=" & tensione, 1)
+                    If tensione < 100 Then
                         esito = True
                         Exit For
                     End If
