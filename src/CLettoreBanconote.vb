@@ -1848,8 +1848,8 @@ Public Class CLettoreBanconote
             ' This is the same address as IND_PRESENZA_MAGNETICO. Only a byte equal to 1 counts as
             ' present.
             Dim indirizzo As Long = Val("&H0376")
-            Dim ss As String = HexConv(indirizzo, 4, False)
-            Dim flagEsito As Boolean = Me.Tx_CCTalk_Leggi_Parametri(ss, 1, dati_da_leggere)
+            Dim sIndirizzo As String = HexConv(indirizzo, 4, False)
+            Dim flagEsito As Boolean = Me.Tx_CCTalk_Leggi_Parametri(sIndirizzo, 1, dati_da_leggere)
             If flagEsito = False Then
                 log.Err("Tx_CCTalk_Leggi_Presenza_Magnetico: Tx_CCTalk_Leggi_Parametri=false")
                 Return False
