@@ -1419,11 +1419,11 @@ Public Class CLettoreBanconote
             ' used records and finds the one with the smallest counter.
             Dim iElementMinReset As Integer = -1
             Dim num_eventi_registrati As Integer = 0
-            Dim codici_erroi(15) As Byte
+            Dim codici_errori(15) As Byte
             Dim counter_reset(15) As Long
             For k As Integer = 0 To 15
 
-                codici_erroi(k) = msgRx.bufferData(k * 3)
+                codici_errori(k) = msgRx.bufferData(k * 3)
                 counter_reset(k) = NumeroDaBufferStartNumByte(msgRx.bufferData, (k * 3) + 1, 2, False)
                 If counter_reset(k) > 0 Then
                     num_eventi_registrati += 1
@@ -1446,7 +1446,7 @@ Public Class CLettoreBanconote
             For k As Integer = 0 To 15
                 ' Every record, used or not, goes into the raw log as "code,counter;". Only used
                 ' records get a line in the described list.
-                sLogStoricoErrori &= codici_erroi(index_top_value) & "," & counter_reset(index_top_value) & ";"
+                sLogStoricoErrori &= codici_errori(index_top_value) & "," & counter_reset(index_top_value) & ";"
                 If (counter_reset(index_top_value) > 0) Then
                     Dim sDescrizione As String = ""
 
@@ -1454,10 +1454,10 @@ Public Class CLettoreBanconote
                     ' of mask 2. For example, code 5 gives mask 1 bit 4 (&H10) and code 34 gives
                     ' mask 2 bit 1 (&H2). A code of 0 matches no mask and leaves the description
                     ' empty.
-                    If (codici_erroi(index_top_value) > 32) Then
-                        ConvertErrMask2((codici_erroi(index_top_value)) - 1 - 32, sDescrizione, , False)
+                    If (codici_errori(index_top_value) > 32) Then
+                        ConvertErrMask2((codici_errori(index_top_value)) - 1 - 32, sDescrizione, , False)
                     Else
-                        ConvertErrMask1(codici_erroi(index_top_value) - 1, sDescrizione, , False)
+                        ConvertErrMask1(codici_errori(index_top_value) - 1, sDescrizione, , False)
                     End If
                     sDescrizione = sDescrizione.Replace("ER_MASK_", "")
                     sDescrizione = sDescrizione.Replace("ER_MASK2_", "")
@@ -1465,7 +1465,7 @@ Public Class CLettoreBanconote
 
                     If IsEmpty(sListaErroriConDescrizione) = False Then sListaErroriConDescrizione &= vbNewLine
                     sListaErroriConDescrizione &= "reset " & counter_reset(index_top_value) & ": " & sDescrizione & _
-                        " (" & codici_erroi(index_top_value) & ")"
+                        " (" & codici_errori(index_top_value) & ")"
                 End If
                 index_top_value = (index_top_value + 1) Mod 16
             Next
@@ -1795,7 +1795,7 @@ Public Class CLettoreBanconote
         Return False
     End Function
 
-    Public Function Tx_CCTalk_Scrivi_Parametro_Checksum_vs_Crc16(ByVal tipo_checksumn As Integer, ByVal flag_conferma_flash As Boolean) As Boolean
+    Public Function Tx_CCTalk_Scrivi_Parametro_Checksum_vs_Crc16(ByVal tipo_checksum As Integer, ByVal flag_conferma_flash As Boolean) As Boolean
         Try
             Dim flagEsito As Boolean = False
             Dim dati_da_scrivere() As Byte = New Byte(0) {}
@@ -1805,8 +1805,8 @@ Public Class CLettoreBanconote
             If flagEsito Then
                 log.Msg("Valore attuale parametro 0x020F = 0x" & Hex(dati_da_scrivere(0)).PadLeft(2, "0"c), True)
                 dati_da_scrivere(0) = 0
-                ' Only tipo_checksumn = 1 writes 1; every other value writes 0.
-                If tipo_checksumn = 1 Then
+                ' Only tipo_checksum = 1 writes 1; every other value writes 0.
+                If tipo_checksum = 1 Then
                     dati_da_scrivere(0) = 1
                 End If
                 flagEsito = Me.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_CHECKSUM_TYPE, 1, dati_da_scrivere, flag_conferma_flash)
