@@ -841,7 +841,7 @@ Public Class FormUpgradeFw
                         retry_automa += 1
                         ' This is the first failure plus three retries, 100 ms apart, before the
                         ' transfer is abandoned.
-                        If retry_automa > 3 Then
+                        If retry_automa > MAX_RETRY_TX_NEXT_LINE Then
                             stato_automa_upg_syle = STATI_AUTOMA_UPG_TUNNEL.FINE_ERROR
                             risultato = RISULTATO_UPGRADE.ERRORE_COMUNICAZIONE
                         Else
@@ -863,7 +863,7 @@ Public Class FormUpgradeFw
                         Dim msgRx As New CMyCCTalk.tCCTalkMsg
                         Dim msgTx As New CMyCCTalk.tCCTalkMsg
                         msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-                        msgTx.header = "FF"
+                        msgTx.header = CCTALK_HEADER.FACTORY_COMAND
                         msgTx.sData = "0AEA00"
                         Dim result_comunicazione As CMyCCTalk.RISULTATO_COMUNICAZIONE
                         If TxCommandTunnel(msgTx, msgRx, result_comunicazione) Then
@@ -1146,7 +1146,7 @@ Public Class FormUpgradeFw
         Try
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "01"
+            msgTx.header = CCTALK_HEADER.RESET_DEVICE
             Return objCCTalk.TxCommand(msgTx)
         Catch ex As Exception
             log.Err("Tx_CCTalk_Reset: " + ex.ToString)
@@ -1156,7 +1156,7 @@ Public Class FormUpgradeFw
 
     Private Function Tx_CCTalk_Cmd_Upgrade() As Boolean
         Try
-            If objCCTalk.SendComandoFactory("06", "", "", 500, False, 0) Then
+            If objCCTalk.SendComandoFactory(CLettoreBanconote.FACTORY_UPGRADE, "", "", 500, False, 0) Then
                 Return True
             End If
             log.Err("Tx_CCTalk_Cmd_Upgrade=false")
@@ -1173,7 +1173,7 @@ Public Class FormUpgradeFw
             Dim msgRx As New CMyCCTalk.tCCTalkMsg
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "C5"
+            msgTx.header = CCTALK_HEADER.CALCULATE_ROM_CHECKSUM
             If objCCTalk.TxCommand(msgTx, msgRx, result_rx_Cct) Then
                 If msgRx.numByteData >= 2 Then
                     ' Two data bytes become four hex digits, each padded to two. For example,
@@ -1191,7 +1191,7 @@ Public Class FormUpgradeFw
 
     Private Function Tx_CCTalk_Set_Protocollo_Con_Chksum() As Boolean
         Try
-            If objCCTalk.SendComandoFactory("25", "00", "", 500, False, 5) Then
+            If objCCTalk.SendComandoFactory(CLettoreBanconote.SEL_CCT_TYPE, CLettoreBanconote.CCT_CHKSUM, "", 500, False, 5) Then
                 Return True
             End If
         Catch ex As Exception
@@ -1216,11 +1216,11 @@ Public Class FormUpgradeFw
             For i As Integer = 0 To 1
                 ' Only 9600 is tested. Any other requested rate sends the 38400 setting.
                 If baud_desiderata = 9600 Then
-                    If objCCTalk.SendComandoFactory("20", "00", "", 500, False, 0) Then
+                    If objCCTalk.SendComandoFactory(CLettoreBanconote.CAMBIO_BAUD_CCT, CLettoreBanconote.CAMBIO_BAUD_9600, "", 500, False, 0) Then
                         result = True
                     End If
                 Else
-                    If objCCTalk.SendComandoFactory("20", "01", "", 500, False, 0) Then
+                    If objCCTalk.SendComandoFactory(CLettoreBanconote.CAMBIO_BAUD_CCT, CLettoreBanconote.CAMBIO_BAUD_38400, "", 500, False, 0) Then
                         result = True
                     End If
                 End If
@@ -1295,7 +1295,7 @@ Public Class FormUpgradeFw
             Dim msgRx As New CMyCCTalk.tCCTalkMsg
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.sData = "0AD003000002"
             If TxCommandTunnel(msgTx, msgRx, result_comunicazione) Then
                 If msgRx.numByteData >= 3 Then
@@ -1323,7 +1323,7 @@ Public Class FormUpgradeFw
             Dim msgRx As New CMyCCTalk.tCCTalkMsg
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.sData = "0AD003000003"
             If TxCommandTunnel(msgTx, msgRx, result_comunicazione) Then
                 If msgRx.numByteData >= 3 Then
@@ -1349,7 +1349,7 @@ Public Class FormUpgradeFw
         Try
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.sData = "0AE000"
             ' Five attempts, 50 ms apart.
             For i As Integer = 1 To 5
@@ -1371,7 +1371,7 @@ Public Class FormUpgradeFw
             Dim msgRx As New CMyCCTalk.tCCTalkMsg
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.sData = "0AD003000001"
             If TxCommandTunnel(msgTx, msgRx, result_comunicazione) Then
                 If msgRx.numByteData >= 3 Then
@@ -1408,7 +1408,7 @@ Public Class FormUpgradeFw
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             Dim result_comunicazione As CMyCCTalk.RISULTATO_COMUNICAZIONE
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "FF"
+            msgTx.header = CCTALK_HEADER.FACTORY_COMAND
             msgTx.sData = "0AE1" + byteCount + sLinea
             msgTx.rx_timeout_ms = 1000
             msgTx.num_max_retry = 3
