@@ -399,11 +399,11 @@ Public Class FormUpgradeFw
                         End If
                     End If
                 Case STATI_AUTOMA_UPG_MAIN.TX_CAMBIA_BAUD
-                    ' Here errore is True when the baud switch succeeds or is skipped, and False
+                    ' Here ok is True when the baud switch succeeds or is skipped, and False
                     ' when it fails. True leads on to TX_NEXT_LINE. False stays in this state and
                     ' retries on the next tick, for MAX_RETRY_TX_CAMBIA_A_38400 = 3 attempts in
                     ' all.
-                    Dim errore As Boolean = True
+                    Dim ok As Boolean = True
                     If flag_cambia_baud_38400 Then
                         Aspetta(100)
                         ' The monitor must accept the 38400 command while the port is still at
@@ -415,17 +415,17 @@ Public Class FormUpgradeFw
                             Else
                                 log.Err("SettaBaudSeriale(38400): failed!")
                                 risultato = RISULTATO_UPGRADE.ERRORE_SERIALE
-                                errore = False
+                                ok = False
                             End If
                         Else
                             log.Err("Tx_Monitor_Baud38400(38400): failed!")
                             risultato = RISULTATO_UPGRADE.ERRORE_COMUNICAZIONE
-                            errore = False
+                            ok = False
                         End If
                     Else
                         log.Msg("Attenzione! flag_cambia_baud_38400=" & flag_cambia_baud_38400, True)
                     End If
-                    If errore Then
+                    If ok Then
                         indiceLinea = 0
                         retry_automa = 0
                         stato_automa_upg = STATI_AUTOMA_UPG_MAIN.TX_NEXT_LINE
@@ -684,9 +684,9 @@ Public Class FormUpgradeFw
                         ' A .DAT1 file is decrypted into one string and split into lines. A .hex
                         ' file is read as plain lines.
                         If tipo_file_aggiornamento.ToUpper = ".DAT1" Then
-                            Dim chiave As String = ""
-                            If LeggiFileCriptato(nome_file_upgrade, chiave) Then
-                                If SplitTestoInRighe(chiave, linesUpg) <= 0 Then
+                            Dim testo_in_chiaro As String = ""
+                            If LeggiFileCriptato(nome_file_upgrade, testo_in_chiaro) Then
+                                If SplitTestoInRighe(testo_in_chiaro, linesUpg) <= 0 Then
                                     errore = True
                                     log.Err(String.Format("Lettura File upgrade (.{0}) fallita", tipo_file_aggiornamento))
                                 End If
@@ -824,9 +824,9 @@ Public Class FormUpgradeFw
                     End If
 
                 Case STATI_AUTOMA_UPG_TUNNEL.TX_NEXT_LINE
-                    Dim errore As Boolean = False
-                    errore = Tx_CCTalk_Tunnel_Write_Next_Line(Me.tipo_file_aggiornamento)
-                    If errore Then
+                    Dim ok As Boolean = False
+                    ok = Tx_CCTalk_Tunnel_Write_Next_Line(Me.tipo_file_aggiornamento)
+                    If ok Then
                         retry_automa = 0
                         indiceLinea += 1
                         If indiceLinea > UBound(linesUpg) Then
@@ -1107,10 +1107,10 @@ Public Class FormUpgradeFw
         Try
             While c < numMaxRetry
                 Dim bufferTx() As Byte = New Byte(1 - 1) {&H26}
-                Dim answer_ascii() As Byte = Nothing
-                Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, maxWaitRxMs, answer_ascii)
+                Dim answer_monitor() As Byte = Nothing
+                Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, maxWaitRxMs, answer_monitor)
                 If monitor_ascii_answer.Trim.Length > 0 Then
-                    If answer_ascii(UBound(answer_ascii)) = &H30 Then 'risposta positiva
+                    If answer_monitor(UBound(answer_monitor)) = &H30 Then 'risposta positiva
                         Return True
                     End If
                 End If
