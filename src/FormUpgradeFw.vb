@@ -442,7 +442,7 @@ Public Class FormUpgradeFw
                 ' trailing character is dropped, because the loop stops at Len - 1. An empty line
                 ' makes Asc throw, and the Catch then ends the run with ERRORE.
                 Case STATI_AUTOMA_UPG_MAIN.TX_NEXT_LINE
-                    Dim bufferTx() As Byte = New Byte(2 - 1) {}
+                    Dim bufferTx() As Byte = New Byte(1) {}
                     bufferTx(0) = Asc(Mid(linesUpg(indiceLinea), 1, 1))
                     bufferTx(1) = Asc(Mid(linesUpg(indiceLinea), 2, 1))
                     Dim c As Integer = 2
@@ -1058,7 +1058,7 @@ Public Class FormUpgradeFw
         Try
             sRxAscii = ""
             For i As Integer = 0 To num_retry - 1
-                Dim bufferTx() As Byte = New Byte(1 - 1) {&H56}
+                Dim bufferTx() As Byte = New Byte() {&H56}
                 Dim answer_monitor() As Byte = Nothing
                 Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, 50, answer_monitor, 0)
                 If monitor_ascii_answer.Trim.Length > 0 Then
@@ -1084,7 +1084,7 @@ Public Class FormUpgradeFw
         Try
             ' This makes numMaxRetry attempts in all, 5 by default, each waiting maxWaitRxMs.
             While c < numMaxRetry
-                Dim bufferTx() As Byte = New Byte(1 - 1) {&H58}
+                Dim bufferTx() As Byte = New Byte() {&H58}
                 Dim answer_monitor() As Byte = Nothing
                 Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, maxWaitRxMs, answer_monitor)
                 If monitor_ascii_answer.Trim.Length > 0 Then
@@ -1106,7 +1106,7 @@ Public Class FormUpgradeFw
         Dim c As Integer
         Try
             While c < numMaxRetry
-                Dim bufferTx() As Byte = New Byte(1 - 1) {&H26}
+                Dim bufferTx() As Byte = New Byte() {&H26}
                 Dim answer_monitor() As Byte = Nothing
                 Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, maxWaitRxMs, answer_monitor)
                 If monitor_ascii_answer.Trim.Length > 0 Then
@@ -1125,7 +1125,7 @@ Public Class FormUpgradeFw
     ''' The answer parameter receives the last reply byte even when it is not &amp;H30, so the
     ''' caller can check for MISMATCH. Each line waits up to 3000 ms.
     ''' </summary>
-    Private Function Tx_Monitor_Next_Line_Upg(ByVal bufferTx() As Byte, ByRef answer As Byte)
+    Private Function Tx_Monitor_Next_Line_Upg(ByVal bufferTx() As Byte, ByRef answer As Byte) As Boolean
         Try
             Dim answer_monitor() As Byte = Nothing
             Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, 3000, answer_monitor)
@@ -1267,7 +1267,7 @@ Public Class FormUpgradeFw
         Try
             If objCCTalk.TxCommand(msgTx, msgRx, result_comunicazione) Then
                 If msgRx.numByteData > 0 Then
-                    If msgRx.bufferData(0) = Val("&h80") Then
+                    If msgRx.bufferData(0) = &H80 Then
                         If msgRx.numByteData = 1 Then
                             result_comunicazione = CMyCCTalk.RISULTATO_COMUNICAZIONE.ACK_TUNNEL
                         Else
