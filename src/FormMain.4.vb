@@ -72,18 +72,18 @@ Partial Public Class FormMain
                         ' enables history and calibration and 2.1.8 also enables pulse width.
                         If Confronta_Versioni_U_Monitor(revisione, "=", "2.0") Then
                             infoIdentificazione.tipo_scheda = CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX
-                            If Confronta_Versioni_P_Applicativo_(revisione, ">=", "1.1.1") Then
+                            If Confronta_Versioni_P_Applicativo(revisione, ">=", "1.1.1") Then
                                 infoIdentificazione.flagQuestaVersioneImplementaStorico = True
                                 infoIdentificazione.flagQuestaVersioneImplementaPercentualeMaxCalibAF = True
                             End If
                             infoIdentificazione.sDescrizioneDispositivo = "BillyOne"
                         Else
                             infoIdentificazione.tipo_scheda = CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1
-                            If Confronta_Versioni_P_Applicativo_(revisione, ">=", "2.1.1") Then
+                            If Confronta_Versioni_P_Applicativo(revisione, ">=", "2.1.1") Then
                                 infoIdentificazione.flagQuestaVersioneImplementaStorico = True
                                 infoIdentificazione.flagQuestaVersioneImplementaPercentualeMaxCalibAF = True
                             End If
-                            If Confronta_Versioni_P_Applicativo_(revisione, ">=", "2.1.8") Then
+                            If Confronta_Versioni_P_Applicativo(revisione, ">=", "2.1.8") Then
                                 infoIdentificazione.flagQuestaVersioneImplementaParamPulseWidth = True
                             End If
                             infoIdentificazione.tipo_dispositivo = IIf(flag_presenza_stacker_lettore, ModulePublic.TIPO_DISPOSITIVO_LETTORE.ORY_ONE, ModulePublic.TIPO_DISPOSITIVO_LETTORE.BILLY_ONE)

@@ -296,7 +296,7 @@ Module ModuloUtility
     Public Function Confronta_Versioni_U_Monitor(ByVal sFw_1 As String, ByVal sOperatoreConfronto As String, ByVal sFw_2 As String) As Boolean
         Return (Confronta_Versioni_Fw_U_oppure_P(sFw_1, sOperatoreConfronto, sFw_2, True, ""))
     End Function
-    Public Function Confronta_Versioni_P_Applicativo_(ByVal sFw_1 As String, ByVal sOperatoreConfronto As String, ByVal sFw_2 As String) As Boolean
+    Public Function Confronta_Versioni_P_Applicativo(ByVal sFw_1 As String, ByVal sOperatoreConfronto As String, ByVal sFw_2 As String) As Boolean
         Return (Confronta_Versioni_Fw_U_oppure_P(sFw_1, sOperatoreConfronto, sFw_2, False, "p"))
     End Function
     Public Function Confronta_Versioni_A_Applicativo(ByVal sFw_1 As String, ByVal sOperatoreConfronto As String, ByVal sFw_2 As String) As Boolean

@@ -94,9 +94,9 @@ Public Class RegoleAvvio
         Assert.True(Confronta_Versioni_U_Monitor("U2.0P1.1.1", "=", "2.0"))
         Assert.True(Confronta_Versioni_U_Monitor("U2P1.1.1", "=", "2.0"))
         Assert.False(Confronta_Versioni_U_Monitor("U2.1P1.1.1", "=", "2.0"))
-        Assert.True(Confronta_Versioni_P_Applicativo_("U1.0P2.1.8", ">=", "2.1.8"))
-        Assert.True(Confronta_Versioni_P_Applicativo_("U1.0P2.1.10", ">=", "2.1.8"))
-        Assert.False(Confronta_Versioni_P_Applicativo_("U1.0P2.1.7", ">=", "2.1.8"))
+        Assert.True(Confronta_Versioni_P_Applicativo("U1.0P2.1.8", ">=", "2.1.8"))
+        Assert.True(Confronta_Versioni_P_Applicativo("U1.0P2.1.10", ">=", "2.1.8"))
+        Assert.False(Confronta_Versioni_P_Applicativo("U1.0P2.1.7", ">=", "2.1.8"))
         ' Come per i file ARM3: firmware "A" sotto 4.0.4 o sconosciuto è troppo vecchio.
         Assert.True(Confronta_Versioni_A_Applicativo("U1.0A4.0.3", "<", "4.0.4"))
         Assert.False(Confronta_Versioni_A_Applicativo("U1.0A4.0.10", "<", "4.0.4"))
