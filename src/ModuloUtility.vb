@@ -322,13 +322,13 @@ Module ModuloUtility
                     posB = InStr(sFw(i), sCarattereApplicativo.ToLower)
                 End If
                 Dim posA As Integer = InStr(sFw(i), "u")
-                Dim len_tose As Integer
+                Dim len_versione_u As Integer
                 If flagConfrontaUelseP Then
                     If posB <= 0 Then posB = sFw(i).Length + 1
-                    len_tose = posB - posA - 1
+                    len_versione_u = posB - posA - 1
                     ' For "u1.2p3.4", posA=1 and posB=5, so Substring(1, 3) gives "1.2"; without a
                     ' "u" the text is read from the start.
-                    TmpStr = sFw(i).Substring(posA, len_tose).Trim
+                    TmpStr = sFw(i).Substring(posA, len_versione_u).Trim
                 Else
                     If posB <= 0 Then posB = 0
                     ' InStr is 1-based, so Substring skips the letter itself: "u1.2p3.4" with "p"
