@@ -344,35 +344,35 @@ Module ModulePublic
 
     Public Function Load_Config() As Boolean
         Try
-            Dim k As cIniFiles = New cIniFiles(FILE_CONFIG)
-            Dim fname As String = k.FileName
+            Dim objIniFile As cIniFiles = New cIniFiles(FILE_CONFIG)
+            Dim fname As String = objIniFile.FileName
             With prmConfig
                 'inizializza variabili
                 .valid = False
                 .file_name = fname
                 .file_exist = System.IO.File.Exists(fname)
                 'lingua
-                .language = GetLinguaDaStringa(k.GetString("Opzioni", "Language", ""))
+                .language = GetLinguaDaStringa(objIniFile.GetString("Opzioni", "Language", ""))
 
-                .flag_log_comunicazioni = k.GetBoolean("Admin", "enable_log_comm", False)
-                .flag_enable_controlli_compatibility_all = k.GetBoolean("Admin", "enable_controlli_pacchetto", True)
+                .flag_log_comunicazioni = objIniFile.GetBoolean("Admin", "enable_log_comm", False)
+                .flag_enable_controlli_compatibility_all = objIniFile.GetBoolean("Admin", "enable_controlli_pacchetto", True)
                 ' The port is read as an integer but kept as text; Save_Config converts it back
                 ' with CInt.
-                .num_porta_com = CStr(k.GetInteger("Seriale", "com", 1))
-                .flag_usa_rts_power_on = k.GetBoolean("Seriale", "usa_rts", False)
-                .cct_address = k.GetString("CCTalk", "address", "28")
-                .flag_en_cct_address_automatic_search = k.GetBoolean("CCTalk", "flag_en_cct_address_automatic_search", True)
-                .pacchetto_path_last = k.GetString("Admin", "pacchetto", "")
-                .flag_abilita_tools = k.GetBoolean("Admin", "enable_tools", False)
-                .flag_aggiorna_slow = k.GetBoolean("Admin", "aggiorna_slow", True)
-                .flag_enable_log = k.GetBoolean("Admin", "enable_log", True)
-                .user = k.GetString("Admin", "user", "")
+                .num_porta_com = CStr(objIniFile.GetInteger("Seriale", "com", 1))
+                .flag_usa_rts_power_on = objIniFile.GetBoolean("Seriale", "usa_rts", False)
+                .cct_address = objIniFile.GetString("CCTalk", "address", "28")
+                .flag_en_cct_address_automatic_search = objIniFile.GetBoolean("CCTalk", "flag_en_cct_address_automatic_search", True)
+                .pacchetto_path_last = objIniFile.GetString("Admin", "pacchetto", "")
+                .flag_abilita_tools = objIniFile.GetBoolean("Admin", "enable_tools", False)
+                .flag_aggiorna_slow = objIniFile.GetBoolean("Admin", "aggiorna_slow", True)
+                .flag_enable_log = objIniFile.GetBoolean("Admin", "enable_log", True)
+                .user = objIniFile.GetString("Admin", "user", "")
 
                 ' Super-user mode is always off after loading and is never saved.
                 .flag_enable_super_user = False
                 ' CType does not check the integer against the members of LIVELLI_SENSI_AF, so any
                 ' number from the file is kept.
-                .livello_sens_af = CType(k.GetInteger("Calib", "livello_sens_af", 0), FormLettoreCalibrazione.LIVELLI_SENSI_AF)
+                .livello_sens_af = CType(objIniFile.GetInteger("Calib", "livello_sens_af", 0), FormLettoreCalibrazione.LIVELLI_SENSI_AF)
             End With
 
             prmConfig.valid = True
@@ -386,26 +386,26 @@ Module ModulePublic
 
     Public Function Save_Config() As Boolean
         Try
-            Dim k As cIniFiles = New cIniFiles(FILE_CONFIG)
-            Dim fname As String = k.FileName
+            Dim objIniFile As cIniFiles = New cIniFiles(FILE_CONFIG)
+            Dim fname As String = objIniFile.FileName
             With prmConfig
 
                 ' enable_log_comm, enable_controlli_pacchetto and user are only read by
                 ' Load_Config and are not written here.
-                k.WriteString("Opzioni", "Language", .language.ToString.Trim)
+                objIniFile.WriteString("Opzioni", "Language", .language.ToString.Trim)
 
                 ' CInt throws on a non-numeric port string, which makes Save_Config return False.
-                k.WriteInteger("Seriale", "com", CInt(.num_porta_com))
-                k.WriteBoolean("Seriale", "usa_rts", .flag_usa_rts_power_on)
-                k.WriteString("CCTalk", "address", .cct_address)
-                k.WriteBoolean("CCTalk", "flag_en_cct_address_automatic_search", .flag_en_cct_address_automatic_search)
+                objIniFile.WriteInteger("Seriale", "com", CInt(.num_porta_com))
+                objIniFile.WriteBoolean("Seriale", "usa_rts", .flag_usa_rts_power_on)
+                objIniFile.WriteString("CCTalk", "address", .cct_address)
+                objIniFile.WriteBoolean("CCTalk", "flag_en_cct_address_automatic_search", .flag_en_cct_address_automatic_search)
 
-                k.WriteString("Admin", "pacchetto", .pacchetto_path_last)
-                k.WriteBoolean("Admin", "enable_tools", .flag_abilita_tools)
-                k.WriteBoolean("Admin", "aggiorna_slow", .flag_aggiorna_slow)
-                k.WriteBoolean("Admin", "enable_log", .flag_enable_log)
+                objIniFile.WriteString("Admin", "pacchetto", .pacchetto_path_last)
+                objIniFile.WriteBoolean("Admin", "enable_tools", .flag_abilita_tools)
+                objIniFile.WriteBoolean("Admin", "aggiorna_slow", .flag_aggiorna_slow)
+                objIniFile.WriteBoolean("Admin", "enable_log", .flag_enable_log)
 
-                k.WriteInteger("Calib", "livello_sens_af", CInt(.livello_sens_af))
+                objIniFile.WriteInteger("Calib", "livello_sens_af", CInt(.livello_sens_af))
 
             End With
 
