@@ -173,10 +173,8 @@ Public Class FormUpgradeFw
         Try
             Dim s As String = Path.GetFileName(nome_file_upgrade)
             s = s.Trim.ToLower
-            Dim letto As String = ""
             Dim objIniFile As New cIniFiles(FILE_CONFIG_UPGRADE)
-            letto = objIniFile.GetString(s, "crc", "")
-            Return letto
+            Return objIniFile.GetString(s, "crc", "")
         Catch ex As Exception
             log.Ex("Load_Config_File_Crc", ex)
         End Try
@@ -824,8 +822,7 @@ Public Class FormUpgradeFw
                     End If
 
                 Case STATI_AUTOMA_UPG_TUNNEL.TX_NEXT_LINE
-                    Dim ok As Boolean = False
-                    ok = Tx_CCTalk_Tunnel_Write_Next_Line(Me.tipo_file_aggiornamento)
+                    Dim ok As Boolean = Tx_CCTalk_Tunnel_Write_Next_Line(Me.tipo_file_aggiornamento)
                     If ok Then
                         retry_automa = 0
                         indiceLinea += 1
@@ -1402,8 +1399,7 @@ Public Class FormUpgradeFw
             ' An empty line makes Substring throw. The Catch returns False, which counts as a
             ' failed attempt in TX_NEXT_LINE.
             sLinea = sLinea.Substring(1)
-            Dim byteCount As String = ""
-            byteCount = HexConv(Val("&h" + Mid(sLinea, 1, 2)) + 5, 2, False)
+            Dim byteCount As String = HexConv(Val("&h" + Mid(sLinea, 1, 2)) + 5, 2, False)
             Dim msgRx As New CMyCCTalk.tCCTalkMsg
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             Dim result_comunicazione As CMyCCTalk.RISULTATO_COMUNICAZIONE
