@@ -419,9 +419,7 @@ Module ModulePublic
 
     Public Function MostraMessageBox(ByVal codice_frase As FRASI, ByVal button As MessageBoxButtons, ByVal icon As MessageBoxIcon) As DialogResult
         Try
-            Dim testo As String = ""
-
-            testo = Traduci(codice_frase, OPZIONI_TRADUCI_FRASE.AS_IT_IS)
+            Dim testo As String = Traduci(codice_frase, OPZIONI_TRADUCI_FRASE.AS_IT_IS)
 
             ' Passing "" makes the other overload use the application name as caption.
             Return MostraMessageBox(testo, button, icon, "")
@@ -434,12 +432,11 @@ Module ModulePublic
 
     Public Function MostraMessageBox(ByVal testo_gia_tradotto As String, ByVal button As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal sCaption As String = "") As DialogResult
         Try
-            Dim sMessage As String = testo_gia_tradotto
             If IsEmpty(sCaption) Then
                 ' An empty caption falls back to the translated application name.
                 sCaption = Traduci(FRASI.NOME_APPLICAZIONE, OPZIONI_TRADUCI_FRASE.AS_IT_IS)
             End If
-            Return MessageBox.Show(sMessage, sCaption, button, icon)
+            Return MessageBox.Show(testo_gia_tradotto, sCaption, button, icon)
         Catch ex As Exception
             log.Ex("MostraMessageBox", ex)
         End Try
