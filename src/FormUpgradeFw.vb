@@ -1087,7 +1087,7 @@ Public Class FormUpgradeFw
                 If monitor_ascii_answer.Trim.Length > 0 Then
                     ' Success requires the last reply byte to be &H30. A non-empty ASCII answer is
                     ' assumed to come with a non-empty byte array.
-                    If answer_monitor(UBound(answer_monitor)) = &H30 Then
+                    If answer_monitor(UBound(answer_monitor)) = CLettoreBanconote.MONITOR_ANSWER_OK Then
                         Return True
                     End If
                 End If
@@ -1107,7 +1107,7 @@ Public Class FormUpgradeFw
                 Dim answer_monitor() As Byte = Nothing
                 Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, maxWaitRxMs, answer_monitor)
                 If monitor_ascii_answer.Trim.Length > 0 Then
-                    If answer_monitor(UBound(answer_monitor)) = &H30 Then 'risposta positiva
+                    If answer_monitor(UBound(answer_monitor)) = CLettoreBanconote.MONITOR_ANSWER_OK Then 'risposta positiva
                         Return True
                     End If
                 End If
@@ -1128,7 +1128,7 @@ Public Class FormUpgradeFw
             Dim monitor_ascii_answer As String = objCCTalk.SendToMonitor(bufferTx, 3000, answer_monitor)
             If monitor_ascii_answer.Trim.Length > 0 Then
                 answer = answer_monitor(UBound(answer_monitor))
-                If answer = &H30 Then 'risposta positiva
+                If answer = CLettoreBanconote.MONITOR_ANSWER_OK Then 'risposta positiva
                     Return True
                 End If
             End If
