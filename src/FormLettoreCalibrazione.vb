@@ -452,7 +452,7 @@ Public Class FormLettoreCalibrazione
                     If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
                         LeggiTensioniOttiche(tensioni_ottiche, 4)
                         ' Status 3 is the one CalibrazioneOttiche also accepts as finished.
-                        If stato_calibrazione_lettore = 3 Then
+                        If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_ATTESA_INSERIMENTO_CARTA Then
                             log.Msg("Ok! Il lettore è in stato=LETTORE_ATTESA_INSERIMENTO_CARTA", True)
                             CambiaStatoCalibrazione(StatiCalibra.CALIBRA_CHECK_OPEN)
                         End If
@@ -520,7 +520,7 @@ Public Class FormLettoreCalibrazione
                         LeggiTensioniSensori(tensioni_sensori, 4)
                         ' Status 4 is also what IngressoCalibraSensori requires before writing the
                         ' targets.
-                        If stato_calibrazione_lettore = 4 Then
+                        If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_ATTESA_START_SENSORI Then
                             SetLed(LED_STATUS.ROTATE)
                             log.Msg("Ok! Il lettore è in stato=LETTORE_ATTESA_START_SENSORI", True)
                             CambiaStatoCalibrazione(StatiCalibra.CHIEDI_CONFERMA_LETTORE_CHIUSO_CON_CARTA)
@@ -593,7 +593,7 @@ Public Class FormLettoreCalibrazione
                                     If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
                                         ' Status 9 is required together with a closed reading
                                         ' before the final confirmation is offered.
-                                        If stato_calibrazione_lettore = 9 Then
+                                        If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRAZIONE_A_VUOTO Then
                                             Abilita_Bottone_OK()
                                             Abilita_Bottone_ANNULLA(True)
                                             ScriviNuovoMessaggioStatusBar(Color.Yellow, Traduci(FRASI.RICHIESTA_CONFERMA_LETTORE_CHIUSO_E_LIBERO, OPZIONI_TRADUCI_FRASE.AS_IT_IS) + vbCrLf + Traduci(FRASI.OK_PER_CONTINUARE, OPZIONI_TRADUCI_FRASE.AS_IT_IS))
@@ -1374,7 +1374,7 @@ Public Class FormLettoreCalibrazione
                 If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
                     ' Status 10 is expected after the confirm command and the following advance.
                     ' The values are compared only in that status.
-                    If stato_calibrazione_lettore = 10 Then
+                    If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_ATTESA_RILETTURA_DATI Then
                         If LeggiTensioniCorrentiCalibrazione(corrente_ottiche, corrente_sensor, ottiche, sensor) Then
                             Dim err As Byte = 0
                             ' All 40 values (4 + 4 optic, 16 + 16 sensor) must read back equal to
@@ -1653,7 +1653,7 @@ Public Class FormLettoreCalibrazione
                     ' A status of 255 means the reader is not in calibration. The same EntraEsci
                     ' command both enters and leaves, and entry must end in status 12, which the
                     ' log calls LETTORE_CALIBRA_IDLE.
-                    If stato_calibrazione_lettore = 255 Then
+                    If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_NO_CALIB Then
                         Aspetta(500)
                         log.Msg("Lettore non in calibrazione: tx comando per entrare in calibrazione", True)
                         If objLettore.Tx_CCTalk_EntraEsci_Calibrazione() Then
@@ -1661,7 +1661,7 @@ Public Class FormLettoreCalibrazione
                             If LeggiStatoAutomaLettore(stato_automa_lettore) = False Then log.Msg("Attenzione: LeggiStatoAutomaLettore failed", True)
                             Aspetta(50)
                             If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
-                                If stato_calibrazione_lettore = 12 Then Return True
+                                If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRA_IDLE Then Return True
                                 log.Err("stato_calibrazione_lettore<>12 (LETTORE_CALIBRA_IDLE)")
                             Else
                                 log.Err("LeggiStatoCalibrazione failed")
@@ -1911,7 +1911,7 @@ Public Class FormLettoreCalibrazione
             ' The first advance must leave the reader in status 1, which the log calls
             ' LETTORE_CALIBRA_INSER_DATI. Only then are the optic targets written and a second
             ' advance sent.
-            If stato_calibrazione_lettore = 1 Then
+            If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRA_INSER_DATI Then
                 For i As Integer = 0 To 3
                     ' Entries 16..19 of the 20-value parameter arrays are the four optics, and
                     ' 0..15 are the sensors.
@@ -1948,10 +1948,10 @@ Public Class FormLettoreCalibrazione
             If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
                 ' The targets are written in status 4, and a single advance must reach status 6,
                 ' where the sensors calibrate.
-                If stato_calibrazione_lettore = 4 Then
+                If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_ATTESA_START_SENSORI Then
                     If AvanzaStato() Then
                         If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
-                            If stato_calibrazione_lettore = 6 Then
+                            If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRA_BANC_AUTO Then
                                 risultato = CODICI_RESULT_COLLAUDO.OK
                                 Return True
                             End If
@@ -1967,7 +1967,7 @@ Public Class FormLettoreCalibrazione
     Private Function CalibrazioneOttiche(ByRef risultato As CODICI_RESULT_COLLAUDO) As Boolean
         risultato = CODICI_RESULT_COLLAUDO.ERRORE
         If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
-            If stato_calibrazione_lettore = 2 Or stato_calibrazione_lettore = 3 Then
+            If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRAZIONE_OTTICHE Or stato_calibrazione_lettore = CLettoreBanconote.LETTORE_ATTESA_INSERIMENTO_CARTA Then
                 LeggiTensioniOttiche(tensioni_ottiche, 4)
                 Dim i As Integer
                 Dim num_abilitate As Integer = 0
@@ -1988,7 +1988,7 @@ Public Class FormLettoreCalibrazione
                 ScriviNuovoMessaggioStatusBar(Color.White, Traduci(FRASI.CALIBRAZIONE_OTTICHE_IN_CORSO, OPZIONI_TRADUCI_FRASE.AS_IT_IS) & " " & num_calibrate & "/" & num_abilitate & vbCrLf & Traduci(FRASI.ATTENDERE_PREGO, OPZIONI_TRADUCI_FRASE.AS_IT_IS))
                 ' Status 3 ends the step even if the host window check fails. The currents read
                 ' here are the values later saved and range-checked.
-                If num_calibrate = num_abilitate Or stato_calibrazione_lettore = 3 Then
+                If num_calibrate = num_abilitate Or stato_calibrazione_lettore = CLettoreBanconote.LETTORE_ATTESA_INSERIMENTO_CARTA Then
                     LeggiCorrentiOttiche(correnti_ottiche)
                     risultato = CODICI_RESULT_COLLAUDO.OK
                     Return True
@@ -2016,7 +2016,7 @@ Public Class FormLettoreCalibrazione
         If LeggiTensioniSensori(tensioni_sensori, 4) Then
             If LeggiCorrentiSensori(correnti_sensori) Then
                 If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
-                    If stato_calibrazione_lettore = 9 Then
+                    If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRAZIONE_A_VUOTO Then
                         For i As Integer = 0 To 15
                             If i = 0 Or i = 1 Or i = 10 Or i = 11 Then
                                 If TestaCompresoTra(tensioni_sensori(i), tensioni_calibrazione_sensori(i), 1, 1) Then
@@ -2069,7 +2069,7 @@ Public Class FormLettoreCalibrazione
             If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
                 ' In status 6 the host only counts sensors within ±1 to show progress. Completion
                 ' is decided by the reader when it reports status 7 or 8.
-                If stato_calibrazione_lettore = 6 Then
+                If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRA_BANC_AUTO Then
                     Dim num_ok As Byte = 0
                     For i As Integer = 0 To 15
                         If TestaCompresoTra(tensioni_sensori(i), tensioni_calibrazione_sensori(i), 1, 1) Then
@@ -2081,7 +2081,7 @@ Public Class FormLettoreCalibrazione
                     LeggiCorrentiSensori(correnti_sensori)
                     ScriviNuovoMessaggioStatusBar(Color.White, Traduci(FRASI.CALIBRAZIONE_SENSORI_IN_CORSO, OPZIONI_TRADUCI_FRASE.AS_IT_IS) & " " & num_ok & "/16" & vbCrLf & Traduci(FRASI.ATTENDERE_PREGO, OPZIONI_TRADUCI_FRASE.AS_IT_IS))
                 Else
-                    If stato_calibrazione_lettore = 7 Or stato_calibrazione_lettore = 8 Then
+                    If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CAMBIO_MISURA_IDLE Or stato_calibrazione_lettore = CLettoreBanconote.LETTORE_ATTESA_RIMOZIONE_CARTA Then
                         ScriviNuovoMessaggioStatusBar(Color.White, Traduci(FRASI.CALIBRAZIONE_SENSORI_IN_CORSO, OPZIONI_TRADUCI_FRASE.AS_IT_IS) & " 16/16" & vbCrLf & Traduci(FRASI.ATTENDERE_PREGO, OPZIONI_TRADUCI_FRASE.AS_IT_IS))
                         risultato = CODICI_RESULT_COLLAUDO.OK
                         Return True
@@ -2102,7 +2102,7 @@ Public Class FormLettoreCalibrazione
         Dim somma(15) As UShort
         risultato = CODICI_RESULT_COLLAUDO.ERRORE
         If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
-            If stato_calibrazione_lettore = 9 Then
+            If stato_calibrazione_lettore = CLettoreBanconote.LETTORE_CALIBRAZIONE_A_VUOTO Then
                 Dim i, j As Integer
                 ' This takes 16 single readings per sensor and averages them. The sum fits in a
                 ' UShort (at most 16 × 255 = 4080). For example, a sum of 1000 gives 62.5, which
