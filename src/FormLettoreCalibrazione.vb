@@ -669,7 +669,7 @@ Public Class FormLettoreCalibrazione
                         ' scrive sul lettore la percentuale con cui calibra l'ottica af centrale
                         Dim param_calib(0) As Byte
                         param_calib(0) = perc_autset_af_max
-                        If objLettore.Tx_CCTalk_Scrivi_Parametri("02CA", 1, param_calib, False) = False Then
+                        If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_PERCENTUALE_CALIB_OTTICA_AF_CENTRALE, 1, param_calib, False) = False Then
                             log.Err("Tx_CCTalk_Scrivi_Parametri(IND_PERCENTUALE_CALIB_OTTICA_AF_CENTRALE)=false")
                             errore_comanda_scrita = False
                         End If
@@ -682,7 +682,7 @@ Public Class FormLettoreCalibrazione
                             ' Only the ARM2 board has its gain read and an AF threshold written.
                             Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2
                                 Dim t() As Byte = Nothing
-                                If objLettore.Tx_CCTalk_Leggi_Parametri("02CB", 1, t) = False Then
+                                If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_ARM2_GUADAGNO_OP_AMP, 1, t) = False Then
                                     log.Err("Tx_CCTalk_Leggi_Parametri(IND_ARM2_GUADAGNO_OP_AMP)=false")
                                     errore_comanda_scrita = False
                                 Else
@@ -716,7 +716,7 @@ Public Class FormLettoreCalibrazione
                                     ' 100 for BASSA_) is sent as 64, 1.
                                     param_calib(0) = sogli_af And 255
                                     param_calib(1) = sogli_af >> 8
-                                    If objLettore.Tx_CCTalk_Scrivi_Parametri("02A0", 2, param_calib, False) = False Then
+                                    If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_SOGLIA_MIN_RILEVAMENTO_AF, 2, param_calib, False) = False Then
                                         log.Err("Tx_CCTalk_Scrivi_Parametri(SOGLIA_RILEV_AF_ARM2)=false")
                                         errore_comanda_scrita = False
                                     End If
@@ -1097,7 +1097,7 @@ Public Class FormLettoreCalibrazione
     Private Function LeggiTensioniSensoriCalibrate(ByRef sensori() As Byte) As Boolean
         Dim i As Byte
         Dim stringa As String = ""
-        If objLettore.Tx_CCTalk_Leggi_Parametri("0238", 16, sensori) Then
+        If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_TENSIONI_CALIB_SENSORI, 16, sensori) Then
             For i = 0 To 15
                 stringa += CStr(sensori(i)) + " "
             Next
@@ -1112,7 +1112,7 @@ Public Class FormLettoreCalibrazione
     Private Function LeggiTensioniOtticheCalibrate(ByRef ottiche() As Byte) As Boolean
         Dim i As Byte
         Dim stringa As String = ""
-        If objLettore.Tx_CCTalk_Leggi_Parametri("0248", 4, ottiche) Then
+        If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_TENSIONI_CALIB_OTTICHE, 4, ottiche) Then
             For i = 0 To TIPO_OTTICHE.NumeroOttiche - 1
                 stringa += CStr(ottiche(i)) + " "
             Next
@@ -1129,7 +1129,7 @@ Public Class FormLettoreCalibrazione
         Dim lett As Byte = 0
         Dim stringa As String = ""
         Dim data() As Byte = Nothing
-        If objLettore.Tx_CCTalk_Leggi_Parametri("0230", TIPO_OTTICHE.NumeroOttiche * 2, data) Then
+        If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_CORRENTI_CALIB_OTTICHE, TIPO_OTTICHE.NumeroOttiche * 2, data) Then
             j = 0
             While j < TIPO_OTTICHE.NumeroOttiche
                 Dim j1 As Byte = 0
@@ -1159,7 +1159,7 @@ Public Class FormLettoreCalibrazione
         Dim i As Byte
         Dim lett As Byte = 0
         Dim stringa As String = ""
-        If objLettore.Tx_CCTalk_Leggi_Parametri("0210", 32, data) Then
+        If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_CORRENTI_CALIB_SENSORI, 32, data) Then
             i = 0
             While i < 16
                 Dim j1 As Byte = 0
@@ -1187,7 +1187,7 @@ Public Class FormLettoreCalibrazione
             stringa_hex += HexConv(correnti(i), 4, False)
             stringa += CStr(correnti(i)) + " "
         Next
-        If InviaComandoFactory("03", "0210" & stringa_hex, 100, False, 1, "") Then
+        If InviaComandoFactory("03", CLettoreBanconote.IND_CORRENTI_CALIB_SENSORI & stringa_hex, 100, False, 1, "") Then
             log.Msg("ScriviCorrentiSensoriCalibrate = " + stringa, True)
             Return True
         Else
@@ -1203,7 +1203,7 @@ Public Class FormLettoreCalibrazione
             stringa_hex += HexConv(correnti(i), 4, False)
             stringa += CStr(correnti(i)) + " "
         Next
-        If InviaComandoFactory("03", "0230" & stringa_hex, 100, False, 1, "") Then
+        If InviaComandoFactory("03", CLettoreBanconote.IND_CORRENTI_CALIB_OTTICHE & stringa_hex, 100, False, 1, "") Then
             log.Msg("ScriviCorrentiOtticheCalibrate = " + stringa, True)
             Return True
         Else
@@ -1220,7 +1220,7 @@ Public Class FormLettoreCalibrazione
             stringa_hex += HexConv(Ottiche(i), 2, False)
             stringa += CStr(Ottiche(i)) + " "
         Next
-        ris = objLettore.Tx_CCTalk_Scrivi_Parametri("0248", 4, Ottiche, False)
+        ris = objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_TENSIONI_CALIB_OTTICHE, 4, Ottiche, False)
         If ris Then
             log.Msg("ScriviTensioniOtticheCalibrate = " + stringa, True)
         Else
@@ -1238,7 +1238,7 @@ Public Class FormLettoreCalibrazione
             stringa_hex += HexConv(sensori(i), 2, False)
             stringa += CStr(sensori(i)) + " "
         Next
-        ris = objLettore.Tx_CCTalk_Scrivi_Parametri("0238", 16, sensori, False)
+        ris = objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_TENSIONI_CALIB_SENSORI, 16, sensori, False)
         If ris Then
             log.Msg("ScriviTensioniSensoriCalibrate = " + stringa, True)
         Else
