@@ -96,7 +96,7 @@ Public Class FormLettoreCalibrazione
     ''' Raising this lengthens every debounced transition by one Automa call per unit.
     ''' </summary>
     Const DEBOUNCING_STATO As Byte = 2
-    Private predecente_risultato As CODICI_RESULT_COLLAUDO
+    Private precedente_risultato As CODICI_RESULT_COLLAUDO
 
     Private Property statoLettore_prec As Integer
 
@@ -641,13 +641,13 @@ Public Class FormLettoreCalibrazione
                     End If
 
                 Case StatiCalibra.CALIBRA_CALIBRA_A_VUOTO               ' 18
-                    If CalibraSensoriaVuoto(risultato) Then
+                    If CalibraSensoriAVuoto(risultato) Then
                         ScriviNuovoMessaggioStatusBar(Color.White, FRASI.SCRITTURA_DATI_IN_CORSO)
                         CambiaStatoCalibrazione(StatiCalibra.CALIBRA_SALVA_CALIBRAZIONE)
                     End If
 
                 Case StatiCalibra.CALIBRA_SALVA_CALIBRAZIONE        ' 20
-                    Dim errore_comanda_scrita As Boolean = True
+                    Dim comandi_ok As Boolean = True
                     If prmCalibrazione.flag_calibra_ir_trasm_con_loop = False Then
                         ' se NON li ho calibrati con il loop, ricopio dai parametri di calibrazione a vuoto i valori per: top 3, bottom 3
                         For i As Integer = 0 To 15
@@ -671,33 +671,33 @@ Public Class FormLettoreCalibrazione
                         param_calib(0) = perc_autset_af_max
                         If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_PERCENTUALE_CALIB_OTTICA_AF_CENTRALE, 1, param_calib, False) = False Then
                             log.Err("Tx_CCTalk_Scrivi_Parametri(IND_PERCENTUALE_CALIB_OTTICA_AF_CENTRALE)=false")
-                            errore_comanda_scrita = False
+                            comandi_ok = False
                         End If
                     End If
 
-                    ' errore_comanda_scrita stays True while every step succeeds. Any failure sets
+                    ' comandi_ok stays True while every step succeeds. Any failure sets
                     ' it False and skips the remaining steps.
-                    If errore_comanda_scrita Then
+                    If comandi_ok Then
                         Select Case tipo_scheda
                             ' Only the ARM2 board has its gain read and an AF threshold written.
                             Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2
                                 Dim t() As Byte = Nothing
                                 If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_ARM2_GUADAGNO_OP_AMP, 1, t) = False Then
                                     log.Err("Tx_CCTalk_Leggi_Parametri(IND_ARM2_GUADAGNO_OP_AMP)=false")
-                                    errore_comanda_scrita = False
+                                    comandi_ok = False
                                 Else
                                     guadagno_amplificatore = t(0)
                                 End If
 
-                                If errore_comanda_scrita Then
+                                If comandi_ok Then
 
-                                    Dim sogli_af As Integer
-                                    sogli_af = 120
+                                    Dim soglia_af As Integer
+                                    soglia_af = 120
                                     ' The threshold base is 120, or 220 when the op-amp gain read
                                     ' back is above 1 or the AF optic current is above 350. The
                                     ' sensitivity level then adds 0, 50 or 100.
                                     If guadagno_amplificatore > 1 Or correnti_ottiche(0) > 350 Then
-                                        sogli_af = 220
+                                        soglia_af = 220
                                     End If
 
 
@@ -705,34 +705,34 @@ Public Class FormLettoreCalibrazione
                                         Case LIVELLI_SENSI_AF.ALTA_DEF_
                                             ' non modifico la sogli af
                                         Case LIVELLI_SENSI_AF.MEDIA_
-                                            sogli_af += 50
+                                            soglia_af += 50
                                         Case LIVELLI_SENSI_AF.BASSA_
-                                            sogli_af += 100
+                                            soglia_af += 100
                                     End Select
 
                                     ' scrive sul lettore la soglia di rilevazione di af
                                     Dim param_calib(1) As Byte
                                     ' This is written low byte first. For example, 320 (220 plus
                                     ' 100 for BASSA_) is sent as 64, 1.
-                                    param_calib(0) = sogli_af And 255
-                                    param_calib(1) = sogli_af >> 8
+                                    param_calib(0) = soglia_af And 255
+                                    param_calib(1) = soglia_af >> 8
                                     If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_SOGLIA_MIN_RILEVAMENTO_AF, 2, param_calib, False) = False Then
                                         log.Err("Tx_CCTalk_Scrivi_Parametri(SOGLIA_RILEV_AF_ARM2)=false")
-                                        errore_comanda_scrita = False
+                                        comandi_ok = False
                                     End If
                                 End If
                         End Select
 
                     End If
 
-                    If errore_comanda_scrita Then
+                    If comandi_ok Then
                         ' The values are written only after the AF settings. Any failure in the
                         ' write, the read-back or the range check ends in CALIBRA_FINE_ERRORE.
                         If SalvaDatiCalibrazione(risultato) Then
                             log.Msg("LeggiCorrentiSensoriCalibrate=true", True)
                             If VerificaRangeDatiCalibrazione() = False Then
                                 log.Err("VerificaRangeDatiCalibrazione=false")
-                                errore_comanda_scrita = False
+                                comandi_ok = False
                             Else
                                 ScriviNuovoMessaggioStatusBar(Color.White, FRASI.FINE_CALIBRAZIONE_OK)
                                 CambiaStatoCalibrazione(StatiCalibra.CALIBRA_FINE_CALIBRAZIONE_OK)
@@ -740,10 +740,10 @@ Public Class FormLettoreCalibrazione
                             End If
                         Else
                             log.Err("SalvaDatiCalibrazione: risultato=" & risultato.ToString)
-                            errore_comanda_scrita = False
+                            comandi_ok = False
                         End If
                     End If
-                    If errore_comanda_scrita = False Then
+                    If comandi_ok = False Then
                         CambiaStatoCalibrazione(StatiCalibra.CALIBRA_FINE_ERRORE)
                     End If
 
@@ -885,23 +885,23 @@ Public Class FormLettoreCalibrazione
         ' the next.
         debouncing_cambio_stato = 0
 
-        predecente_risultato = 255      ' non può essere il risultato presente in quanto devo fare il debouncing
+        precedente_risultato = 255      ' non può essere il risultato presente in quanto devo fare il debouncing
     End Sub
     Private Function DebouncingCambioStato(ByVal risultato As CODICI_RESULT_COLLAUDO) As Boolean
         ' La funzione ritorna TRUE solo dopo che il risultato è rimasto invariato per più di DEBOUNCING_STATO 
         ' applicazioni consecutive di questa funzione
-        If risultato = predecente_risultato Then
+        If risultato = precedente_risultato Then
             ' A value must arrive four times in a row: once to latch it, then three matches,
             ' because the count has to exceed DEBOUNCING_STATO = 2. After a True result the
             ' sentinel 255 forces a fresh run of four.
             debouncing_cambio_stato += 1
             If debouncing_cambio_stato > DEBOUNCING_STATO Then
-                predecente_risultato = 255
+                precedente_risultato = 255
                 debouncing_cambio_stato = 0
                 Return True
             End If
         Else
-            predecente_risultato = risultato
+            precedente_risultato = risultato
             debouncing_cambio_stato = 0
         End If
         Return False
@@ -1132,13 +1132,13 @@ Public Class FormLettoreCalibrazione
         If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_CORRENTI_CALIB_OTTICHE, TIPO_OTTICHE.NumeroOttiche * 2, data) Then
             j = 0
             While j < TIPO_OTTICHE.NumeroOttiche
-                Dim j1 As Byte = 0
-                Dim w1 As Byte = 0
-                j1 = data(lett + 0)
-                w1 = data(lett + 1)
+                Dim byte_alto As Byte = 0
+                Dim byte_basso As Byte = 0
+                byte_alto = data(lett + 0)
+                byte_basso = data(lett + 1)
                 lett += 2
                 ' The read-back is high byte first. For example, the bytes 1 and 244 give 500.
-                ottiche(j) = 256 * j1 + w1
+                ottiche(j) = 256 * byte_alto + byte_basso
                 stringa += CStr(ottiche(j)) + " "
                 j += 1
             End While
@@ -1162,12 +1162,12 @@ Public Class FormLettoreCalibrazione
         If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_CORRENTI_CALIB_SENSORI, 32, data) Then
             i = 0
             While i < 16
-                Dim j1 As Byte = 0
-                Dim w1 As Byte = 0
-                j1 = data(lett + 0)
-                w1 = data(lett + 1)
+                Dim byte_alto As Byte = 0
+                Dim byte_basso As Byte = 0
+                byte_alto = data(lett + 0)
+                byte_basso = data(lett + 1)
                 lett += 2
-                sensori(i) = 256 * j1 + w1
+                sensori(i) = 256 * byte_alto + byte_basso
                 stringa += CStr(sensori(i)) + " "
                 i = i + 1
             End While
@@ -1513,7 +1513,7 @@ Public Class FormLettoreCalibrazione
     Private Function CalibrazioneDaFile() As Boolean
         Try
             Dim dircalibrazione As String = Application.StartupPath + "\dati_calibrazioni"
-            Dim filescritturabrateviaup As String = ""
+            Dim file_calibrazione As String = ""
             Dim OpenFileDialog1 As New System.Windows.Forms.OpenFileDialog
             OpenFileDialog1.FileName = ""
             OpenFileDialog1.Title = "Selezionare un file di calibrazione"
@@ -1522,12 +1522,12 @@ Public Class FormLettoreCalibrazione
             OpenFileDialog1.DefaultExt = "txt"
             If Not Directory.Exists(dircalibrazione) Then MkDir(dircalibrazione)
             OpenFileDialog1.ShowDialog()
-            filescritturabrateviaup = OpenFileDialog1.FileName
+            file_calibrazione = OpenFileDialog1.FileName
             ' A cancelled dialog leaves FileName empty and the method returns False.
-            If filescritturabrateviaup.Trim.Length > 0 Then
-                If System.IO.File.Exists(filescritturabrateviaup) Then
+            If file_calibrazione.Trim.Length > 0 Then
+                If System.IO.File.Exists(file_calibrazione) Then
 
-                    Dim ris_split() As String = System.IO.File.ReadAllLines(filescritturabrateviaup)
+                    Dim ris_split() As String = System.IO.File.ReadAllLines(file_calibrazione)
                     For i As Integer = 0 To ris_split.GetUpperBound(0)
                         ' Only the third line (currents) and the fifth line (voltages) carry data.
                         ' The headers and any further lines are ignored.
@@ -1596,18 +1596,18 @@ Public Class FormLettoreCalibrazione
                         If LeggiTensioniCorrentiCalibrazione(corrente_ottiche, corrente_sensor, ottiche, sensor) = False Then
                             Return False
                         Else
-                            Dim tutto_uguale As Boolean = False
+                            Dim trovata_differenza As Boolean = False
                             For i As Integer = 0 To 3
-                                ' tutto_uguale is set True on any difference between what was
+                                ' trovata_differenza is set True on any difference between what was
                                 ' written and what the reader returns.
-                                If tensioni_calibrazione_ottiche(i) <> ottiche(i) Then tutto_uguale = True
-                                If correnti_ottiche(i) <> corrente_ottiche(i) Then tutto_uguale = True
+                                If tensioni_calibrazione_ottiche(i) <> ottiche(i) Then trovata_differenza = True
+                                If correnti_ottiche(i) <> corrente_ottiche(i) Then trovata_differenza = True
                             Next
                             For i As Integer = 0 To 15
-                                If tensioni_calibrazione_sensori(i) <> sensor(i) Then tutto_uguale = True
-                                If correnti_sensori(i) <> corrente_sensor(i) Then tutto_uguale = True
+                                If tensioni_calibrazione_sensori(i) <> sensor(i) Then trovata_differenza = True
+                                If correnti_sensori(i) <> corrente_sensor(i) Then trovata_differenza = True
                             Next
-                            If tutto_uguale Then
+                            If trovata_differenza Then
                                 Return False
                             Else
                                 If debug_on Then
@@ -2098,7 +2098,7 @@ Public Class FormLettoreCalibrazione
     ''' that CALIBRA_CALIBRA_IR_TRASM_A_VUOTO aimed at. Only with the loop off does
     ''' CALIBRA_SALVA_CALIBRAZIONE put the configured values back at 0, 1, 10 and 11.
     ''' </summary>
-    Private Function CalibraSensoriaVuoto(ByRef risultato As CODICI_RESULT_COLLAUDO) As Boolean
+    Private Function CalibraSensoriAVuoto(ByRef risultato As CODICI_RESULT_COLLAUDO) As Boolean
         Dim somma(15) As UShort
         risultato = CODICI_RESULT_COLLAUDO.ERRORE
         If LeggiStatoCalibrazione(stato_calibrazione_lettore) Then
