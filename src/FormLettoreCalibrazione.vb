@@ -664,7 +664,7 @@ Public Class FormLettoreCalibrazione
                     If tipo_scheda <> CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX Then
 
                         ' determina in percentuale il limite max che verrà consentito in ottica af centrale
-                        perc_autset_af_max = Calcola_Perc_Calib_AF_(correnti_ottiche(0))
+                        perc_autset_af_max = Calcola_Perc_Calib_AF(correnti_ottiche(0))
 
                         ' scrive sul lettore la percentuale con cui calibra l'ottica af centrale
                         Dim param_calib(0) As Byte
@@ -2127,7 +2127,7 @@ Public Class FormLettoreCalibrazione
     ''' Returns the AF limit as a percentage scaled by 32, in the range 0..255, to be written as one
     ''' byte.
     ''' </summary>
-    Public Function Calcola_Perc_Calib_AF_(ByVal corrente_ottica_af As UShort) As Integer
+    Public Function Calcola_Perc_Calib_AF(ByVal corrente_ottica_af As UShort) As Integer
         Try
             Dim perc As Double = 2
             Select Case prmConfig.livello_sens_af

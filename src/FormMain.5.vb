@@ -586,7 +586,7 @@ Partial Public Class FormMain
             ElseIf Me.infoIdentificazione.tipo_scheda = CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX Then
                 buffer_numeri(0) = percAF_save
             Else
-                buffer_numeri(0) = CByte(FormLettoreCalibrazione.Calcola_Perc_Calib_AF_(nuove_correnti(0)))
+                buffer_numeri(0) = CByte(FormLettoreCalibrazione.Calcola_Perc_Calib_AF(nuove_correnti(0)))
             End If
 
             log.Msg("Perc calib AF: new=" & buffer_numeri(0) & "; old=" & percAF_save, True)
