@@ -33,11 +33,11 @@ Public Class FormConfigCalibrazione
         RadioButtonSensAFLow.Text = Traduci(FRASI.LOW_SENSIBILITY_AF, OPZIONI_TRADUCI_FRASE.TUTTO_MAIUSCOLO)
         RadioButtonSensAFMedia.Text = Traduci(FRASI.MEDIUM_SENSIBILITY_AF, OPZIONI_TRADUCI_FRASE.TUTTO_MAIUSCOLO)
 
-        ' Any stored level other than BASSA_ or MEDIA_ selects High, so pressing OK rewrites it as
-        ' ALTA_DEF_.
-        If prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.BASSA_ Then
+        ' Any stored level other than BASSA or MEDIA selects High, so pressing OK rewrites it as
+        ' ALTA_DEF.
+        If prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.BASSA Then
             RadioButtonSensAFLow.Checked = True
-        ElseIf prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.MEDIA_ Then
+        ElseIf prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.MEDIA Then
             RadioButtonSensAFMedia.Checked = True
         Else
             RadioButtonSensAFHigh.Checked = True
@@ -54,11 +54,11 @@ Public Class FormConfigCalibrazione
         ' Only this handler writes prmConfig. Annulla and the window close leave the saved level
         ' unchanged.
         If RadioButtonSensAFLow.Checked Then
-            prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.BASSA_
+            prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.BASSA
         ElseIf RadioButtonSensAFMedia.Checked Then
-            prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.MEDIA_
+            prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.MEDIA
         Else
-            prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.ALTA_DEF_
+            prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.ALTA_DEF
         End If
 
         bottone_premuto = DialogResult.OK

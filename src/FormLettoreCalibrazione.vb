@@ -136,9 +136,9 @@ Public Class FormLettoreCalibrazione
     End Enum
 
     Public Enum LIVELLI_SENSI_AF As Integer
-        ALTA_DEF_ = 0
-        MEDIA_ = 1
-        BASSA_ = 2
+        ALTA_DEF = 0
+        MEDIA = 1
+        BASSA = 2
     End Enum
 
     Public Enum PASSI
@@ -702,18 +702,18 @@ Public Class FormLettoreCalibrazione
 
 
                                     Select Case prmConfig.livello_sens_af
-                                        Case LIVELLI_SENSI_AF.ALTA_DEF_
+                                        Case LIVELLI_SENSI_AF.ALTA_DEF
                                             ' non modifico la sogli af
-                                        Case LIVELLI_SENSI_AF.MEDIA_
+                                        Case LIVELLI_SENSI_AF.MEDIA
                                             soglia_af += 50
-                                        Case LIVELLI_SENSI_AF.BASSA_
+                                        Case LIVELLI_SENSI_AF.BASSA
                                             soglia_af += 100
                                     End Select
 
                                     ' scrive sul lettore la soglia di rilevazione di af
                                     Dim param_calib(1) As Byte
                                     ' This is written low byte first. For example, 320 (220 plus
-                                    ' 100 for BASSA_) is sent as 64, 1.
+                                    ' 100 for BASSA) is sent as 64, 1.
                                     param_calib(0) = soglia_af And 255
                                     param_calib(1) = soglia_af >> 8
                                     If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_SOGLIA_MIN_RILEVAMENTO_AF, 2, param_calib, False) = False Then
@@ -2131,11 +2131,11 @@ Public Class FormLettoreCalibrazione
         Try
             Dim perc As Double = 2
             Select Case prmConfig.livello_sens_af
-                Case LIVELLI_SENSI_AF.ALTA_DEF_
+                Case LIVELLI_SENSI_AF.ALTA_DEF
                     perc = 1.5
-                Case LIVELLI_SENSI_AF.MEDIA_
+                Case LIVELLI_SENSI_AF.MEDIA
                     perc = 2
-                Case LIVELLI_SENSI_AF.BASSA_
+                Case LIVELLI_SENSI_AF.BASSA
                     perc = 2.5
             End Select
             ' The limit must allow at least 120 above the measured current. For example, 100 at

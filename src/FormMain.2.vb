@@ -692,14 +692,14 @@ Partial Public Class FormMain
 
                             ' The calibration setup dialog is shown only with tools enabled and on
                             ' boards other than ARM1_DX. Otherwise the AF sensitivity is forced to
-                            ' ALTA_DEF_.
+                            ' ALTA_DEF.
                             If (prmConfig.flag_abilita_tools = True) And (infoIdentificazione.tipo_scheda <> CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX) Then
                                 If FormConfigCalibrazione.Apri() <> DialogResult.OK Then
                                     esito = CODICI_RESULT_COLLAUDO.ABORT
                                     valid = False
                                 End If
                             Else
-                                prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.ALTA_DEF_
+                                prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.ALTA_DEF
                             End If
 
                         End If
@@ -745,14 +745,14 @@ Partial Public Class FormMain
                         If res_quick_ver = True Then
                             If operazione_scelta = TIPO_OPERAZIONE.SOLO_CALIBRAZIONE_OTTICHE Then
                                 ' Same rule as in CALIBRAZIONE: the dialog only with tools enabled
-                                ' and a board that is not ARM1_DX, otherwise ALTA_DEF_.
+                                ' and a board that is not ARM1_DX, otherwise ALTA_DEF.
                                 If (prmConfig.flag_abilita_tools = True) And (infoIdentificazione.tipo_scheda <> CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX) Then
                                     If FormConfigCalibrazione.Apri() <> DialogResult.OK Then
                                         SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ABORT, False)
                                         res_quick_ver = False
                                     End If
                                 Else
-                                    prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.ALTA_DEF_
+                                    prmConfig.livello_sens_af = FormLettoreCalibrazione.LIVELLI_SENSI_AF.ALTA_DEF
                                 End If
                             Else
 
