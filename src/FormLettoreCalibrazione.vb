@@ -1036,7 +1036,7 @@ Public Class FormLettoreCalibrazione
         Next
         ' This sets the live optic currents used while testing the reader state. It is not the
         ' calibrated block at 0230 written by ScriviCorrentiOtticheCalibrate.
-        ris = InviaComandoFactory("04", "061104" & stringa_hex, 100, False, 1, "")
+        ris = InviaComandoFactory(CLettoreBanconote.FACTORY_ANALOGICA, "061104" & stringa_hex, 100, False, 1, "")
         If ris Then
             log.Msg("ScriviCorrentiOttiche =" + stringa_uni, True)
         Else
@@ -1085,7 +1085,7 @@ Public Class FormLettoreCalibrazione
             stringa_hex += HexConv(correnti_sens(i), 4, False)
             stringa_uni += correnti_sens(i).ToString.PadLeft(4, " ") + " "
         Next
-        ris = InviaComandoFactory("04", "060110" & stringa_hex, 200, False, 2, "")
+        ris = InviaComandoFactory(CLettoreBanconote.FACTORY_ANALOGICA, "060110" & stringa_hex, 200, False, 2, "")
         If ris Then
             log.Msg("ScriviCorrentiSensori =" + stringa_uni, True)
         Else
@@ -1187,7 +1187,7 @@ Public Class FormLettoreCalibrazione
             stringa_hex += HexConv(correnti(i), 4, False)
             stringa += CStr(correnti(i)) + " "
         Next
-        If InviaComandoFactory("03", CLettoreBanconote.IND_CORRENTI_CALIB_SENSORI & stringa_hex, 100, False, 1, "") Then
+        If InviaComandoFactory(CLettoreBanconote.SCRIVI_PARAMETRI, CLettoreBanconote.IND_CORRENTI_CALIB_SENSORI & stringa_hex, 100, False, 1, "") Then
             log.Msg("ScriviCorrentiSensoriCalibrate = " + stringa, True)
             Return True
         Else
@@ -1203,7 +1203,7 @@ Public Class FormLettoreCalibrazione
             stringa_hex += HexConv(correnti(i), 4, False)
             stringa += CStr(correnti(i)) + " "
         Next
-        If InviaComandoFactory("03", CLettoreBanconote.IND_CORRENTI_CALIB_OTTICHE & stringa_hex, 100, False, 1, "") Then
+        If InviaComandoFactory(CLettoreBanconote.SCRIVI_PARAMETRI, CLettoreBanconote.IND_CORRENTI_CALIB_OTTICHE & stringa_hex, 100, False, 1, "") Then
             log.Msg("ScriviCorrentiOtticheCalibrate = " + stringa, True)
             Return True
         Else
@@ -1260,7 +1260,7 @@ Public Class FormLettoreCalibrazione
                     If ScriviCorrentiSensoriCalibrate(correnti_sensori) Then
 
                         ' Conferma sul lettore le tensioni e le correnti scritte
-                        If InviaComandoFactory("03", "", 1000, False, 3, "") Then
+                        If InviaComandoFactory(CLettoreBanconote.SCRIVI_PARAMETRI, "", 1000, False, 3, "") Then
                             Return True
                         End If
                     End If
@@ -1882,7 +1882,7 @@ Public Class FormLettoreCalibrazione
     ''' </summary>
     Private Function AvanzaStato() As Boolean
         Dim ris As Boolean = False
-        If InviaComandoFactory("04", "0401", 100, False, 0, "") Then
+        If InviaComandoFactory(CLettoreBanconote.FACTORY_ANALOGICA, CLettoreBanconote.ANALOG_SUB_AVANZA_CALIBRA, 100, False, 0, "") Then
             ris = True
             log.Msg("AvanzaStato: ok", True)
         Else
