@@ -3,7 +3,7 @@ Public Class FormAvvisoTipoAcquisizione
     Dim bottone_premuto As DialogResult
     Dim flag_centrale As Boolean
 
-    Private Sub FormAvvisoTipoAcquisizionevb_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FormAvvisoTipoAcquisizione_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Text = Traduci(FRASI.NOME_APPLICAZIONE, OPZIONI_TRADUCI_FRASE.TUTTO_MAIUSCOLO)
 
         ButtonAnnulla.Text = Traduci(FRASI.ANNULLA, OPZIONI_TRADUCI_FRASE.TUTTO_MAIUSCOLO)
@@ -39,7 +39,7 @@ Public Class FormAvvisoTipoAcquisizione
             Return bottone_premuto
 
         Catch ex As Exception
-            ModulePublic.log.Ex("FormAvvisoTipoAcquisizionevb.Apri", ex)
+            ModulePublic.log.Ex("FormAvvisoTipoAcquisizione.Apri", ex)
         End Try
         ' Reached only after a logged exception; in that case the caller's flag is not written.
         Return DialogResult.Cancel

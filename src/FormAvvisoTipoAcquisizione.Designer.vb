@@ -90,7 +90,7 @@ Partial Class FormAvvisoTipoAcquisizione
         Me.RadioButtonCentrale.TextImageRelation = System.Windows.Forms.TextImageRelation.TextAboveImage
         Me.RadioButtonCentrale.UseVisualStyleBackColor = True
         '
-        'FormAvvisoTipoAcquisizionevb
+        'FormAvvisoTipoAcquisizione
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
@@ -103,7 +103,7 @@ Partial Class FormAvvisoTipoAcquisizione
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow
         Me.Name = "FormAvvisoTipoAcquisizione"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        Me.Text = "FormAvvisoTipoAcquisizionevb"
+        Me.Text = "FormAvvisoTipoAcquisizione"
         Me.ResumeLayout(False)
 
     End Sub
