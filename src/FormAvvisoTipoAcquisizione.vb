@@ -16,7 +16,7 @@ Public Class FormAvvisoTipoAcquisizione
         bottone_premuto = DialogResult.Cancel 'Di default è premuto il tasto annulla
     End Sub
 
-    Public Function Apri_(ByRef flag_bocca_centrale As Boolean) As DialogResult
+    Public Function Apri(ByRef flag_bocca_centrale As Boolean) As DialogResult
         Try
 
             ' Reset on every call, because Load runs only before the first showing. Closing with

@@ -95,7 +95,7 @@ Partial Public Class FormMain
                         ' dialog means SCHEDA_ARM1 and False means SCHEDA_ARM1_DX. Any result
                         ' other than OK aborts with ABORT, and tipo_dispositivo is not set on this
                         ' path.
-                        Select Case FormAvvisoTipoAcquisizione.Apri_(flagRichiestaArm1DxOArm1Sx)
+                        Select Case FormAvvisoTipoAcquisizione.Apri(flagRichiestaArm1DxOArm1Sx)
                             Case Windows.Forms.DialogResult.OK
                                 If flagRichiestaArm1DxOArm1Sx Then
                                     infoIdentificazione.tipo_scheda = CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1
