@@ -33,8 +33,8 @@ Module ModuleLanguage
         LANGUAGE_MENU
         LANGUAGE
         SET_PARAMETRI_LETTORE_MENU
-        VERSION_CHECK_MENU_
-        BUTTON_LEGGI_INFO_
+        VERSION_CHECK_MENU
+        BUTTON_LEGGI_INFO
         INFORMAZIONI_SU
         CALIBRAZIONE_FULL
         CALIBRAZIONE_PARZIALE
@@ -232,9 +232,9 @@ Module ModuleLanguage
                 Return "Lingua"
             Case FRASI.SET_PARAMETRI_LETTORE_MENU
                 Return "Configura parametri lettore..."
-            Case FRASI.VERSION_CHECK_MENU_
+            Case FRASI.VERSION_CHECK_MENU
                 Return "Leggi dati da dispositivo"
-            Case FRASI.BUTTON_LEGGI_INFO_
+            Case FRASI.BUTTON_LEGGI_INFO
                 Return "Leggi dati"
             Case FRASI.INFORMAZIONI_SU
                 Return "Informazioni su"
@@ -411,9 +411,9 @@ Module ModuleLanguage
                 Return "Language"
             Case FRASI.SET_PARAMETRI_LETTORE_MENU
                 Return "Set device parameters..."
-            Case FRASI.VERSION_CHECK_MENU_
+            Case FRASI.VERSION_CHECK_MENU
                 Return "Read data from device"
-            Case FRASI.BUTTON_LEGGI_INFO_
+            Case FRASI.BUTTON_LEGGI_INFO
                 Return "Read data"
             Case FRASI.SELEZIONA_PACCHETTO_SCARICATO
                 Return "Select the downloaded file"
@@ -588,9 +588,9 @@ Module ModuleLanguage
                 Return "Langue"
             Case FRASI.SET_PARAMETRI_LETTORE_MENU
                 Return "Configurer le paramètres..."
-            Case FRASI.VERSION_CHECK_MENU_
+            Case FRASI.VERSION_CHECK_MENU
                 Return "Lire donnés du menu"
-            Case FRASI.BUTTON_LEGGI_INFO_
+            Case FRASI.BUTTON_LEGGI_INFO
                 Return "Lire donnés"
             Case FRASI.SELEZIONA_PACCHETTO_SCARICATO
                 Return "Sèlectionner le fichier à télécharger"
