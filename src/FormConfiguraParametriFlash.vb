@@ -15,7 +15,7 @@ Public Class FormConfiguraParametriFlash
     ''' -----------------------------------------------------------------------------
     Public Function Apri(ByRef tipo_dispositivo As Integer, ByRef tipo_checksum As Integer, ByRef pulse_time_on_ms As Byte, _
                          ByRef pulse_time_off_ms As Byte, _
-                         ByVal _flag_enable_modifica_time As Boolean) As DialogResult
+                         ByVal abilita_modifica_time As Boolean) As DialogResult
         Try
             ' Cancel is preset so that closing the window any way other than OK leaves the
             ' caller's ByRef arguments untouched.
@@ -24,11 +24,11 @@ Public Class FormConfiguraParametriFlash
             Me.tipo_checksum_scelto = CType(tipo_checksum, TIPO_CHECKSUM_CCTALK)
             Me.time_on_ms_scelto = pulse_time_on_ms
             Me.time_off_ms_scelto = pulse_time_off_ms
-            Me.flag_enable_modifica_time = _flag_enable_modifica_time
+            Me.flag_enable_modifica_time = abilita_modifica_time
             '
             Me.ShowDialog()
             '
-            log.Msg("FormConfiguraTipoChecksum.Apri: bottone_premuto=" & Me.bottone_premuto, True)
+            log.Msg("FormConfiguraParametriFlash.Apri: bottone_premuto=" & Me.bottone_premuto, True)
             If (Me.bottone_premuto = DialogResult.OK) Then
                 '
                 tipo_dispositivo = CInt(Me.tipo_dispositivo_scelto)
@@ -57,7 +57,7 @@ Public Class FormConfiguraParametriFlash
 
     End Sub
 
-    Private Sub FormConfiguraTipoChecksum_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FormConfiguraParametriFlash_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         On Error Resume Next
         '
         Me.Text = Traduci(FRASI.MODIFICA_PARAMETRI_LETTORE, OPZIONI_TRADUCI_FRASE.AS_IT_IS)
