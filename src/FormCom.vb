@@ -74,12 +74,12 @@ Public Class FormCom
 
         If Me.ComboBoxCom.SelectedIndex < 0 Then Exit Sub
 
-        Dim j As String = Me.ComboBoxCom.Text
+        Dim nome_porta As String = Me.ComboBoxCom.Text
 
         ' The digits of the port name give its number: "COM12" gives 12, "/dev/ttyS0" gives 0. A
         ' name with no digits has no number, and the dialog stays open.
-        If EstraiNumeri(j) = "" Then Exit Sub
-        Me.selected_port_number = CInt(EstraiNumeri(j))
+        If EstraiNumeri(nome_porta) = "" Then Exit Sub
+        Me.selected_port_number = CInt(EstraiNumeri(nome_porta))
 
         Me.bottone_premuto = DialogResult.OK
         Me.Close()
