@@ -85,7 +85,7 @@ Public Class UserControlLed
         TimerLed.Enabled = True
     End Sub
 
-    Private Sub UserControl1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub UserControlLed_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         TimerLed.Interval = 100
         TimerLed.Enabled = True
     End Sub
