@@ -39,7 +39,7 @@ Public Class FormLingua
 
             Dim c As Integer
             ' Entries are LINGUE values 0 to 2, shown by their enum names.
-            For c = 0 To 2
+            For c = 0 To LINGUE.num_campi - 1
                 Dim l As LINGUE
                 l = c
                 Me.ComboBoxLingua.Items.Add(l.ToString)
