@@ -131,16 +131,15 @@ Public Class FormLettoreProgrBanconote
                 Dim dati_out(0 To 5) As Byte
                 dati_out(0) = Asc(s(0).Substring(0, 1))
                 dati_out(1) = Asc(s(0).Substring(1, 1))
-                ' INDICE_CANALI_FALSI_ARM2 is 16, so here it serves as the number base.
-                dati_out(2) = Convert.ToByte(s(1), INDICE_CANALI_FALSI_ARM2)
-                dati_out(3) = Convert.ToByte(s(2), INDICE_CANALI_FALSI_ARM2)
-                dati_out(4) = Convert.ToByte(s(3), INDICE_CANALI_FALSI_ARM2)
+                dati_out(2) = Convert.ToByte(s(1), 16)
+                dati_out(3) = Convert.ToByte(s(2), 16)
+                dati_out(4) = Convert.ToByte(s(3), 16)
                 ' Text that sorts at or after "G" cannot be a hex number, so the code of its first
                 ' character is stored instead.
                 If s(4) >= "G" Then
                     dati_out(5) = Asc(s(4))
                 Else
-                    dati_out(5) = Convert.ToByte(s(4), INDICE_CANALI_FALSI_ARM2)
+                    dati_out(5) = Convert.ToByte(s(4), 16)
                 End If
 
 
@@ -593,10 +592,10 @@ Public Class FormLettoreProgrBanconote
 
                     ' 0x02A2 = 674 for bank 0, and bank 1 uses 674 + 172 = 846 (0x034E). The six
                     ' version bytes from EstraiArrayByteVersione go there.
-                    Dim offset_start As Long = CLng("&H02A2")
+                    Dim offset_start As Long = &H2A2
 
                     If i_banco = 1 Then
-                        offset_start += 172
+                        offset_start += CLettoreBanconote.OFFSET_PARAM_BANCO_1
                     End If
 
 
@@ -808,8 +807,8 @@ Public Class FormLettoreProgrBanconote
 
                 Dim skipThisFile As Boolean
                 z_estensione = Path.GetExtension(fname).ToLower
-                If z_estensione = "." & "DAT1".ToLower Or _
-                    z_estensione = "." & "DAT".ToLower Or _
+                If z_estensione = "." & ESTENSIONE_FILE_BANCONOTE_CRIPTATE_NEW.ToLower Or _
+                    z_estensione = "." & ESTENSIONE_FILE_BANCONOTE_CRIPTATE_OLD.ToLower Or _
                     z_estensione.ToLower = ".txt" Then
                     Dim trovato As Boolean = False
 
@@ -870,7 +869,7 @@ Public Class FormLettoreProgrBanconote
                             Else
                                 flag_file_archivo_ok = False
                             End If
-                            If fileBanconote(i_file_banconote).DatiFile.ban_id = 16 Then
+                            If fileBanconote(i_file_banconote).DatiFile.ban_id = INDICE_CANALI_FALSI_ARM2 Then
                                 flag_banconota_fake = True
                             End If
                         Else
@@ -1038,7 +1037,7 @@ Public Class FormLettoreProgrBanconote
             Dim c0 As Integer
             ' Bank 1 copies of the per-bank addresses (0x254, 0x257, 0x260, 0x2A2, 0x2AA) lie 172
             ' bytes (0xAC) above bank 0.
-            Dim offset() As Long = {0, 172}
+            Dim offset() As Long = {0, CLettoreBanconote.OFFSET_PARAM_BANCO_1}
             Dim sIdBill7char As String = ""
             Dim sPosBanco As String
             Dim rx_data() As Byte
@@ -1152,13 +1151,13 @@ Public Class FormLettoreProgrBanconote
 
             ' For FILE_2014_PER_ARM1 or LATERALE_DX acquisition, channel 8 is moved to 16. It then
             ' gets neither a bill-id bit nor a channel record below, and byte 4 carries 16.
-            If fd.ban_id = 16 Then
+            If fd.ban_id = INDICE_CANALI_FALSI_ARM2 Then
 
-            ElseIf fd.ban_id = 8 Then
+            ElseIf fd.ban_id = INDICE_CANALI_FALSI_ARM1 Then
                 'VIENE CONSIDERATO SEMPRE FALSA_DX
                 If (Me.masterBanconote.TipoAcquisizione = tSetParametriBanconote.TIPO_ACQUISIZIONE.FILE_2014_PER_ARM1 Or _
                     Me.masterBanconote.TipoAcquisizione = tSetParametriBanconote.TIPO_ACQUISIZIONE.LATERALE_DX) Then
-                    fd.ban_id = 16
+                    fd.ban_id = INDICE_CANALI_FALSI_ARM2
                 End If
 
             End If
@@ -1520,7 +1519,7 @@ Public Class FormLettoreProgrBanconote
                 End If
 
                 log.Msg(String.Format("finestra_max={0}", Me.finestra_max), True)
-                If InviaComandoFactory("03", "0386" & HexConv(Me.finestra_max, 2, False)) = False Then
+                If InviaComandoFactory("03", CLettoreBanconote.IND_FINESTRA & HexConv(Me.finestra_max, 2, False)) = False Then
                     log.Err("SCRIVI_PARAMETRI=false")
                     Return False
                 End If
@@ -1530,7 +1529,7 @@ Public Class FormLettoreProgrBanconote
                 ' Values below 50 are not written.
                 If masterBanconote.finestra_passo2_scoperto >= 50 Then
 
-                    If InviaComandoFactory("03", "038A" & HexConv(masterBanconote.finestra_passo2_scoperto, 4, True)) = False Then
+                    If InviaComandoFactory("03", CLettoreBanconote.IND_FINESTRA_PASSO2_SCOPERTO & HexConv(masterBanconote.finestra_passo2_scoperto, 4, True)) = False Then
                         log.Err("SCRIVI_PARAMETRI=false")
                         Return False
                     End If
