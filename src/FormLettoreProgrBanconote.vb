@@ -17,7 +17,7 @@ Public Class FormLettoreProgrBanconote
     Dim fileBanconote() As cFileBanconoteBillyone
     Dim objLettore As CLettoreBanconote
     Dim objSpione As UserControlLed = New UserControlLed
-    Dim _listaFileDaIgnorare() As String
+    Dim listaFileDaIgnorareUtente() As String
     Dim descrizione_banconota() As String
     ''' <summary>
     ''' ChiediAbilitazioneBanconoteAUtente matches this with Like "*FAKE*". Any description
@@ -250,12 +250,12 @@ Public Class FormLettoreProgrBanconote
     ''' listaFileDisabilitatiByUser returns the file names left unticked. It stays Nothing when all
     ''' are ticked or the selection dialog is not confirmed.
     ''' </summary>
-    Public Function ChiediAbilitazioneBanconoteAUtente(ByRef result As Integer, ByVal _master_da_programmare As tSetParametriBanconote, ByVal _tipo_scheda As CLettoreBanconote.TIPI_DI_SCHEDE, ByRef listaFileDisabilitatiByUser() As String)
+    Public Function ChiediAbilitazioneBanconoteAUtente(ByRef result As Integer, ByVal master_da_programmare As tSetParametriBanconote, ByVal tipo_scheda_lettore As CLettoreBanconote.TIPI_DI_SCHEDE, ByRef listaFileDisabilitatiByUser() As String)
         Try
             result = ModulePublic.CODICI_RESULT_COLLAUDO.ERRORE
-            masterBanconote = _master_da_programmare
-            tipo_scheda = _tipo_scheda
-            Dim n_banconote_l0abilitati As Integer = 0
+            masterBanconote = master_da_programmare
+            tipo_scheda = tipo_scheda_lettore
+            Dim n_banconote_disabilitate As Integer = 0
 
             listaFileDisabilitatiByUser = Nothing
 
@@ -282,27 +282,27 @@ Public Class FormLettoreProgrBanconote
             ' 29 rows per bank by 2 banks. A 30th file in one bank throws, and the call ends with
             ' ERRORE.
             FormSelezionaBanconote.banconote = New FormSelezionaBanconote.tBanconote(28, 1) {}
-            Dim q_mappatura_comp() As Integer
-            ReDim q_mappatura_comp(0 To numFileBanconote - 1)
+            Dim riga_banconota_file() As Integer
+            ReDim riga_banconota_file(0 To numFileBanconote - 1)
 
 
-            ' Next free row per bank. q_mappatura_comp keeps each file's row so the second pass
+            ' Next free row per bank. riga_banconota_file keeps each file's row so the second pass
             ' reads back the same cell.
-            Dim quale_banco_old(0 To 1) As Integer
+            Dim prossima_riga_banco(0 To 1) As Integer
 
-            Dim iii As Integer 'banco
+            Dim banco As Integer 'banco
             For i As Integer = 0 To numFileBanconote - 1
-                iii = fileBanconote(i).DatiFile.quale_banco
-                q_mappatura_comp(i) = quale_banco_old(iii)
+                banco = fileBanconote(i).DatiFile.quale_banco
+                riga_banconota_file(i) = prossima_riga_banco(banco)
 
-                With FormSelezionaBanconote.banconote(quale_banco_old(iii), iii)
+                With FormSelezionaBanconote.banconote(prossima_riga_banco(banco), banco)
                     .flagCheckedByUser = True
                     .sDescrizione = descrizione_banconota(i)
                     .sDescrizione = descrizione_banconota(i)
                     .flagEnableCheckBox = True
                     If .sDescrizione Like "*" & LABEL_DESCRIZIONE_FAKE & "*" Then .flagEnableCheckBox = False
                 End With
-                quale_banco_old(iii) += 1
+                prossima_riga_banco(banco) += 1
             Next
 
             Try
@@ -311,21 +311,21 @@ Public Class FormLettoreProgrBanconote
                 If FormSelezionaBanconote.codice_ritorno = CODICI_RETURN_FORM_SELEZIONA_BANCONOTE.OK Then
                     For i As Integer = 0 To numFileBanconote - 1
 
-                        iii = fileBanconote(i).DatiFile.quale_banco
+                        banco = fileBanconote(i).DatiFile.quale_banco
 
 
-                        With FormSelezionaBanconote.banconote(q_mappatura_comp(i), iii)
+                        With FormSelezionaBanconote.banconote(riga_banconota_file(i), banco)
 
 
                             ' Fake entries cannot be unticked, so they never reach the blacklist.
                             If Not .flagEnableCheckBox Then .flagCheckedByUser = True
 
                             If Not .flagCheckedByUser Then
-                                ReDim Preserve listaFileDisabilitatiByUser(0 To n_banconote_l0abilitati)
-                                listaFileDisabilitatiByUser(n_banconote_l0abilitati) = Path.GetFileName(fileBanconote(i).FileName)
-                                n_banconote_l0abilitati += 1
+                                ReDim Preserve listaFileDisabilitatiByUser(0 To n_banconote_disabilitate)
+                                listaFileDisabilitatiByUser(n_banconote_disabilitate) = Path.GetFileName(fileBanconote(i).FileName)
+                                n_banconote_disabilitate += 1
                             End If
-                            log.Msg(iii & ";" & Path.GetFileName(fileBanconote(i).FileName) & ";" & .flagCheckedByUser, True)
+                            log.Msg(banco & ";" & Path.GetFileName(fileBanconote(i).FileName) & ";" & .flagCheckedByUser, True)
 
                         End With
                     Next
@@ -356,8 +356,8 @@ Public Class FormLettoreProgrBanconote
     ''' </summary>
     Public Function StartProgrammazioneBanconote(ByRef objMyLettore As CLettoreBanconote, _
                                                  ByRef result As Integer, _
-                                                 ByVal _master_da_programmare As tSetParametriBanconote, _
-                                                 ByVal _tipo_scheda As CLettoreBanconote.TIPI_DI_SCHEDE, _
+                                                 ByVal master_da_programmare As tSetParametriBanconote, _
+                                                 ByVal tipo_scheda_lettore As CLettoreBanconote.TIPI_DI_SCHEDE, _
                                                  ByVal flag_aggiorna_a_38400 As Boolean, _
                                                  ByVal sSoftwareRevision As String, _
                                                  ByVal blackListFileByUser() As String) _
@@ -371,11 +371,11 @@ Public Class FormLettoreProgrBanconote
             flag_req_stop = False
             risultato = result
             objLettore = objMyLettore
-            _listaFileDaIgnorare = blackListFileByUser
-            masterBanconote = _master_da_programmare
+            listaFileDaIgnorareUtente = blackListFileByUser
+            masterBanconote = master_da_programmare
             flag_cambia_baud_38400 = flag_aggiorna_a_38400
 
-            tipo_scheda = _tipo_scheda
+            tipo_scheda = tipo_scheda_lettore
 
             Select Case tipo_scheda
                 Case CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM2
@@ -386,7 +386,7 @@ Public Class FormLettoreProgrBanconote
                 CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM3_MDB
 
                 Case Else
-                    log.Err("StartProgrammazioneBanconote_: tipo_scheda=" & tipo_scheda.ToString)
+                    log.Err("StartProgrammazioneBanconote: tipo_scheda=" & tipo_scheda.ToString)
                     Return False
             End Select
             sFW = sSoftwareRevision
@@ -472,7 +472,7 @@ Public Class FormLettoreProgrBanconote
                     ScriviNuovoMessaggioStatusBar(Color.Black, Traduci(FRASI.ATTENDERE_PREGO, OPZIONI_TRADUCI_FRASE.AS_IT_IS))
                     ' This second load applies the user's blacklist and rebuilds fileBanconote,
                     ' which the write states index.
-                    If LeggiFilesBanconote(_listaFileDaIgnorare) Then
+                    If LeggiFilesBanconote(listaFileDaIgnorareUtente) Then
                         stato_automa = STATI_AUTOMA.PROGRAM_LEGGI_VERSIONE
                     Else
                         stato_automa = STATI_AUTOMA.FINE_ERROR
@@ -726,19 +726,19 @@ Public Class FormLettoreProgrBanconote
 
             If IsEmpty(sVers1) Or IsEmpty(sVers2) Then Return False
             Dim s_out = ""
-            Dim AA() As String
-            AA = sVers1.Split(".")
-            s_out = AA(0)
-            For i As Integer = 1 To UBound(AA)
-                s_out &= "." & AA(i).Trim.PadLeft(2, "0")
+            Dim campi() As String
+            campi = sVers1.Split(".")
+            s_out = campi(0)
+            For i As Integer = 1 To UBound(campi)
+                s_out &= "." & campi(i).Trim.PadLeft(2, "0")
             Next
             sVers1 = s_out
 
 
-            AA = sVers2.Split(".")
-            s_out = AA(0)
-            For i As Integer = 1 To UBound(AA)
-                s_out &= "." & AA(i).Trim.PadLeft(2, "0")
+            campi = sVers2.Split(".")
+            s_out = campi(0)
+            For i As Integer = 1 To UBound(campi)
+                s_out &= "." & campi(i).Trim.PadLeft(2, "0")
             Next
             sVers2 = s_out
 
@@ -766,7 +766,7 @@ Public Class FormLettoreProgrBanconote
             Dim sVersione_letta As String
             Dim num_files_ok_ As Int32 = 0
 
-            Dim numero_banconote_per_tipo(0 To 1) As Integer
+            Dim numero_banconote_per_banco(0 To 1) As Integer
             Dim num_files_errore As Int32 = 0
             Dim num_files_ok As Int32 = 0
 
@@ -786,7 +786,7 @@ Public Class FormLettoreProgrBanconote
 
             Dim array_fname() As String
             Dim fname As String
-            Dim z_estensione As String
+            Dim estensione As String
 
             ' Picks names containing "par" in the folder and all subfolders. Only the .dat1, .dat
             ' and .txt files among them are used.
@@ -806,10 +806,10 @@ Public Class FormLettoreProgrBanconote
                 'scarto files che non sono di tipo "DAT1", "DAT" o txt
 
                 Dim skipThisFile As Boolean
-                z_estensione = Path.GetExtension(fname).ToLower
-                If z_estensione = "." & ESTENSIONE_FILE_BANCONOTE_CRIPTATE_NEW.ToLower Or _
-                    z_estensione = "." & ESTENSIONE_FILE_BANCONOTE_CRIPTATE_OLD.ToLower Or _
-                    z_estensione.ToLower = ".txt" Then
+                estensione = Path.GetExtension(fname).ToLower
+                If estensione = "." & ESTENSIONE_FILE_BANCONOTE_CRIPTATE_NEW.ToLower Or _
+                    estensione = "." & ESTENSIONE_FILE_BANCONOTE_CRIPTATE_OLD.ToLower Or _
+                    estensione.ToLower = ".txt" Then
                     Dim trovato As Boolean = False
 
 
@@ -852,7 +852,7 @@ Public Class FormLettoreProgrBanconote
                         Else
                             num_files_ok_ += 1
                         End If
-                        numero_banconote_per_tipo(fileBanconote(i_file_banconote).DatiFile.quale_banco) += 1 'count num banconote
+                        numero_banconote_per_banco(fileBanconote(i_file_banconote).DatiFile.quale_banco) += 1 'count num banconote
                     End If
 
                     'verifiche parametri salvati nel file
@@ -925,7 +925,7 @@ Public Class FormLettoreProgrBanconote
 
             Next
 
-            log.Msg(String.Format("Debug: numFileBanconoteOK={0}; numFileBanconoteErrore={1}; countFileBanco(0)=", num_files_ok, num_files_errore) & numero_banconote_per_tipo(0) & "; countFileBanco(1)=" & numero_banconote_per_tipo(1), True)
+            log.Msg(String.Format("Debug: numFileBanconoteOK={0}; numFileBanconoteErrore={1}; countFileBanco(0)=", num_files_ok, num_files_errore) & numero_banconote_per_banco(0) & "; countFileBanco(1)=" & numero_banconote_per_banco(1), True)
 
             ' Partial sets are never programmed.
             If num_files_errore > 0 Then
@@ -938,8 +938,8 @@ Public Class FormLettoreProgrBanconote
                 Return False
             End If
 
-            If numero_banconote_per_tipo(0) <= 0 Then
-                log.Err("LeggiFilesBanconote: countFileBanco(0)=" & numero_banconote_per_tipo(0))
+            If numero_banconote_per_banco(0) <= 0 Then
+                log.Err("LeggiFilesBanconote: countFileBanco(0)=" & numero_banconote_per_banco(0))
                 Return False
             End If
 
@@ -1032,7 +1032,7 @@ Public Class FormLettoreProgrBanconote
     Private Function ScriviDatiBanconote_ARM2(Optional ByVal flag_conferma_flash As Boolean = False) As Boolean
         Try
             Dim rx_data_str As String
-            Dim crc_letto As UInt16 = 0
+            Dim crc_calcolato As UInt16 = 0
             Dim data_str = ""
             Dim c0 As Integer
             ' Bank 1 copies of the per-bank addresses (0x254, 0x257, 0x260, 0x2A2, 0x2AA) lie 172
@@ -1040,7 +1040,7 @@ Public Class FormLettoreProgrBanconote
             Dim offset() As Long = {0, CLettoreBanconote.OFFSET_PARAM_BANCO_1}
             Dim sIdBill7char As String = ""
             Dim sPosBanco As String
-            Dim rx_data() As Byte
+            Dim dati_finestra() As Byte
             Dim q_banco_scrittura As Integer
             Dim i_banco As Integer
             Dim result_messaggio_cctalk As CMyCCTalk.RISULTATO_COMUNICAZIONE
@@ -1048,11 +1048,11 @@ Public Class FormLettoreProgrBanconote
 
             Dim fd As cFileBanconoteBillyone.tDatiFile = Me.fileBanconote(Me.numero_banconote_parziale).DatiFile
 
-            Dim tipi_algoritmi_param() As Integer
+            Dim posizione_libera_banco() As Integer
 
             Dim i_control_byte As Integer
 
-            Dim j0 As Integer
+            Dim baud As Integer
 
             ' Board-wide setup runs only on the first file. It does the baud switch, the default
             ' restore, the reset of both banks and the position table, and later calls rely on all
@@ -1060,16 +1060,16 @@ Public Class FormLettoreProgrBanconote
             If Me.numero_banconote_parziale = 0 Then
 
                 Aspetta(50)
-                j0 = 9600
+                baud = 9600
                 If flag_cambia_baud_38400 Then
-                    j0 = 38400
+                    baud = 38400
                 End If
 
-                If objLettore.Tx_SettaChksumBaudRate(j0, 200) = False Then
-                    log.Err("ScriviDatiBanconote: Tx_SettaChksumBaudRate(" & j0 & ")=false")
+                If objLettore.Tx_SettaChksumBaudRate(baud, 200) = False Then
+                    log.Err("ScriviDatiBanconote: Tx_SettaChksumBaudRate(" & baud & ")=false")
                     Return False
                 End If
-                log.Msg("Ok, proseguo con baud=" & j0, True)
+                log.Msg("Ok, proseguo con baud=" & baud, True)
 
                 Dim flag_calib_speciale As Boolean = False
                 ' For firmware matching A3.0.1–A3.0.3, the five bytes at 0x02CA are read before
@@ -1106,10 +1106,10 @@ Public Class FormLettoreProgrBanconote
                     Me.maskBillIdAbilitati(i_banco) = 0
 
                     Dim flag_ok As Boolean = False
-                    Dim i_tent0 As Integer
+                    Dim i_tentativo As Integer
                     ' Each bank gets up to six attempts, 50 ms apart. One bank that keeps failing
                     ' stops the whole programming.
-                    For i_tent0 = 0 To 5
+                    For i_tentativo = 0 To 5
                         result_messaggio_cctalk = CMyCCTalk.RISULTATO_COMUNICAZIONE.ERRORE
                         If objLettore.Tx_CCTalk_Reset_Banco_Parametri_Banconote(i_banco, result_messaggio_cctalk, 10000, 1) Then
                             flag_ok = True
@@ -1128,17 +1128,17 @@ Public Class FormLettoreProgrBanconote
                 Next
 
 
-                ' tipi_algoritmi_param is reused as a per-bank counter. Each file takes the next
+                ' posizione_libera_banco is a per-bank counter. Each file takes the next
                 ' free position of its bank in file order, e.g. banks 0,1,0 give positions 0,0,1.
-                ReDim tipi_algoritmi_param(0 To 1)
+                ReDim posizione_libera_banco(0 To 1)
                 ReDim Me.qualePosizioneMemoriaFile(0 To Me.numFileBanconote - 1)
                 Dim i As Integer
                 For i = 0 To numFileBanconote - 1
                     Try
                         'mi posiziono nel giusto banco (0 o 1) e nella giusta posizione del banco per ogni file banconota
                         q_banco_scrittura = Me.fileBanconote(i).DatiFile.quale_banco
-                        Me.qualePosizioneMemoriaFile(i) = tipi_algoritmi_param(q_banco_scrittura)
-                        tipi_algoritmi_param(q_banco_scrittura) += 1
+                        Me.qualePosizioneMemoriaFile(i) = posizione_libera_banco(q_banco_scrittura)
+                        posizione_libera_banco(q_banco_scrittura) += 1
                     Catch ex As Exception
                         log.Err(String.Format("file#{0}", i))
                         Return False
@@ -1331,9 +1331,9 @@ Public Class FormLettoreProgrBanconote
 
             Next
 
-            crc_letto = CalcolaCrc(0, 2048 - 2, data_file) 'calcolato su 0..2045 compreso quindi poi 2 crc in 2046 e 2047
-            data_file(2046) = crc_letto And &HFF
-            data_file(2047) = crc_letto >> 8
+            crc_calcolato = CalcolaCrc(0, 2048 - 2, data_file) 'calcolato su 0..2045 compreso quindi poi 2 crc in 2046 e 2047
+            data_file(2046) = crc_calcolato And &HFF
+            data_file(2047) = crc_calcolato >> 8
 
             ' Bit n marks position n of the bank as loaded, e.g. position 2 sets 0x4.
             maskPosAbilitate(fd.quale_banco) = maskPosAbilitate(fd.quale_banco) Or CLng(2 ^ Me.qualePosizioneMemoriaFile(numero_banconote_parziale))
@@ -1352,19 +1352,19 @@ Public Class FormLettoreProgrBanconote
 
                 Application.DoEvents()
 
-                ReDim rx_data(0 To 31)
+                ReDim dati_finestra(0 To 31)
 
                 data_str = ""
 
                 For c0 = 0 To 31
                     data_str &= HexConv(data_file(i_control_byte * 32 + c0), 2, False)
-                    rx_data(c0) = data_file(i_control_byte * 32 + c0)
+                    dati_finestra(c0) = data_file(i_control_byte * 32 + c0)
                 Next
 
                 'calcolo crc della finestra di 32 byte
-                crc_letto = CalcolaCrc(0, 32, rx_data)
-                data_str &= HexConv(CByte(crc_letto And &HFF), 2, False)
-                data_str &= HexConv(CByte(crc_letto >> 8), 2, False)
+                crc_calcolato = CalcolaCrc(0, 32, dati_finestra)
+                data_str &= HexConv(CByte(crc_calcolato And &HFF), 2, False)
+                data_str &= HexConv(CByte(crc_calcolato >> 8), 2, False)
 
                 data_str = HexConv(i_control_byte, 2, False) & data_str
 
@@ -1399,20 +1399,20 @@ Public Class FormLettoreProgrBanconote
             Else
                 'se canale reale:
 
-                Dim s_prm_canafalso As String = ""
+                Dim s_prm_canale As String = ""
                 ' Channel records are 8 bytes from 0x260 plus the bank offset: 7 ASCII bill-id
                 ' characters and a connector byte. For bank 1 and ban_id 3: 0x260 + 172 + 16 =
                 ' 0x31C.
-                Dim index_start0 As UInt16 = &H260 + offset(fd.quale_banco)
-                index_start0 += (fd.ban_id - 1) * 8
+                Dim indirizzo_canale As UInt16 = &H260 + offset(fd.quale_banco)
+                indirizzo_canale += (fd.ban_id - 1) * 8
 
-                s_prm_canafalso = ""
+                s_prm_canale = ""
                 For i_control_byte = 0 To 6
-                    s_prm_canafalso &= HexConv(Asc(sIdBill7char.Substring(i_control_byte, 1)), 2, False)
+                    s_prm_canale &= HexConv(Asc(sIdBill7char.Substring(i_control_byte, 1)), 2, False)
                 Next
-                s_prm_canafalso &= "00" 'connector type associato al canale
+                s_prm_canale &= "00" 'connector type associato al canale
 
-                If InviaComandoFactory("03", HexConv(index_start0, 4, False) & s_prm_canafalso) = False Then
+                If InviaComandoFactory("03", HexConv(indirizzo_canale, 4, False) & s_prm_canale) = False Then
                     Return False
                 End If
 
@@ -1560,11 +1560,11 @@ Public Class FormLettoreProgrBanconote
     ''' </summary>
     Private Function ScriviDatiBanconote_ARM1(Optional ByVal flag_conferma_flash As Boolean = False) As Boolean
         Try
-            Dim crc_letto As UInt16 = 0
+            Dim crc_calcolato As UInt16 = 0
             Dim data_str = ""
             Dim c0 As Integer
             Dim sIdBill7char As String = ""
-            Dim rx_data() As Byte
+            Dim dati_finestra() As Byte
             Dim i_banco As Integer
             Dim data_file(0 To 2047) As Byte
 
@@ -1583,17 +1583,17 @@ Public Class FormLettoreProgrBanconote
                 maskBillIdAbilitati(0) = 0
 
 
-                Dim j0 As Integer = 9600
+                Dim baud As Integer = 9600
                 If flag_cambia_baud_38400 Then
-                    j0 = 38400
+                    baud = 38400
                 End If
 
 
-                If objLettore.Tx_SettaChksumBaudRate(j0, 200) = False Then
-                    log.Err("ScriviDatiBanconote: Tx_SettaChksumBaudRate(" & j0 & ")=false")
+                If objLettore.Tx_SettaChksumBaudRate(baud, 200) = False Then
+                    log.Err("ScriviDatiBanconote: Tx_SettaChksumBaudRate(" & baud & ")=false")
                     Return False
                 End If
-                log.Msg("Ok, proseguo con baud=" & j0, True)
+                log.Msg("Ok, proseguo con baud=" & baud, True)
 
 
                 Dim dati_eeprom_app() As Byte = Nothing
@@ -1709,46 +1709,46 @@ Public Class FormLettoreProgrBanconote
 
             Next
 
-            crc_letto = CalcolaCrc(0, 2048 - 2, data_file) 'calcolato su 0..2045 compreso quindi poi 2 crc in 2046 e 2047
-            data_file(2046) = crc_letto And &HFF
-            data_file(2047) = crc_letto >> 8
+            crc_calcolato = CalcolaCrc(0, 2048 - 2, data_file) 'calcolato su 0..2045 compreso quindi poi 2 crc in 2046 e 2047
+            data_file(2046) = crc_calcolato And &HFF
+            data_file(2047) = crc_calcolato >> 8
 
 
             Dim i_canale As Integer
 
-            Dim val_canalefalso As Byte = 0
+            Dim bit_tipo As Byte = 0
             ' Type AA..HH selects slot 0..7 and bit 1 << slot. Any other code leaves slot 0 and
             ' adds no bit.
             Select Case fd.typeAABBCC
                 Case "AA"
                     i_canale = 0
-                    val_canalefalso = 1
+                    bit_tipo = 1
                 Case "BB"
                     i_canale = 1
-                    val_canalefalso = 2
+                    bit_tipo = 2
                 Case "CC"
                     i_canale = 2
-                    val_canalefalso = 4
+                    bit_tipo = 4
                 Case "DD"
                     i_canale = 3
-                    val_canalefalso = 8
+                    bit_tipo = 8
                 Case "EE"
                     i_canale = 4
-                    val_canalefalso = 16
+                    bit_tipo = 16
                 Case "FF"
                     i_canale = 5
-                    val_canalefalso = 32
+                    bit_tipo = 32
                 Case "GG"
                     i_canale = 6
-                    val_canalefalso = 64
+                    bit_tipo = 64
                 Case "HH"
                     i_canale = 7
-                    val_canalefalso = 128
+                    bit_tipo = 128
             End Select
 
             ' ban_id must be 1..8 here, and anything else raises on the index so the call fails.
             ' E.g. ban_id 2 with "CC" sets bit 4 of tipi_abilitati(1).
-            Me.tipi_abilitati(fd.ban_id - 1) = CByte(Me.tipi_abilitati(fd.ban_id - 1) Or val_canalefalso)
+            Me.tipi_abilitati(fd.ban_id - 1) = CByte(Me.tipi_abilitati(fd.ban_id - 1) Or bit_tipo)
 
 
             If fd.ban_id <= 8 Then
@@ -1768,19 +1768,19 @@ Public Class FormLettoreProgrBanconote
 
                 Application.DoEvents()
 
-                ReDim rx_data(0 To 31)
+                ReDim dati_finestra(0 To 31)
 
                 data_str = ""
 
                 For c0 = 0 To 31
                     data_str &= HexConv(data_file(i_control_byte * 32 + c0), 2, False)
-                    rx_data(c0) = data_file(i_control_byte * 32 + c0)
+                    dati_finestra(c0) = data_file(i_control_byte * 32 + c0)
                 Next
 
                 'calcolo crc della finestra di 32 byte
-                crc_letto = CalcolaCrc(0, 32, rx_data)
-                data_str &= HexConv(CByte(crc_letto And &HFF), 2, False)
-                data_str &= HexConv(CByte(crc_letto >> 8), 2, False)
+                crc_calcolato = CalcolaCrc(0, 32, dati_finestra)
+                data_str &= HexConv(CByte(crc_calcolato And &HFF), 2, False)
+                data_str &= HexConv(CByte(crc_calcolato >> 8), 2, False)
 
                 data_str = HexConv(i_control_byte, 2, False) & data_str
 
@@ -1808,16 +1808,16 @@ Public Class FormLettoreProgrBanconote
             If fd.ban_id <= 8 Then
 
 
-                Dim s_prm_canafalso = ""
-                Dim index_start0 As UInt16 = &H260
-                index_start0 += (fd.ban_id - 1) * 8
+                Dim s_prm_canale = ""
+                Dim indirizzo_canale As UInt16 = &H260
+                indirizzo_canale += (fd.ban_id - 1) * 8
 
-                s_prm_canafalso = ""
+                s_prm_canale = ""
                 For i_control_byte = 0 To 6
-                    s_prm_canafalso &= HexConv(Asc(sIdBill7char.Substring(i_control_byte, 1)), 2, False)
+                    s_prm_canale &= HexConv(Asc(sIdBill7char.Substring(i_control_byte, 1)), 2, False)
                 Next
-                s_prm_canafalso &= "00" 'connector type
-                If InviaComandoFactory("03", HexConv(index_start0, 4, False) & s_prm_canafalso) = False Then
+                s_prm_canale &= "00" 'connector type
+                If InviaComandoFactory("03", HexConv(indirizzo_canale, 4, False) & s_prm_canale) = False Then
                     Return False
                 End If
 
