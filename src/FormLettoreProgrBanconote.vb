@@ -298,7 +298,6 @@ Public Class FormLettoreProgrBanconote
                 With FormSelezionaBanconote.banconote(prossima_riga_banco(banco), banco)
                     .flagCheckedByUser = True
                     .sDescrizione = descrizione_banconota(i)
-                    .sDescrizione = descrizione_banconota(i)
                     .flagEnableCheckBox = True
                     If .sDescrizione Like "*" & LABEL_DESCRIZIONE_FAKE & "*" Then .flagEnableCheckBox = False
                 End With
