@@ -1756,9 +1756,9 @@ Public Class FormLettoreProgrBanconote
 
 
             ' Channel then slot, two hex digits each: ban_id 2 with "CC" gives "0102".
-            Dim s1 = Hex(fd.ban_id - 1).PadLeft(2, "0") & Hex(i_canale).PadLeft(2, "0")
+            Dim sCanaleTipo = Hex(fd.ban_id - 1).PadLeft(2, "0") & Hex(i_canale).PadLeft(2, "0")
 
-            If InviaComandoFactory("30", s1, 1000) = False Then
+            If InviaComandoFactory("30", sCanaleTipo, 1000) = False Then
                 Return False
             End If
 
@@ -1783,21 +1783,21 @@ Public Class FormLettoreProgrBanconote
 
                 data_str = HexConv(i_control_byte, 2, False) & data_str
 
-                If InviaComandoFactory("30", s1 & data_str, 500) = False Then
+                If InviaComandoFactory("30", sCanaleTipo & data_str, 500) = False Then
                     Return False
                 End If
             Next
-            Dim sx = ""
-            If InviaComandoFactory("31", s1, 500, , , sx) = False Then
+            Dim rx_data_str = ""
+            If InviaComandoFactory("31", sCanaleTipo, 500, , , rx_data_str) = False Then
                 Return False
             End If
 
             Dim cx As Byte = 0
-            cx = CType("&H" & sx.Substring(0, 2), Byte)
+            cx = CType("&H" & rx_data_str.Substring(0, 2), Byte)
             If cx <> data_file(2046) Then
                 Return False
             End If
-            cx = CType("&H" & sx.Substring(2, 2), Byte)
+            cx = CType("&H" & rx_data_str.Substring(2, 2), Byte)
             If cx <> data_file(2047) Then
                 Return False
             End If
