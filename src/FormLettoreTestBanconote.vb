@@ -19,7 +19,7 @@ Public Class FormLettoreTestBanconote
     ''' </summary>
     Const TIMEOUT_LEGGI_ERROR_MASK As Integer = 2500
     Const TIMEOUT_LEGGI_ERROR_MASK_DOPO_EVENTO = 5000
-    Dim myCrono1 As New CMyCrono
+    Dim myCronoAvvisoInserire As New CMyCrono
     Dim EventCounterBill As Byte
     Dim Result1ABill As Byte
     Dim Result1BBill As Byte
@@ -189,13 +189,13 @@ Public Class FormLettoreTestBanconote
                 Dim sDesc = msgRX.sRxDataAscii.Substring(0, 2)
                 Dim sVal = msgRX.sRxDataAscii.Substring(2, 4)
                 If IsNumeric(sVal) Then
-                    Dim temp As Long = CLng(sVal)
+                    Dim valore As Long = CLng(sVal)
                     ' Value = raw * scaling factor / 10^decimal places. For example, "0005" with
                     ' factor 100 and 2 decimals gives 500 / 100 = 5. The quotient is stored back
                     ' into a Long.
-                    temp = temp * iScalingFactor
-                    temp = temp / (10 ^ iDecimalPlaces)
-                    sDescrizioneCanaleLettaDaDispositivo(indice) = sDesc & " " & temp
+                    valore = valore * iScalingFactor
+                    valore = valore / (10 ^ iDecimalPlaces)
+                    sDescrizioneCanaleLettaDaDispositivo(indice) = sDesc & " " & valore
                     ' This ends as the highest channel index whose value was numeric.
                     max_index_programmato = indice
                 End If
@@ -290,7 +290,7 @@ Public Class FormLettoreTestBanconote
                     Dim channel_number As Integer = Result1ABill - 1
                     If Not IsEmpty(counter) Then
                         If channel_number <= UBound(counter) Then
-                            counter(channel_number) += +1
+                            counter(channel_number) += 1
                             For index As Integer = 0 To GroupBoxCounter.Controls.Count - 1
                                 Dim ctrl As Object = GroupBoxCounter.Controls(index)
                                 If ctrl.name = "LabelCounterCh" & channel_number Then
@@ -385,23 +385,23 @@ Public Class FormLettoreTestBanconote
         ResetStatus_Bar()
         Status_Bar(color, testo)
     End Sub
-    Private p As STATI_AUTOMA
-    Private n As STATI_AUTOMA
+    Private stato_automa As STATI_AUTOMA
+    Private prec_stato_automa As STATI_AUTOMA
     Private Sub Automa()
         Dim buf As String
         Try
             ' While flag_req_start is set, every pass restarts at START. START clears the flag, so
             ' this happens once per call to StartTestBanconote.
             If flag_req_start Then
-                p = STATI_AUTOMA.START
+                stato_automa = STATI_AUTOMA.START
             End If
 
-            ' n keeps the last logged state, so each state change is logged once.
-            If n <> p Then
-                log.Msg("Automa Test Banconote: stato=" & p.ToString, True)
-                n = p
+            ' prec_stato_automa keeps the last logged state, so each state change is logged once.
+            If prec_stato_automa <> stato_automa Then
+                log.Msg("Automa Test Banconote: stato=" & stato_automa.ToString, True)
+                prec_stato_automa = stato_automa
             End If
-            Select Case p
+            Select Case stato_automa
                 Case STATI_AUTOMA.START
                     log.Msg("--- Start Test Banconote ---", True)
                     buf = Traduci(FRASI.ATTENDERE_PREGO, OPZIONI_TRADUCI_FRASE.TUTTO_MAIUSCOLO)
@@ -425,23 +425,23 @@ Public Class FormLettoreTestBanconote
                     GroupBoxTestBanconote.BackColor = Color.Silver
                     ' The prompt to insert notes appears only once this 10 s has passed since
                     ' START. The 5 s and 2 s waits of the init state count toward it.
-                    myCrono1.Timeout(10 * 1000)
+                    myCronoAvvisoInserire.Timeout(10 * 1000)
 
-                    p = STATI_AUTOMA.TEST_INIT_COMUNICAZIONE
+                    stato_automa = STATI_AUTOMA.TEST_INIT_COMUNICAZIONE
 
                 Case STATI_AUTOMA.TEST_INIT_COMUNICAZIONE
                     Aspetta(5000)
                     If InitTestBanconote() Then
                         CreaRigheBanconote()
-                        p = STATI_AUTOMA.TEST_RUN
+                        stato_automa = STATI_AUTOMA.TEST_RUN
                         Aspetta(2000)
                     Else
                         risultato = CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE
-                        p = STATI_AUTOMA.FINE_ERROR
+                        stato_automa = STATI_AUTOMA.FINE_ERROR
                     End If
 
                 Case STATI_AUTOMA.TEST_RUN
-                    If myCrono1.TimeoutExpired Then
+                    If myCronoAvvisoInserire.TimeoutExpired Then
                         buf = Traduci(FRASI.INSERIRE_BANCONOTE_NEL_LETTORE, OPZIONI_TRADUCI_FRASE.TUTTO_MAIUSCOLO)
                         ScriviNuovoMessaggioStatusBar(Color.White, buf)
                     End If
@@ -454,11 +454,11 @@ Public Class FormLettoreTestBanconote
                         If flag_bottone_annulla Then
                             log.Msg("Premuto Annulla!", True)
                             flag_bottone_annulla = False
-                            p = STATI_AUTOMA.FINE_ABORT
+                            stato_automa = STATI_AUTOMA.FINE_ABORT
                         ElseIf flag_bottone_ripeti Then
                             log.Msg("Premuto Ripeti", True)
                             flag_bottone_ripeti = False
-                            p = STATI_AUTOMA.START
+                            stato_automa = STATI_AUTOMA.START
                         Else
                             ' LeggiErrMaskDaLettore sets risultato to its own code, but the next
                             ' successful RunTestBanconote resets it to OK. So a nonzero mask only
@@ -466,30 +466,30 @@ Public Class FormLettoreTestBanconote
                             ' test to FINE_ERROR.
                             If myCronoReadErrMask.TimeoutExpired Then
                                 myCronoReadErrMask.Timeout(TIMEOUT_LEGGI_ERROR_MASK)
-                                Dim str() As String = Nothing
-                                If LeggiErrMaskDaLettore(risultato, str) = False Then
+                                Dim sDescErrori() As String = Nothing
+                                If LeggiErrMaskDaLettore(risultato, sDescErrori) = False Then
                                     If flag_exit_if_error_mask_not_zero Then
-                                        p = STATI_AUTOMA.FINE_ERROR
+                                        stato_automa = STATI_AUTOMA.FINE_ERROR
                                     End If
                                 End If
                             End If
                         End If
                     Else
-                        p = STATI_AUTOMA.FINE_ERROR
+                        stato_automa = STATI_AUTOMA.FINE_ERROR
                     End If
 
                 Case STATI_AUTOMA.FINE_ABORT
                     log.Msg("Fine Test Banconote: Esci!", True)
                     ' Ending the test with the FINE button counts as a passed test.
                     risultato = CODICI_RESULT_COLLAUDO.OK
-                    p = STATI_AUTOMA.CHIUDI_FORM
+                    stato_automa = STATI_AUTOMA.CHIUDI_FORM
 
                 Case STATI_AUTOMA.FINE_ERROR
                     log.Err("Fine Test Banconote")
                     ' An error end never reports OK. If no step set a specific code, the generic
                     ' ERR_TEST_BANCONOTE is used.
                     If risultato = CODICI_RESULT_COLLAUDO.OK Then risultato = CODICI_RESULT_COLLAUDO.ERR_TEST_BANCONOTE
-                    p = STATI_AUTOMA.CHIUDI_FORM
+                    stato_automa = STATI_AUTOMA.CHIUDI_FORM
 
                 Case STATI_AUTOMA.CHIUDI_FORM
                     Aspetta(500)
@@ -499,15 +499,15 @@ Public Class FormLettoreTestBanconote
                     Me.Close()
 
                 Case Else
-                    log.Err("stato_automa=" & p)
+                    log.Err("stato_automa=" & stato_automa)
                     risultato = CODICI_RESULT_COLLAUDO.ERRORE
-                    p = STATI_AUTOMA.CHIUDI_FORM
+                    stato_automa = STATI_AUTOMA.CHIUDI_FORM
             End Select
 
         Catch ex As Exception
             ' Any exception in a state ends the test through FINE_ERROR with ERRORE.
             log.Err(ex.ToString)
-            p = STATI_AUTOMA.FINE_ERROR
+            stato_automa = STATI_AUTOMA.FINE_ERROR
             risultato = CODICI_RESULT_COLLAUDO.ERRORE
         End Try
     End Sub
