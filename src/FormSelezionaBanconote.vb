@@ -21,7 +21,7 @@ Public Class FormSelezionaBanconote
     ''' Per bank, the note nodes in sorted description order; indiceBanconotaNodo indexes into the
     ''' inner array.
     ''' </summary>
-    Private _banconota()() As TreeNode
+    Private nodi_banconote()() As TreeNode
     '------------------------------
 
     Private Sub FormSelezionaBanconote_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -39,7 +39,7 @@ Public Class FormSelezionaBanconote
         TreeView1.Nodes.Clear()
 
         ReDim count_banconote(UBound(banconote, 2))
-        ReDim _banconota(UBound(banconote, 2))
+        ReDim nodi_banconote(UBound(banconote, 2))
 
         'aggiunta banconote: in ogni banco metto tutte le descrizioni presenti
         Dim i As Integer
@@ -69,13 +69,13 @@ Public Class FormSelezionaBanconote
             banco(ie).Checked = False
 
             'ricerco le stringhe di banconote distinte
-            Dim sd() As String = Nothing
+            Dim descrizioni() As String = Nothing
             For k = 0 To UBound(banconote, 1)
                 ' -1 means no node: disabled notes keep it and OK reads them back as unchecked.
                 banconote(k, ie).indiceBanconotaNodo = -1
                 If banconote(k, ie).flagEnableCheckBox Then
-                    ReDim Preserve sd(count_banconote(ie))
-                    sd(count_banconote(ie)) = banconote(k, ie).sDescrizione
+                    ReDim Preserve descrizioni(count_banconote(ie))
+                    descrizioni(count_banconote(ie)) = banconote(k, ie).sDescrizione
                     count_banconote(ie) += 1
                 End If
             Next
@@ -84,18 +84,18 @@ Public Class FormSelezionaBanconote
             If count_banconote(ie) > 0 Then
                 ' Sorting fixes the node order and x is the position after sorting, e.g.
                 ' descriptions B, A put A at 0 and B at 1.
-                Array.Sort(sd)
-                For x = 0 To UBound(sd)
+                Array.Sort(descrizioni)
+                For x = 0 To UBound(descrizioni)
                     'ricerco la stringa di banconota distinta nodo
                     For w = 0 To UBound(banconote, 1)
                         If banconote(w, ie).flagEnableCheckBox Then
-                            If banconote(w, ie).sDescrizione = sd(x) AndAlso banconote(w, ie).indiceBanconotaNodo < 0 Then
+                            If banconote(w, ie).sDescrizione = descrizioni(x) AndAlso banconote(w, ie).indiceBanconotaNodo < 0 Then
                                 'inserisco la banconota nel banco
-                                ReDim Preserve _banconota(ie)(x)
-                                _banconota(ie)(x) = New TreeNode
-                                _banconota(ie)(x).Text = banconote(w, ie).sDescrizione
-                                _banconota(ie)(x).Checked = banconote(w, ie).flagCheckedByUser
-                                banco(ie).Nodes.Add(_banconota(ie)(x))
+                                ReDim Preserve nodi_banconote(ie)(x)
+                                nodi_banconote(ie)(x) = New TreeNode
+                                nodi_banconote(ie)(x).Text = banconote(w, ie).sDescrizione
+                                nodi_banconote(ie)(x).Checked = banconote(w, ie).flagCheckedByUser
+                                banco(ie).Nodes.Add(nodi_banconote(ie)(x))
                                 banco(ie).Checked = True
 
                                 banconote(w, ie).indiceBanconotaNodo = x
@@ -210,7 +210,7 @@ Public Class FormSelezionaBanconote
                 banconote(j, i).flagCheckedByUser = False
                 If banconote(j, i).indiceBanconotaNodo >= 0 Then
                     ' The node index stored at load picks the node whose state is read back.
-                    banconote(j, i).flagCheckedByUser = _banconota(i)(banconote(j, i).indiceBanconotaNodo).Checked
+                    banconote(j, i).flagCheckedByUser = nodi_banconote(i)(banconote(j, i).indiceBanconotaNodo).Checked
                     If banconote(j, i).flagCheckedByUser Then
                         count_banconote_selezionate(i) += 1
                     End If
