@@ -30,7 +30,7 @@ Public Class FormSelezionaBanconote
         On Error Resume Next
 
         'valori di default
-        codice_ritorno = 2  'chiuso
+        codice_ritorno = CODICI_RETURN_FORM_SELEZIONA_BANCONOTE.CHIUSO  'chiuso
         Me.Text = Traduci(FRASI.AGGIORNAMENTO_BANCONOTE, OPZIONI_TRADUCI_FRASE.AS_IT_IS)
 
 
@@ -230,13 +230,13 @@ Public Class FormSelezionaBanconote
 
         ' Set only once the selection is accepted, so a refusal followed by closing the window
         ' still returns 2.
-        codice_ritorno = 0 'buttonok
+        codice_ritorno = CODICI_RETURN_FORM_SELEZIONA_BANCONOTE.OK 'buttonok
         Me.Close()
     End Sub
 
     Private Sub ButtonAnnulla_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonAnnulla.Click
 
-        codice_ritorno = 1 'buttonannulla
+        codice_ritorno = CODICI_RETURN_FORM_SELEZIONA_BANCONOTE.ANNULLA 'buttonannulla
 
         Me.Close()
     End Sub
