@@ -133,7 +133,7 @@ Public Class FormLettoreTestBanconote
 
             Dim msgTx As New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "E7"  'modify inhibit status
+            msgTx.header = CCTALK_HEADER.MODIFY_INHIBIT_STATUS  'modify inhibit status
             msgTx.sData = "FF00"
             msgTx.rx_timeout_ms = 1000
             If Not objLettore.objCCTalk.TxCommand(msgTx) Then
@@ -143,7 +143,7 @@ Public Class FormLettoreTestBanconote
 
             msgTx = New CMyCCTalk.tCCTalkMsg
             msgTx.tipoMsg = CMyCCTalk.TIPO_CCT_MSG.CHECKSUM
-            msgTx.header = "E4"  'modify master inhibit status
+            msgTx.header = CCTALK_HEADER.MODIFY_MASTER_INHIBIT_STATUS  'modify master inhibit status
             msgTx.sData = "01"
             msgTx.rx_timeout_ms = 1000
             If Not objLettore.objCCTalk.TxCommand(msgTx) Then
