@@ -899,7 +899,7 @@ Public Class FormLettoreProgrBanconote
                         If tipo_scheda = CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1 Or _
                             tipo_scheda = CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX Then
                             ' ARM1 boards only take parameter type 0.
-                            If fileBanconote(i_file_banconote).DatiFile.tipo_param <> 0 Then
+                            If fileBanconote(i_file_banconote).DatiFile.tipo_param <> cFileBanconoteBillyone.TIPI_ALGORITMO_PARAMETRI.PARAM_W_HISTO Then
                                 flag_file_archivo_ok = False
                                 log.Err("tipo_param=" & fileBanconote(i_file_banconote).DatiFile.tipo_param)
                             End If
