@@ -197,38 +197,38 @@ Public Class cFileBanconoteBillyone
     ''' </summary>
     Private Function LeggiDatiDaFile() As Boolean
 
+        Dim vRighe() As String
         Dim vCampi() As String
-        Dim v64Campi() As String
         Dim sep As Char() = New Char() {vbTab, " "c}
         Dim sTag As String = ""
 
         ' Any conversion or index error in the parsing is logged and turns into False. DatiFile
         ' then keeps whatever was read up to that line.
         Try
-            Dim cf As Boolean
+            Dim file_criptato As Boolean
 
             ' Clear runs first so values from an earlier read don't survive. It also allocates the
             ' arrays that the copy routines index into. A key missing from the file keeps its
             ' cleared default.
             DatiFile.Clear()
-            cf = False
+            file_criptato = False
 
             'per vedere se devo leggere file criptato
-            If Path.GetExtension(FileName).ToLower = ".txt" Then cf = False Else cf = True
+            If Path.GetExtension(FileName).ToLower = ".txt" Then file_criptato = False Else file_criptato = True
 
-            If cf Then
-                Dim userstr As String = ""
-                If Not LeggiFileCriptato(FileName, userstr) Then
+            If file_criptato Then
+                Dim testo_decriptato As String = ""
+                If Not LeggiFileCriptato(FileName, testo_decriptato) Then
                     Return False
                 End If
                 'devo splittare la stringa prima
-                vCampi = userstr.Split(vbLf)
+                vRighe = testo_decriptato.Split(vbLf)
             Else
-                vCampi = File.ReadAllLines(FileName)
+                vRighe = File.ReadAllLines(FileName)
             End If
 
 
-            For Each s As String In vCampi
+            For Each s As String In vRighe
 
                 Try
                     s = s.Replace(vbCr, "")
@@ -249,7 +249,7 @@ Public Class cFileBanconoteBillyone
 
             Next
 
-            For Each s As String In vCampi
+            For Each s As String In vRighe
 
                 ' Blank lines and lines starting with ";" are skipped.
                 If IsEmpty(s) Then Continue For
@@ -259,156 +259,156 @@ Public Class cFileBanconoteBillyone
 
                 ' Split keeps empty entries, so two separators in a row add an empty field and
                 ' shift every later value by one position.
-                v64Campi = s.Split(sep)
+                vCampi = s.Split(sep)
 
                 ' A line with a key and no value is skipped, so every Case below can read index 1
                 ' without a bounds check.
-                If UBound(v64Campi) = 0 Then Continue For
+                If UBound(vCampi) = 0 Then Continue For
 
                 ' A repeated scalar key overwrites the earlier value, so the last occurrence wins.
                 ' Unknown keys are ignored.
-                Select Case v64Campi(0).Trim.ToUpper
+                Select Case vCampi(0).Trim.ToUpper
 
                     Case "FILEVERS"
-                        DatiFile.versione_file = v64Campi(1).Trim.ToUpper
+                        DatiFile.versione_file = vCampi(1).Trim.ToUpper
 
                     Case "TIPO_PARAM"
-                        DatiFile.tipo_param = v64Campi(1).Trim.ToUpper
+                        DatiFile.tipo_param = vCampi(1).Trim.ToUpper
 
                     Case "SEL_BANCO"
-                        DatiFile.quale_banco = CByte(v64Campi(1).Trim.ToUpper)
+                        DatiFile.quale_banco = CByte(vCampi(1).Trim.ToUpper)
 
                     Case "LENG"
-                        DatiFile.lunghezza = CByte(v64Campi(1).Trim.ToUpper)
+                        DatiFile.lunghezza = CByte(vCampi(1).Trim.ToUpper)
 
                     Case "LENGT"
-                        DatiFile.lunghezza_toll = CByte(v64Campi(1).Trim.ToUpper)
+                        DatiFile.lunghezza_toll = CByte(vCampi(1).Trim.ToUpper)
 
                         'prima si controllava l'unicita' del ban_id, ora controllo no, basta che sia dentro il file
                     Case "BAN_ID"
-                        DatiFile.ban_id = CByte(v64Campi(1).Trim.ToUpper)
+                        DatiFile.ban_id = CByte(vCampi(1).Trim.ToUpper)
 
                     Case "VALORE"
-                        DatiFile.valore = CInt(v64Campi(1).Trim.ToUpper)
+                        DatiFile.valore = CInt(vCampi(1).Trim.ToUpper)
 
                     Case "TYPE"
-                        DatiFile.typeAABBCC = v64Campi(1).Trim.ToUpper
+                        DatiFile.typeAABBCC = vCampi(1).Trim.ToUpper
 
                     Case "CURR"
-                        DatiFile.valuta = v64Campi(1).Trim.ToUpper
+                        DatiFile.valuta = vCampi(1).Trim.ToUpper
 
                     Case "FINESTRA"
-                        DatiFile.finestra = CInt(v64Campi(1).Trim.ToUpper)
+                        DatiFile.finestra = CInt(vCampi(1).Trim.ToUpper)
 
                     Case "DESCRIZIONE"
                         ' The words are rejoined with single spaces. Because the field is appended
                         ' to, a second DESCRIZIONE line is added straight after the first with no
                         ' separator.
-                        For i As Integer = 1 To UBound(v64Campi)
+                        For i As Integer = 1 To UBound(vCampi)
                             If i > 1 Then
                                 DatiFile.descrizione_per_utente &= " "
                             End If
-                            DatiFile.descrizione_per_utente &= v64Campi(i)
+                            DatiFile.descrizione_per_utente &= vCampi(i)
                         Next
 
                     Case "-FFW"
-                        CopiaValoriW(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriW(vCampi, INDICI_VERSI.FF)
                     Case "-FFWT"
-                        CopiaValoriWToll(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriWToll(vCampi, INDICI_VERSI.FF)
                     Case "-FFMDW"
-                        CopiaValoriWSoglieErrore(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriWSoglieErrore(vCampi, INDICI_VERSI.FF)
                     Case "-FFMDCW"
-                        CopiaValoriWSoglieErroreCount(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriWSoglieErroreCount(vCampi, INDICI_VERSI.FF)
 
                     Case "-FBW"
-                        CopiaValoriW(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriW(vCampi, INDICI_VERSI.FB)
                     Case "-FBWT"
-                        CopiaValoriWToll(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriWToll(vCampi, INDICI_VERSI.FB)
                     Case "-FBMDW"
-                        CopiaValoriWSoglieErrore(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriWSoglieErrore(vCampi, INDICI_VERSI.FB)
                     Case "-FBMDCW"
-                        CopiaValoriWSoglieErroreCount(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriWSoglieErroreCount(vCampi, INDICI_VERSI.FB)
 
                     Case "-BFW"
-                        CopiaValoriW(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriW(vCampi, INDICI_VERSI.BF)
                     Case "-BFWT"
-                        CopiaValoriWToll(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriWToll(vCampi, INDICI_VERSI.BF)
                     Case "-BFMDW"
-                        CopiaValoriWSoglieErrore(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriWSoglieErrore(vCampi, INDICI_VERSI.BF)
                     Case "-BFMDCW"
-                        CopiaValoriWSoglieErroreCount(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriWSoglieErroreCount(vCampi, INDICI_VERSI.BF)
 
                     Case "-BBW"
-                        CopiaValoriW(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriW(vCampi, INDICI_VERSI.BB)
                     Case "-BBWT"
-                        CopiaValoriWToll(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriWToll(vCampi, INDICI_VERSI.BB)
                     Case "-BBMDW"
-                        CopiaValoriWSoglieErrore(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriWSoglieErrore(vCampi, INDICI_VERSI.BB)
                     Case "-BBMDCW"
-                        CopiaValoriWSoglieErroreCount(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriWSoglieErroreCount(vCampi, INDICI_VERSI.BB)
 
                         'HISTOGRAM-----------------------------
                     Case "-FFH"
-                        CopiaValoriH(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriH(vCampi, INDICI_VERSI.FF)
                     Case "-FFHT"
-                        CopiaValoriHToll(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriHToll(vCampi, INDICI_VERSI.FF)
                     Case "-FFMDH"
-                        CopiaValoriHSoglieErrore(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriHSoglieErrore(vCampi, INDICI_VERSI.FF)
                     Case "-FFMDCH"
-                        CopiaValoriHSoglieErroreCount(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriHSoglieErroreCount(vCampi, INDICI_VERSI.FF)
 
                     Case "-FBH"
-                        CopiaValoriH(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriH(vCampi, INDICI_VERSI.FB)
                     Case "-FBHT"
-                        CopiaValoriHToll(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriHToll(vCampi, INDICI_VERSI.FB)
                     Case "-FBMDH"
-                        CopiaValoriHSoglieErrore(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriHSoglieErrore(vCampi, INDICI_VERSI.FB)
                     Case "-FBMDCH"
-                        CopiaValoriHSoglieErroreCount(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriHSoglieErroreCount(vCampi, INDICI_VERSI.FB)
 
                     Case "-BFH"
-                        CopiaValoriH(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriH(vCampi, INDICI_VERSI.BF)
                     Case "-BFHT"
-                        CopiaValoriHToll(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriHToll(vCampi, INDICI_VERSI.BF)
                     Case "-BFMDH"
-                        CopiaValoriHSoglieErrore(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriHSoglieErrore(vCampi, INDICI_VERSI.BF)
                     Case "-BFMDCH"
-                        CopiaValoriHSoglieErroreCount(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriHSoglieErroreCount(vCampi, INDICI_VERSI.BF)
 
                     Case "-BBH"
-                        CopiaValoriH(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriH(vCampi, INDICI_VERSI.BB)
                     Case "-BBHT"
-                        CopiaValoriHToll(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriHToll(vCampi, INDICI_VERSI.BB)
                     Case "-BBMDH"
-                        CopiaValoriHSoglieErrore(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriHSoglieErrore(vCampi, INDICI_VERSI.BB)
                     Case "-BBMDCH"
-                        CopiaValoriHSoglieErroreCount(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriHSoglieErroreCount(vCampi, INDICI_VERSI.BB)
                         'MAG_________________
                     Case "-FF_MAG"
-                        CopiaValoriMag(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriMag(vCampi, INDICI_VERSI.FF)
                     Case "-FFMD_MAG"
-                        CopiaValoriMagSoglieErrore(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriMagSoglieErrore(vCampi, INDICI_VERSI.FF)
                     Case "-FFMDC_MAG"
-                        CopiaValoriMagSoglieErroreCount(v64Campi, INDICI_VERSI.FF)
+                        CopiaValoriMagSoglieErroreCount(vCampi, INDICI_VERSI.FF)
 
                     Case "-FB_MAG"
-                        CopiaValoriMag(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriMag(vCampi, INDICI_VERSI.FB)
                     Case "-FBMD_MAG"
-                        CopiaValoriMagSoglieErrore(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriMagSoglieErrore(vCampi, INDICI_VERSI.FB)
                     Case "-FBMDC_MAG"
-                        CopiaValoriMagSoglieErroreCount(v64Campi, INDICI_VERSI.FB)
+                        CopiaValoriMagSoglieErroreCount(vCampi, INDICI_VERSI.FB)
                     Case "-BF_MAG"
-                        CopiaValoriMag(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriMag(vCampi, INDICI_VERSI.BF)
                     Case "-BFMD_MAG"
-                        CopiaValoriMagSoglieErrore(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriMagSoglieErrore(vCampi, INDICI_VERSI.BF)
                     Case "-BFMDC_MAG"
-                        CopiaValoriMagSoglieErroreCount(v64Campi, INDICI_VERSI.BF)
+                        CopiaValoriMagSoglieErroreCount(vCampi, INDICI_VERSI.BF)
                     Case "-BB_MAG"
-                        CopiaValoriMag(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriMag(vCampi, INDICI_VERSI.BB)
                     Case "-BBMD_MAG"
-                        CopiaValoriMagSoglieErrore(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriMagSoglieErrore(vCampi, INDICI_VERSI.BB)
                     Case "-BBMDC_MAG"
-                        CopiaValoriMagSoglieErroreCount(v64Campi, INDICI_VERSI.BB)
+                        CopiaValoriMagSoglieErroreCount(vCampi, INDICI_VERSI.BB)
                 End Select
 
             Next
