@@ -80,8 +80,7 @@ Public Class cFileBanconoteBillyone
         Sub Clear()
             ' NUMERO_VERSI is 4, so this makes indexes 0 to 3, one per orientation.
             ReDim datiVerso(INDICI_VERSI.NUMERO_VERSI - 1)
-            Dim ubDatiVerso As Integer = UBound(datiVerso)
-            For nIndiceVerso As Integer = 0 To ubDatiVerso
+            For nIndiceVerso As Integer = 0 To UBound(datiVerso)
                 With datiVerso(nIndiceVerso)
                     .InitDati()
                 End With
