@@ -75,7 +75,7 @@ Public Class FormLettoreTestBanconote
         On Error Resume Next
         GroupBoxCounter.Controls.Clear()
         For index As Integer = 0 To UBound(sDescrizioneCanaleLettaDaDispositivo)
-            Dim l As New Label
+            Dim l_counter As New Label
             Dim l_desc As New Label
             Dim labelfont As New Font("Microsoft Sans Serif", 16)
             With l_desc
@@ -91,7 +91,7 @@ Public Class FormLettoreTestBanconote
 
             counter(index) = 0
 
-            With l
+            With l_counter
                 .ForeColor = Color.Black
                 .Name = "LabelCounterCh" & index
                 .Text = 0
@@ -106,13 +106,13 @@ Public Class FormLettoreTestBanconote
             ' Channels IsEmpty flags are drawn grey with a placeholder in place of the
             ' description.
             If IsEmpty(sDescrizioneCanaleLettaDaDispositivo(index)) Then
-                l.ForeColor = Color.Gray
+                l_counter.ForeColor = Color.Gray
                 l_desc.ForeColor = Color.Gray
                 l_desc.Text = index + 1 & ") ..... "
             Else
                 l_desc.Text = index + 1 & ") " & sDescrizioneCanaleLettaDaDispositivo(index)
             End If
-            GroupBoxCounter.Controls.Add(l)
+            GroupBoxCounter.Controls.Add(l_counter)
             GroupBoxCounter.Controls.Add(l_desc)
         Next
     End Sub
