@@ -208,7 +208,7 @@ Partial Public Class FormMain
                             Else
                                 'Se è in fase 2, allora riesce a proseguire. Il lettore ne risulta erroneamente in monitor:
                                 'questo è il caso in cui è stato aggiornato l'ARM3 e viene Killato il boot loader.
-                                If (stato_automa_main = STATI_AUTOMA_MAIN.LEGGI_INFO_DISPOSITIVO) And (fase_abilitata(0) = True) Then
+                                If (stato_automa_main = STATI_AUTOMA_MAIN.LEGGI_INFO_DISPOSITIVO) And (fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) = True) Then
                                     valid = True
                                 Else
                                     esito_tx = CODICI_RESULT_COLLAUDO.ERR_DISPOSITIVO_IN_MONITOR
@@ -294,7 +294,7 @@ Partial Public Class FormMain
                     ' Banknote selection is asked only on the first read, never after upgrade. It
                     ' reads pacchetto_selezionato, which START assigns only for COME_DA_PACCHETTO.
                     If valid = True And stato_automa_main = STATI_AUTOMA_MAIN.LEGGI_INFO_DISPOSITIVO Then
-                        If fase_abilitata(3) = True Then
+                        If fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) = True Then
                             If CBool(FormLettoreProgrBanconote.ChiediAbilitazioneBanconoteAUtente(esito_tx, pacchetto_selezionato.pb, infoIdentificazione.tipo_scheda, pacchetto_selezionato.listaFileBanconoteDaNonProgrammare)) = True Then
 
                             Else
@@ -325,7 +325,7 @@ Partial Public Class FormMain
 
                 Case STATI_AUTOMA_MAIN.UPGRADE_FW '==================================================================================
 
-                    If fase_abilitata(0) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) = True Then
 
                         Dim valid As Boolean = True
 
@@ -494,7 +494,7 @@ Partial Public Class FormMain
                     stato_automa_main = STATI_AUTOMA_MAIN.AGGIORNA_PARAMETRI_FLASH
                     ' Both CHIEDI_A_UTENTE_INPUT_PARAMETRI and AGGIORNA_PARAMETRI_FLASH depend on
                     ' phase 2. Cancelling the dialog aborts the run.
-                    If fase_abilitata(2) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.UPGRADE_PARAM_FLASH) = True Then
                         'Pre-imposta i parametri
                         tipo_dispositivo_desiderato = TIPO_DISPOSITIVO_LETTORE.BILLY_ONE
                         ' The preset device type follows the stacker presence read from the
@@ -521,7 +521,7 @@ Partial Public Class FormMain
                 Case STATI_AUTOMA_MAIN.AGGIORNA_PARAMETRI_FLASH '=================================================================
 
                     stato_automa_main = STATI_AUTOMA_MAIN.UPGRADE_FW_STACKER
-                    If fase_abilitata(2) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.UPGRADE_PARAM_FLASH) = True Then
 
                         Dim valid As Boolean = True
 
@@ -576,7 +576,7 @@ Partial Public Class FormMain
 
                     ' CALIBRAZIONE follows both with the stacker phase off and after a stacker phase
                     ' that went well.
-                    If fase_abilitata(1) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.UPGRADE_TUNNEL) = True Then
 
                         Dim valid As Boolean = True
                         Dim nome_file_fw_stacker As String = ""
@@ -683,7 +683,7 @@ Partial Public Class FormMain
                     ' The default next state is set first. Only a failure overrides it with
                     ' FINE_ERROR.
                     stato_automa_main = STATI_AUTOMA_MAIN.SCRITTURA_DATI
-                    If fase_abilitata(4) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.CALIBRAZIONE) = True Then
 
                         Dim valid As Boolean = True
                         Dim esito As ModulePublic.CODICI_RESULT_COLLAUDO = CODICI_RESULT_COLLAUDO.ERRORE
@@ -730,7 +730,7 @@ Partial Public Class FormMain
                     ' The quick optics check runs only when full calibration (phase 4) is off and
                     ' phase 7 is on. Otherwise res_quick_ver stays True and the run goes straight
                     ' to LETTURA_PARAM_FLASH.
-                    If fase_abilitata(4) = False And fase_abilitata(7) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.CALIBRAZIONE) = False And fase_abilitata(FASI_COLLAUDO.CAL_OTT_VELOCE) = True Then
                         'Chiedo all'utente se sicuro di voler procedere
                         If operazione_scelta = TIPO_OPERAZIONE.SOLO_CALIBRAZIONE_OTTICHE Then
                             ' Cancelling the partial calibration confirm reports ABORT.
@@ -824,7 +824,7 @@ Partial Public Class FormMain
 
                     stato_automa_main = STATI_AUTOMA_MAIN.QUICK_VER_OTT
 
-                    If fase_abilitata(3) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) = True Then
                         Dim valid As Boolean = True
 
                         If valid = True Then
@@ -872,7 +872,7 @@ Partial Public Class FormMain
 
                 Case STATI_AUTOMA_MAIN.TEST_BANCONOTA  '=============================================================================
                     stato_automa_main = STATI_AUTOMA_MAIN.FINE_OK
-                    If fase_abilitata(5) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.TEST_BANCONOTE) = True Then
 
                         Dim esito As ModulePublic.CODICI_RESULT_COLLAUDO = ModulePublic.CODICI_RESULT_COLLAUDO.ERRORE
                         If FormLettoreTestBanconote.StartTestBanconote(objLettore, esito, True) = False Then
@@ -889,7 +889,7 @@ Partial Public Class FormMain
                     stato_automa_main = STATI_AUTOMA_MAIN.TEST_BANCONOTA
                     ' The parameter file, the parameter area and the calibration log are read in
                     ' that order. The first failure ends the run.
-                    If fase_abilitata(6) = True Then
+                    If fase_abilitata(FASI_COLLAUDO.LETTURA_PARAM_FLASH) = True Then
                         If Leggi_File_Parametri(False) = False Then
                             SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ERR_IMPOSTAZIONI, False)
                             stato_automa_main = STATI_AUTOMA_MAIN.FINE_ERROR
@@ -918,7 +918,7 @@ Partial Public Class FormMain
                         SetResultOk(CODICI_RESULT_COLLAUDO.OK)
                     End If
 
-                    If (fase_abilitata(0) = True) Or (operazione_scelta = TIPO_OPERAZIONE.SOLO_LETTURA_INFO) Then
+                    If (fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) = True) Or (operazione_scelta = TIPO_OPERAZIONE.SOLO_LETTURA_INFO) Then
 
                         ' The found address is shown only when automatic search is on and the
                         ' address is not 0x28.

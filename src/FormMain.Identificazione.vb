@@ -407,7 +407,7 @@ Partial Public Class FormMain
             ' fase_abilitata needs at least 4 elements. A shorter array throws, and the catch
             ' returns ERRORE. The phases run in the order 0, 3, 1, and the first failure decides
             ' esito.
-            If fase_abilitata(0) Then
+            If fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) Then
                 '=============================================================
                 'Controllo compatibilita con scheda
                 Dim fname As String = IO.Path.GetFileNameWithoutExtension(pacchetto_selezionato.fw_fname)
@@ -418,7 +418,7 @@ Partial Public Class FormMain
                 End If
             End If
 
-            If fase_abilitata(3) Then
+            If fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) Then
                 If VerificaSeBanconoteValidePerScheda_(pacchetto_selezionato.pb, infoIdentificazione.tipo_scheda) = False Then
                     esito = ModulePublic.CODICI_RESULT_COLLAUDO.ERR_FILES_NON_COMPATIBILI
                     log.Err("VerificaCompatibilita: VerificaSeBanconoteValidePerScheda=false")
@@ -429,7 +429,7 @@ Partial Public Class FormMain
             ' Only a reader identified without a stacker (BillyOne) fails this phase. OryOne and
             ' NON_LO_SO both pass, so a board in monitor mode, which is always NON_LO_SO, is never
             ' rejected here.
-            If fase_abilitata(1) Then
+            If fase_abilitata(FASI_COLLAUDO.UPGRADE_TUNNEL) Then
                 'Entro anche se non sa... non lo posso sapere se piazzo un lettore senza stacker.. scheda_originale
                 If infoIdentificazione.tipo_dispositivo = ModulePublic.TIPO_DISPOSITIVO_LETTORE.ORY_ONE Then   'Solo se stacker c'e'
                 Else

@@ -272,15 +272,15 @@ Partial Public Class FormMain
             Next
             Select Case operazione_scelta
                 Case TIPO_OPERAZIONE.SOLO_MODIFICA_PARAMETRI_DISPOSITIVO_BY_USER
-                    fase_abilitata(2) = True
+                    fase_abilitata(FASI_COLLAUDO.UPGRADE_PARAM_FLASH) = True
                 Case TIPO_OPERAZIONE.SOLO_LETTURA_FLASH
-                    fase_abilitata(6) = True
+                    fase_abilitata(FASI_COLLAUDO.LETTURA_PARAM_FLASH) = True
                 Case TIPO_OPERAZIONE.SOLO_CALIBRAZIONE
-                    fase_abilitata(4) = True
+                    fase_abilitata(FASI_COLLAUDO.CALIBRAZIONE) = True
                 Case TIPO_OPERAZIONE.SOLO_TEST_BANCONOTE
-                    fase_abilitata(5) = True
+                    fase_abilitata(FASI_COLLAUDO.TEST_BANCONOTE) = True
                 Case TIPO_OPERAZIONE.SOLO_CALIBRAZIONE_OTTICHE
-                    fase_abilitata(7) = True
+                    fase_abilitata(FASI_COLLAUDO.CAL_OTT_VELOCE) = True
                 Case TIPO_OPERAZIONE.COME_DA_PACCHETTO
                     ' Copies the phases from the selected package. If the package array is shorter
                     ' than eight elements, the exception is caught and the remaining phases stay
