@@ -111,8 +111,8 @@ Partial Public Class FormMain
                             Else
                                 ' The combo lists only compatible packages, so its index is mapped
                                 ' through indici_pacchetto_combo to find the entry in
-                                ' lista_pacchetti_.
-                                pacchetto_selezionato = lista_pacchetti_(indici_pacchetto_combo(ComboBoxPacchetti.SelectedIndex))
+                                ' lista_pacchetti.
+                                pacchetto_selezionato = lista_pacchetti(indici_pacchetto_combo(ComboBoxPacchetti.SelectedIndex))
                                 ' Remembered so that FINE can rebuild the combo on the same
                                 ' package directory.
                                 prmConfig.pacchetto_path_last = pacchetto_selezionato.nome_dir
@@ -264,7 +264,7 @@ Partial Public Class FormMain
                         If (valid = True And operazione_scelta = TIPO_OPERAZIONE.COME_DA_PACCHETTO) Then
                             ' Only ERR_FILES_NON_COMPATIBILI shows a dialog. Other failure codes
                             ' are just logged and reported through SetResultError.
-                            If VerificaCompatibilita_(esito_tx) = False Then
+                            If VerificaCompatibilita(esito_tx) = False Then
                                 valid = False
                                 log.Err("VerificaCompatibilita=false! esito=" + esito_tx.ToString)
                                 If esito_tx = CODICI_RESULT_COLLAUDO.ERR_FILES_NON_COMPATIBILI Then

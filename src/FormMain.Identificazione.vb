@@ -220,7 +220,7 @@ Partial Public Class FormMain
             End If
 
             infoIdentificazione.flagPresenzaMagnetico = False
-            ' This value is needed later by VerificaSeBanconoteValidePerScheda_ to accept magnetic
+            ' This value is needed later by VerificaSeBanconoteValidePerScheda to accept magnetic
             ' 2018 parameter files on ARM3.
             If Not objLettore.Tx_CCTalk_Leggi_Presenza_Magnetico(infoIdentificazione.flagPresenzaMagnetico) Then  'CMD_R202
                 codice_ritorno = ModulePublic.CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE
@@ -301,7 +301,7 @@ Partial Public Class FormMain
         Return False
     End Function
 
-    Private Function VerificaSeBanconoteValidePerScheda_(pb As FormLettoreProgrBanconote.tSetParametriBanconote, tipo_scheda As CLettoreBanconote.TIPI_DI_SCHEDE) As Boolean
+    Private Function VerificaSeBanconoteValidePerScheda(pb As FormLettoreProgrBanconote.tSetParametriBanconote, tipo_scheda As CLettoreBanconote.TIPI_DI_SCHEDE) As Boolean
         Try
             'In base al tipo di scheda identificato verifico che il tipo di acquisizione delle banconote sia valido
             Select Case tipo_scheda
@@ -388,7 +388,7 @@ Partial Public Class FormMain
     End Function
 
 
-    Private Function VerificaCompatibilita_(ByRef esito As ModulePublic.CODICI_RESULT_COLLAUDO) As Boolean
+    Private Function VerificaCompatibilita(ByRef esito As ModulePublic.CODICI_RESULT_COLLAUDO) As Boolean
         Try
             ' Either the package flag or the global configuration flag turns off every check below
             ' and reports OK.
@@ -419,7 +419,7 @@ Partial Public Class FormMain
             End If
 
             If fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) Then
-                If VerificaSeBanconoteValidePerScheda_(pacchetto_selezionato.pb, infoIdentificazione.tipo_scheda) = False Then
+                If VerificaSeBanconoteValidePerScheda(pacchetto_selezionato.pb, infoIdentificazione.tipo_scheda) = False Then
                     esito = ModulePublic.CODICI_RESULT_COLLAUDO.ERR_FILES_NON_COMPATIBILI
                     log.Err("VerificaCompatibilita: VerificaSeBanconoteValidePerScheda=false")
                     Return False

@@ -37,7 +37,7 @@ Partial Public Class FormMain
             ' State is reset before rescanning, so an early return leaves an empty or partial list
             ' rather than the previous one.
             count_lista_pacchetti = 0
-            lista_pacchetti_ = Nothing
+            lista_pacchetti = Nothing
             ComboBoxPacchetti.Items.Clear()
             Erase indici_pacchetto_combo
             LabelNotePacchetto.Text = ""
@@ -195,8 +195,8 @@ Partial Public Class FormMain
                     If flag_pacchetto_valido Then
                         ' The array grows by one per valid package, so its length always equals
                         ' count_lista_pacchetti.
-                        ReDim Preserve lista_pacchetti_(count_lista_pacchetti)
-                        lista_pacchetti_(count_lista_pacchetti) = generic_dir
+                        ReDim Preserve lista_pacchetti(count_lista_pacchetti)
+                        lista_pacchetti(count_lista_pacchetti) = generic_dir
                         count_lista_pacchetti += 1
                         log.Msg("Ok: " & root_dir & "", True)
                     Else
@@ -244,29 +244,29 @@ Partial Public Class FormMain
 
                 'legge lista_pacchetti
                 For iStart = 0 To count_lista_pacchetti - 1
-                    log.Msg("lista_pacchetti(" & iStart & ").fw_fname: " & lista_pacchetti_(iStart).fw_fname, True)
+                    log.Msg("lista_pacchetti(" & iStart & ").fw_fname: " & lista_pacchetti(iStart).fw_fname, True)
                     flagPacchettoValido = True
 
                     'verifica se le valute definite in paccheto pb sono riconosciute come pb valide (dimens standard ed impulsi)
-                    If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) Then
-                        If Not VerificaSeBanconoteValidePerScheda_(lista_pacchetti_(iStart).pb, infoIdentificazioneSave.tipo_scheda) Then
-                            log.Msg(String.Format("VerificaSeBanconoteValidePerScheda_: flagPacchettoValido = False!  {0}", lista_pacchetti_(iStart).pb.sVersione), True)
+                    If lista_pacchetti(iStart).fase_abilitata(FASI_COLLAUDO.PROGRAM_BANCONOTE) Then
+                        If Not VerificaSeBanconoteValidePerScheda(lista_pacchetti(iStart).pb, infoIdentificazioneSave.tipo_scheda) Then
+                            log.Msg(String.Format("VerificaSeBanconoteValidePerScheda: flagPacchettoValido = False!  {0}", lista_pacchetti(iStart).pb.sVersione), True)
                             flagPacchettoValido = False
                         End If
                     End If
 
                     If flagPacchettoValido Then
-                        If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) Then
-                            Dim file_upg_name As String = Path.GetFileNameWithoutExtension(lista_pacchetti_(iStart).fw_fname)
+                        If lista_pacchetti(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN) Then
+                            Dim file_upg_name As String = Path.GetFileNameWithoutExtension(lista_pacchetti(iStart).fw_fname)
                             If Not VerificaSeNomeFileUpgValidoPerScheda(file_upg_name, infoIdentificazioneSave.tipo_scheda) Then
-                                log.Msg(String.Format("VerificaSeNomeFileUpgValidoPerScheda: flagPacchettoValido = False!  {0}", lista_pacchetti_(iStart).fw_fname), True)
+                                log.Msg(String.Format("VerificaSeNomeFileUpgValidoPerScheda: flagPacchettoValido = False!  {0}", lista_pacchetti(iStart).fw_fname), True)
                                 flagPacchettoValido = False
                             End If
                         End If
                     End If
 
                     If flagPacchettoValido Then
-                        If lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_TUNNEL) Then
+                        If lista_pacchetti(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_TUNNEL) Then
                             ' Stacker packages are rejected only when the device type is known and
                             ' is not ORY_ONE. An unknown device lets them through.
                             If infoIdentificazioneSave.tipo_dispositivo <> ModulePublic.TIPO_DISPOSITIVO_LETTORE.NON_LO_SO Then
@@ -285,17 +285,17 @@ Partial Public Class FormMain
                         ' While the reader is in monitor, only packages with main firmware are
                         ' kept. This can only turn a valid package invalid, never the reverse.
                         If infoIdentificazioneSave.flagInMonitor Then
-                            flagPacchettoValido = lista_pacchetti_(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN)
+                            flagPacchettoValido = lista_pacchetti(iStart).fase_abilitata(FASI_COLLAUDO.UPGRADE_MAIN)
                         End If
                     End If
 
                     log.Msg(String.Format("flagPacchettoValido={0}", flagPacchettoValido), True)
                     If flagPacchettoValido Then
                         'inserisce voce nella combobox
-                        Dim strItem As String = lista_pacchetti_(iStart).nome_da_visualizzare
+                        Dim strItem As String = lista_pacchetti(iStart).nome_da_visualizzare
                         ComboBoxPacchetti.Items.Add(strItem)
 
-                        ' indici_pacchetto_combo maps a combo index to a lista_pacchetti_ index
+                        ' indici_pacchetto_combo maps a combo index to a lista_pacchetti index
                         ' and must grow in step with Items.Add. For example, if only packages 0
                         ' and 2 pass, combo item 1 maps to index 2.
                         ReDim Preserve indici_pacchetto_combo(countItemCombo)
@@ -306,7 +306,7 @@ Partial Public Class FormMain
                         If Not IsEmpty(nome_dir_da_selezionare) Then
                             'aggiorna indice combobox
                             nome = Path.GetFileName(nome_dir_da_selezionare)
-                            nome_dir_last = Path.GetFileName(lista_pacchetti_(iStart).nome_dir)
+                            nome_dir_last = Path.GetFileName(lista_pacchetti(iStart).nome_dir)
                             If nome = nome_dir_last Then
                                 ComboBoxPacchetti.SelectedIndex = countItemCombo
                             End If

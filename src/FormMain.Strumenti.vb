@@ -644,7 +644,7 @@ Partial Public Class FormMain
                 Exit Sub
             End If
 
-            pacchetto_selezionato = lista_pacchetti_(indici_pacchetto_combo(ComboBoxPacchetti.SelectedIndex))
+            pacchetto_selezionato = lista_pacchetti(indici_pacchetto_combo(ComboBoxPacchetti.SelectedIndex))
 
             s = ""
             s = Traduci(FRASI.RICHIESTA_CONFERMA_ELIMINA_FILE_SELEZIONATO, OPZIONI_TRADUCI_FRASE.AS_IT_IS)
@@ -779,7 +779,7 @@ Partial Public Class FormMain
 
         ' SelectedIndex is -1 when nothing is selected, and then the notes are cleared.
         If ComboBoxPacchetti.SelectedIndex >= 0 Then
-            pacchetto = lista_pacchetti_(indici_pacchetto_combo(ComboBoxPacchetti.SelectedIndex))
+            pacchetto = lista_pacchetti(indici_pacchetto_combo(ComboBoxPacchetti.SelectedIndex))
             LabelNotePacchetto.Text = pacchetto.note.Trim
         Else
             LabelNotePacchetto.Text = ""

@@ -27,7 +27,7 @@ Partial Public Class FormMain
     Private tipo_checksum_desiderato As ModulePublic.TIPO_CHECKSUM_CCTALK
     Private esito_automa As ModulePublic.CODICI_RESULT_COLLAUDO
     Private opzioni As tOpzioniAutoma
-    Private lista_pacchetti_() As tPacchettoUpg
+    Private lista_pacchetti() As tPacchettoUpg
     Private count_lista_pacchetti As Integer
     Private pacchetto_selezionato As tPacchettoUpg
     Private objLettore As New CLettoreBanconote(Nothing)

@@ -225,7 +225,7 @@ Public Class TestPacchetti
         Pacchetto(Path.Combine(files, "2_SCARTATO"), "[opzioni]|cal_ott=false|[files]|pb=VUOTA", "VUOTA\sub\f.txt")
         Pacchetto(Path.Combine(files, "3_PB"), "[opzioni]|cal_ott=false|[files]|pb=PIENA", "PIENA\f.txt")
         Chiama("LoadListaPacchetti", "")
-        Dim lista = CType(GetType(FormMain).GetField("lista_pacchetti_", NASCOSTO).GetValue(frm), Array).Cast(Of Object)()
+        Dim lista = CType(GetType(FormMain).GetField("lista_pacchetti", NASCOSTO).GetValue(frm), Array).Cast(Of Object)()
         Dim fasi = lista.Select(Function(p) CType(p.GetType().GetField("fase_abilitata").GetValue(p), Boolean())).ToArray()
         ' indici FASI_COLLAUDO: 3 = PROGRAM_BANCONOTE, 7 = CAL_OTT_VELOCE
         Assert.Equal(2, fasi.Length)

@@ -166,7 +166,7 @@ Public Class RegoleStart
         Assert.Equal(&H31C3US, CalcolaCrc(0, 9, Text.Encoding.ASCII.GetBytes("123456789")))
     End Sub
 
-    ' VerificaCompatibilita_ di FormMain con pacchetto, fasi e identificazione impostati
+    ' VerificaCompatibilita di FormMain con pacchetto, fasi e identificazione impostati
     Private Shared Function Compatibile(fw As String, faseStacker As Boolean, scheda As CLettoreBanconote.TIPI_DI_SCHEDE, dispositivo As TIPO_DISPOSITIVO_LETTORE) As Boolean
         Using frm As New FormMain()
             Imposta(frm, "pacchetto_selezionato", "fw_fname", "x\" & fw & ".u19")
@@ -177,7 +177,7 @@ Public Class RegoleStart
             fasi(0) = fw <> ""
             fasi(1) = faseStacker
             Dim args = New Object() {CODICI_RESULT_COLLAUDO.OK}
-            Return CBool(GetType(FormMain).GetMethod("VerificaCompatibilita_", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, args))
+            Return CBool(GetType(FormMain).GetMethod("VerificaCompatibilita", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, args))
         End Using
     End Function
 
