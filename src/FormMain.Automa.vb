@@ -28,7 +28,7 @@ Partial Public Class FormMain
             'Traccia il cambio di stato
             If stato_save <> stato_automa_main Then
                 log.Msg("AutomaMain: stato=" + stato_automa_main.ToString, True)
-                stato_save = CInt(stato_automa_main)
+                stato_save = stato_automa_main
             End If
 
             Select Case stato_automa_main
@@ -508,7 +508,7 @@ Partial Public Class FormMain
                         Dim res_if_form_params As System.Windows.Forms.DialogResult = FormConfiguraParametriFlash.Apri(tipo_dispositivo_desiderato, tipo_checksum_desiderato, time_on_ms, time_off_ms, infoIdentificazione.flagQuestaVersioneImplementaParamPulseWidth)
 
                         'Chiede all'utente di impostare i parametri
-                        If CBool(res_if_form_params = DialogResult.OK) = True Then
+                        If res_if_form_params = DialogResult.OK Then
 
                         Else
                             SetResultError(ModulePublic.CODICI_RESULT_COLLAUDO.ABORT, False)
@@ -924,7 +924,7 @@ Partial Public Class FormMain
                         ' address is not 0x28.
                         If prmConfig.flag_en_cct_address_automatic_search = True And objLettore.objCCTalk.destination_address <> &H28 Then
                             Dim sFrase As String
-                            sFrase = "ccTalk: address=" & CStr(objLettore.objCCTalk.destination_address) & " (0x" & HexConv(CUInt(objLettore.objCCTalk.destination_address), 2, False) & ")"
+                            sFrase = "ccTalk: address=" & CStr(objLettore.objCCTalk.destination_address) & " (0x" & HexConv(objLettore.objCCTalk.destination_address, 2, False) & ")"
                             MostraMessageBox(sFrase, MessageBoxButtons.OK, MessageBoxIcon.Information, "")
                         End If
 

@@ -566,7 +566,7 @@ Partial Public Class FormMain
                         VARIAZIONE = Math.Min(VARIAZIONE, 200)
 
                         'Necessaria correzione
-                        nuove_correnti(ii) = CLng(flash_correnti_ott(ii)) + VARIAZIONE
+                        nuove_correnti(ii) = flash_correnti_ott(ii) + VARIAZIONE
                     End If
                 End If
 
