@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Threading
 Imports TeldeNor.ModulePublic
 Imports TeldeNor.ModuleLanguage
-Imports TeldeNor.ModuleUpgPacchetti
 Imports TeldeNor.ModuloUtility
 Imports TeldeNor.ModuleFileCriptati
 Imports TeldeNor.ModuleCryptoFile
