@@ -32,7 +32,7 @@ Partial Public Class FormMain
             Dim generic_dir As tPacchettoUpg
             Dim flag_file_validati As Boolean
             Dim ini_file As cIniFiles
-            Dim root_pacchetti As String = Application.StartupPath & "\Files"
+            Dim root_pacchetti As String = Application.StartupPath & "\" & NOME_CARTELLA_PACCHETTI
 
             ' State is reset before rescanning, so an early return leaves an empty or partial list
             ' rather than the previous one.
@@ -433,7 +433,7 @@ RIPETI:
             '-----------------------------------------------------
             fnameTo = ""
             fnameTo = Path.GetFileNameWithoutExtension(fnameFrom)
-            Dim dir_files As String = Application.StartupPath & "\Files"
+            Dim dir_files As String = Application.StartupPath & "\" & NOME_CARTELLA_PACCHETTI
 
             'Se all file lo metto in files, altrimenti in sottodir con nome zip
             If Is_An_ALL_FILE(fnameTo) Then
@@ -526,7 +526,7 @@ RIPETI:
     Public Function ProceduraImportFiles() As Boolean
         Try
             Dim result As CODICI_RESULT_COLLAUDO
-            Dim root_pacchetti As String = Application.StartupPath & "\Files"
+            Dim root_pacchetti As String = Application.StartupPath & "\" & NOME_CARTELLA_PACCHETTI
             ' Files is created here so extraction and the later package scan have their root
             ' folder.
             If Not Directory.Exists(root_pacchetti) Then
