@@ -198,7 +198,6 @@ Partial Public Class FormMain
         Try
             If count_parametri_file > 0 Then
                 For i As Integer = 0 To count_parametri_file - 1
-                    Dim parametro As tMappaParametri = parametri_file(i)
                     Dim indirizzo As String
                     Dim dati() As Byte = Nothing
                     indirizzo = parametri_file(i).indirizzo_hex_full
