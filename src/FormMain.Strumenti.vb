@@ -296,8 +296,8 @@ Partial Public Class FormMain
     ''' minimum. Any exception returns False.
     ''' </summary>
     Public Function VerificaSeQuestaVersioneMaggioreUgualeDellaMinimaRichiesta() As Boolean
-        Dim x() As String
-        Dim y() As String
+        Dim parti_min_rich() As String
+        Dim parti_questa() As String
         Dim sMinRich As String
         Dim sQuesta As String
         Dim nn As Integer
@@ -313,20 +313,20 @@ Partial Public Class FormMain
             ' Each part is left-padded to three digits and the joined strings are compared. For
             ' example, minimum "1.11.4" gives "001011004" and program "1.9" gives "001009000", so
             ' the check fails.
-            x = pacchetto_selezionato.min_versione_sw.Split("."c)
-            y = VERSIONE_SW.ToString.Split("."c)
+            parti_min_rich = pacchetto_selezionato.min_versione_sw.Split("."c)
+            parti_questa = VERSIONE_SW.ToString.Split("."c)
 
             sMinRich = ""
             sQuesta = ""
             ' Only as many parts as the minimum has are compared: missing program parts count as
             ' "0" and extra ones are ignored.
-            For nn = 0 To UBound(x)
-                If nn > UBound(y) Then
-                    ReDim Preserve y(nn)
-                    y(nn) = "0"
+            For nn = 0 To UBound(parti_min_rich)
+                If nn > UBound(parti_questa) Then
+                    ReDim Preserve parti_questa(nn)
+                    parti_questa(nn) = "0"
                 End If
-                sMinRich &= x(nn).PadLeft(3, "0"c)
-                sQuesta &= y(nn).PadLeft(3, "0"c)
+                sMinRich &= parti_min_rich(nn).PadLeft(3, "0"c)
+                sQuesta &= parti_questa(nn).PadLeft(3, "0"c)
             Next
 
             If sQuesta < sMinRich Then
