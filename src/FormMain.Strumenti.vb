@@ -380,9 +380,9 @@ Partial Public Class FormMain
             ' The parameter address of the percentage depends on the board type, and the same
             ' address is used for the final write.
             If Me.infoIdentificazione.tipo_scheda = CLettoreBanconote.TIPI_DI_SCHEDE.SCHEDA_ARM1_DX Then
-                ind = "02AA"
+                ind = CLettoreBanconote.IND_PERCENTUALE_CALIB_OTTICA_AF_LATERALE
             Else
-                ind = "02CA"
+                ind = CLettoreBanconote.IND_PERCENTUALE_CALIB_OTTICA_AF_CENTRALE
             End If
             Dim percAF_save As Byte = 0
             If objLettore.Tx_CCTalk_Leggi_Parametri(ind, 1, bufferPerc) = False Then
@@ -449,7 +449,7 @@ Partial Public Class FormMain
 
             ' Flash holds four voltage bytes at "0248" and four 2-byte currents at "0230", one per
             ' optical channel.
-            If objLettore.Tx_CCTalk_Leggi_Parametri("0248", 4, flash_tensioni) = False Then
+            If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_TENSIONI_CALIB_OTTICHE, 4, flash_tensioni) = False Then
                 codice_ritorno = CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE
                 log.Err("VerFixOtt: Tx_CCTalk_Leggi_Parametri(IND_TENSIONI_CALIB_OTTICHE)=false")
                 Return False
@@ -458,7 +458,7 @@ Partial Public Class FormMain
                 elenco2 &= flash_tensioni(ii) & ";"
             Next
 
-            If objLettore.Tx_CCTalk_Leggi_Parametri("0230", 8, buffer_in) = False Then
+            If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_CORRENTI_CALIB_OTTICHE, 8, buffer_in) = False Then
                 codice_ritorno = CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE
                 log.Err("VerFixOtt: Tx_CCTalk_Leggi_Parametri(IND_CORRENTI_CALIB_OTTICHE)=false")
                 Return False
@@ -612,7 +612,7 @@ Partial Public Class FormMain
                 buffer_numeri(ii * 2 + 1) = buff_num1
             Next
 
-            If objLettore.Tx_CCTalk_Scrivi_Parametri("0230", 8, buffer_numeri, flag_conferma_in_flash) = False Then
+            If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_CORRENTI_CALIB_OTTICHE, 8, buffer_numeri, flag_conferma_in_flash) = False Then
                 log.Err("VerFixOtt: Tx_CCTalk_Scrivi_Parametri=false")
                 codice_ritorno = CODICI_RESULT_COLLAUDO.ERR_COMUNICAZIONE
                 Return False
