@@ -1,4 +1,4 @@
-' Test dell'issue "build and start": i lavori dell'avvio e le regole su cui poggiano.
+' L'avvio: i suoi lavori (configurazione, opzioni, lingua) e le regole su cui poggiano.
 ' Le classi condividono lo stato globale di ModulePublic, quindi stanno in una sola collezione.
 Imports System.Drawing
 Imports System.Linq

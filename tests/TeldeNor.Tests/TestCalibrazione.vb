@@ -1,5 +1,5 @@
-' Test dell'issue "Calibrazione Completa, Calibrazione Parziale e Test Validazione Banconote
-' tramite il lettore simulato": i tre lavori con le classi del programma sul lettore simulato, poi
+' Calibrazione completa, calibrazione parziale, calibrazione da file e test delle banconote:
+' i lavori con le classi del programma sul lettore simulato, poi
 ' le regole su cui poggiano. I form girano modali: un Timer sullo stesso thread fa i clic
 ' dell'operatore (PerformClick) e i comandi al lettore simulato, e chiude il form se si blocca.
 Imports System.Linq

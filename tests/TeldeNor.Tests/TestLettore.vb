@@ -1,4 +1,4 @@
-' I primi tre lavori sul lettore (Leggi info, Log: Read Flash Parameters, Modifica parametri lettore)
+' I lavori sul lettore (Leggi info, Log: Read Flash Parameters, Modifica parametri lettore)
 ' e le regole su cui poggiano. FormMain lavora come al clic dell'utente: StartOperazione e poi i tick
 ' del suo automa, sul CLettoreBanconote di LettoreDiProva. Il log va in una cartella temporanea.
 Imports System.Collections.Generic

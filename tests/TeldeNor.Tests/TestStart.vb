@@ -1,4 +1,4 @@
-' Test dell'issue "START runs a package end to end": le fasi del pacchetto attraverso le classi del
+' START da pacchetto: le fasi del pacchetto attraverso le classi del
 ' programma contro il lettore simulato, poi le regole su cui poggiano.
 Imports System.Collections.Generic
 Imports System.Linq
