@@ -109,7 +109,7 @@ Public Module Lettore
     Private ReadOnly ricevuti As New List(Of Byte)
     Private ultimoByteMs As Long
     Private silenzioso As Boolean
-    Private ReadOnly buf0 As Byte() = {}
+    Private ReadOnly bufVuoto As Byte() = {}
 
     Public Function Main(args As String()) As Integer
         Try
@@ -190,7 +190,7 @@ Public Module Lettore
             ricevuti.AddRange(f)
             ElaboraFrame()
         Next
-        porta.Write(buf0, 0, 0)
+        porta.Write(bufVuoto, 0, 0)
         silenzioso = False
     End Sub
 
