@@ -98,7 +98,7 @@ Public Class Monitor
         If ImmagineCompleta Then ' the new application: its CRC (data of S1-S3) and version
             Dim dati As New List(Of Byte)
             For Each riga In Righe.Where(Function(x) "123".IndexOf(ChrW(x(1))) >= 0)
-                Dim lungInd = AscW(ChrW(riga(1))) - AscW("0"c) + 1
+                Dim lungInd = riga(1) - AscW("0"c) + 1
                 dati.AddRange(riga.Skip(3 + lungInd).Take(riga.Length - 4 - lungInd))
             Next
             CrcApplicazione = Programmazione.Crc(dati.ToArray(), 0, dati.Count)
