@@ -6,7 +6,7 @@
 ' checksum), the echo, the dispatch of frames and control commands to the areas.
 ' Each area is a class inheriting AreaLettore in its own file (Parametri.vb, Identita.vb,
 ' Diagnostica.vb, Stacker.vb, Monitor.vb, ...). Main finds them all by reflection, so adding an
-' area (calibration, banknote test, banknote programming, ...) means adding a file, nothing here.
+' area means adding a file, nothing here.
 Imports System.Collections.Concurrent
 Imports System.Collections.Generic
 Imports System.IO
@@ -216,7 +216,7 @@ Public Module Lettore
             Return
         End If
         Log("RX " & Esadecimale(f))
-        ' >>> Here the areas answer (one class per file, see AreaLettore): the first non-Nothing wins.
+        ' Here the areas answer (one class per file, see AreaLettore): the first non-Nothing wins.
         Dim risp As Risposta = Nothing
         For Each a In Aree
             risp = a.GestisciFrame(r)
@@ -260,7 +260,7 @@ Public Module Lettore
         If parole.Length = 0 OrElse parole(0).StartsWith("#") Then Return
         parole(0) = parole(0).ToLowerInvariant()
         Log("comando: " & String.Join(" ", parole))
-        ' >>> Here the areas take their commands (banconota N, carta_in, ...): first True wins.
+        ' Here the areas take their commands (banconota N, carta_in, ...): first True wins.
         For Each a In Aree
             If a.GestisciComando(parole) Then Return
         Next
