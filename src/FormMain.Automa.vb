@@ -402,7 +402,7 @@ Partial Public Class FormMain
                     '       "0257" - Maschera banconote abilitate
                     '       "020E" - Presenza stacker
                     '#######################################################################################
-                    If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_MASCHERA_BANCONOTE_ABILITATE_, 9, buf_letto) = True Then
+                    If objLettore.Tx_CCTalk_Leggi_Parametri(CLettoreBanconote.IND_MASCHERA_BANCONOTE_ABILITATE, 9, buf_letto) = True Then
 
                         'Se è a zero, aggiorna la maschera in base alle fasi abilitate.
                         If buf_letto(0) = &H0 Then
@@ -427,7 +427,7 @@ Partial Public Class FormMain
 
                             ' Only byte 0, the rebuilt mask, is written back (length 1). The
                             ' per-note bytes are left as read.
-                            If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_MASCHERA_BANCONOTE_ABILITATE_, 1, buf_letto, False) = True Then
+                            If objLettore.Tx_CCTalk_Scrivi_Parametri(CLettoreBanconote.IND_MASCHERA_BANCONOTE_ABILITATE, 1, buf_letto, False) = True Then
                                 log.Msg("Aggiornata maschera banconote abilitate: bytMaskBancAbilitate= 0x" + Hex(maschera), True)
                                 flag_scritto_parametro = True
                                 res = True
