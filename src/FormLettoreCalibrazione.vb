@@ -1052,7 +1052,7 @@ Public Class FormLettoreCalibrazione
     Private Function LeggiTensioniSensori(ByRef Sensor() As Byte, ByVal medie As Byte) As Boolean
         Dim j As Byte
         Dim lett As Byte
-        Dim tot(19) As UInt32
+        Dim tot(NUM_MAX_TENTATIVI_TEST_CHIUSO - 1) As UInt32
         Dim i As Byte
         Dim stringa As String = ""
         For j = 1 To medie
