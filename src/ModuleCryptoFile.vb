@@ -30,8 +30,6 @@ Module ModuleCryptoFile
                 fsInputFile.Read(bytearrayinput, 0, bytearrayinput.Length)
                 cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
                 cryptostream.Close()
-                fsInputFile.Close()
-                fsOutputFile.Close()
             End Using
 
 
